@@ -1,0 +1,5 @@
+Public Module pelritoUtils
+    Public Function GetMyDaldarixFolder() As String
+        Return ""
+    End Function
+End Module
