@@ -649,7 +649,7 @@ Partial Public Class JFLtoASCII
     Private Function CheckForReportTemplate(ByVal sJFL As String, ByRef sCSVHeaderLine As String, ByRef sCSVDefined As String) As Boolean
         ' The template needs a header line and a definition line. Fewer than two lines means no
         ' template.
-        Dim sCSV As String = GetMyKmaticFormsFolder() + "\Templates\" + Path.GetFileNameWithoutExtension(sJFL) + " Template.CSV"
+        Dim sCSV As String = GetMyDaldarixFormsFolder() + "\Templates\" + Path.GetFileNameWithoutExtension(sJFL) + " Template.CSV"
 
         If Not File.Exists(sCSV) Then Return False
 
@@ -666,7 +666,7 @@ Partial Public Class JFLtoASCII
         '
         ' Does not account for Mutli Sheet Templates !!!!!!!!!!
         '
-        Dim sCSV As String = GetMyKmaticFormsFolder() + "\Templates\" + sClass + ".CSV"
+        Dim sCSV As String = GetMyDaldarixFormsFolder() + "\Templates\" + sClass + ".CSV"
 
         ' A form spec, when enabled and present, takes precedence over the CSV template. Its
         ' header always starts with _CLASS,_FOID,_GEOM and ends with _EDITTED, and the definition
@@ -675,7 +675,7 @@ Partial Public Class JFLtoASCII
 
             ' Support to read form template spec definition
 
-            Dim sFormSpec = GetMyKmaticFormsFolder() + "\" + sClass + ".JSN"
+            Dim sFormSpec = GetMyDaldarixFormsFolder() + "\" + sClass + ".JSN"
             If File.Exists(sFormSpec) Then
                 Dim formDefin() = File.ReadAllLines(sFormSpec)
 
@@ -740,7 +740,7 @@ Partial Public Class JFLtoASCII
         If _DesktopCoordSys Is Nothing Then
             Dim sDeskTopCoordSys As String = GetConfigSetting("GPSCOORDSYS")
             If sDeskTopCoordSys = "" Then Return p
-            sDeskTopCoordSys = GetMyKmaticFolder() + "\Resources\" + sDeskTopCoordSys + ".DAT"
+            sDeskTopCoordSys = GetMyDaldarixFolder() + "\Resources\" + sDeskTopCoordSys + ".DAT"
             _DesktopCoordSys = New fenveNia.DesktopCoordSysConverter(sDeskTopCoordSys)
             If _DesktopCoordSys Is Nothing Then Return p
         End If
@@ -775,7 +775,7 @@ Partial Public Class JFLtoASCII
                 Return p
             End If
             If sDeskTopCoordSys = "" Then Return p
-            Dim sDCS As String = GetMyKmaticFolder() + "\Resources\" + sDeskTopCoordSys + ".DAT"
+            Dim sDCS As String = GetMyDaldarixFolder() + "\Resources\" + sDeskTopCoordSys + ".DAT"
             _DesktopCoordSys = New fenveNia.DesktopCoordSysConverter(sDCS)
             If _DesktopCoordSys Is Nothing Then Return p
         End If

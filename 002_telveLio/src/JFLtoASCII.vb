@@ -8,7 +8,7 @@ Imports Microsoft.WindowsAzure.Storage.Table
 
 Partial Public Class JFLtoASCII
 
-    Public Event eProgress(ByVal sMsg As String)
+    Public Event eProgress As eProgressEventHandler
     Private Sub AddProgress(ByVal sMsg As String)
         RaiseEvent eProgress(sMsg)
     End Sub
