@@ -791,4 +791,52 @@ Partial Public Class JFLtoASCII
     End Sub
 
 
+    ''' <summary>
+    ''' Returns the network line whose SectionID equals sSegment, or "" when none does. sLastSegment
+    ''' (the caller's copy of the last section used) is returned as it is when it is that section, so
+    ''' a run of repairs on one section does not search the network again.
+    ''' </summary>
+    Private Function FindNetworkSegment(sSegment As String, lNetworkData() As String, sLastSegment As String) As String
+        If kmtUtils.ExtractJSONfield("SectionID", sLastSegment) = sSegment Then Return sLastSegment
+        For Each sLine As String In lNetworkData
+            If kmtUtils.ExtractJSONfield("SectionID", sLine) = sSegment Then Return sLine
+        Next
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Offset across the network line to the repair, taking lanes as 3.65 m wide with lane 1 on the
+    ''' line and higher lanes towards the offside (positive). A position starting NS or OS moves a
+    ''' quarter lane to that side, e.g. lane 3 OS gives 8.21. A lane that is not a number reads as 0,
+    ''' one lane to the nearside (the hard shoulder).
+    ''' </summary>
+    Private Function EstimateRepairOffset(sLane As String, sPosition As String) As Double
+        Dim dLaneWidth As Double = 3.65
+        Dim dOffset As Double = (kmtUtils.ToDouble(sLane) - 1) * dLaneWidth
+        If sPosition.ToUpper.StartsWith("NS") Then dOffset = dOffset - dLaneWidth / 4
+        If sPosition.ToUpper.StartsWith("OS") Then dOffset = dOffset + dLaneWidth / 4
+        Return dOffset
+    End Function
+
+    ''' <summary>
+    ''' Four-corner POLYGON dWidth wide centred on the offset line: the start edge is square to
+    ''' dBearing through pt1d, the end edge square to the network dLength further on at the same
+    ''' offset, so a repair on a bend follows the road.
+    ''' </summary>
+    Private Function MkRepairPoly(pt1d As dPT3d, dBearing As Double, dLength As Double, dWidth As Double, dChainage As Double, pts As List(Of dPT3d), dOffset As Double) As String
+        Dim pt2d As dPT3d = CalcXYDownLine(pts, dChainage + dLength, dOffset)
+        Dim dEndBearing As Double = CalcBearingDownLine(pts, dChainage + dLength)
+        Dim lCorners As New List(Of dPT3d)
+        For Each dSide As Double In {-dWidth / 2, dWidth / 2, dWidth / 2, -dWidth / 2}
+            Dim ptCorner As New dPT3d
+            If lCorners.Count < 2 Then
+                BrgDistCalc2D(pt1d.X, pt1d.Y, dBearing + Math.PI / 2, dSide, ptCorner.X, ptCorner.Y)
+            Else
+                BrgDistCalc2D(pt2d.X, pt2d.Y, dEndBearing + Math.PI / 2, dSide, ptCorner.X, ptCorner.Y)
+            End If
+            lCorners.Add(ptCorner)
+        Next
+        Return PolyLinetoWKT(lCorners, True)
+    End Function
+
 End Class
