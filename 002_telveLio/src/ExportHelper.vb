@@ -30,10 +30,10 @@ Public Class ExportHelper
     End Function
 
     ''' <summary>
-    ''' The first line of a JFL, for example {name:"Job1",User:"Bob",Company:"ABC"},
+    ''' The first line of a JFL: the job header, with the user and their reference.
     ''' </summary>
-    Public Shared Function mkJobHeader(ByVal sJobName As String, ByVal sUser As String, ByVal sCloudID As String) As String
-        Return "{" & mkJSONpair("name", sJobName) & "," & mkJSONpair("User", sUser) & "," & mkJSONpair("Company", sCloudID) & "},"
+    Public Shared Function mkJobHeader(ByVal sJobName As String, ByVal sUser As String, ByVal sUserReference As String) As String
+        Return pelritoUtils.mkExtendedJobHeader(sJobName, "", "", sUser, sUserReference, "", "")
     End Function
 
     ''' <summary>
