@@ -1,3 +1,4 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class frmUtils
     Inherits System.Windows.Forms.Form
 
@@ -483,5 +484,29 @@ Partial Class frmUtils
     Friend WithEvents LinkLabel12 As System.Windows.Forms.LinkLabel
     Friend WithEvents LinkLabel13 As System.Windows.Forms.LinkLabel
     Friend WithEvents LinkLabel14 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel15 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel16 As System.Windows.Forms.LinkLabel
+    Friend WithEvents txtRunNames As System.Windows.Forms.TextBox
+    Friend WithEvents txtScheme As System.Windows.Forms.TextBox
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents PanelApplySchemes As System.Windows.Forms.Panel
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents LinkLabel17 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel18 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel19 As System.Windows.Forms.LinkLabel
+    Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents LinkLabel20 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel21 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel22 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel23 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel24 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel25 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel26 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel27 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel28 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel29 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel30 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel31 As System.Windows.Forms.LinkLabel
+    Friend WithEvents LinkLabel32 As System.Windows.Forms.LinkLabel
 
 End Class

@@ -55,7 +55,7 @@ Partial Public Class frmUtils
         Next
     End Sub
 
-    Private Sub LinkLabel22_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel22_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel22.LinkClicked
         Dim sCompany As String = InputBox("Enter Company", "", "Jalratix")
         ' InputBox returns "" on Cancel, so any empty answer stops here.
         If sCompany = "" Then Exit Sub
@@ -73,6 +73,61 @@ Partial Public Class frmUtils
 
 
     End Sub
+    Private Sub CreateAzureContainer(ByVal sContainer As String)
+        Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower).CreateIfNotExists()
+    End Sub
+
+    ''' <summary>
+    ''' Blobs are named by their path under the upload root with forward slashes, e.g. root\A\b\c.bin
+    ''' is A/b/c.bin; a file with no blob of that name, or with one of another size, gets an upload
+    ''' instruction.
+    ''' </summary>
+    Private Sub ValidatePotreeUpload(ByVal sContainer As String, ByVal sFolder As String, ByVal sUploadRootFolder As String)
+        Dim oContainer As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
+        Dim sPrefix As String = sFolder.Substring(sUploadRootFolder.Length).Trim("\"c, "/"c).Replace("\", "/") & "/"
+        Dim dBlobSizes As New Dictionary(Of String, Long)
+        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oContainer.ListBlobs(sPrefix, True)
+            dBlobSizes(oBlob.Name) = oBlob.Properties.Length
+        Next
+
+        Dim sFiles() As String = IO.Directory.GetFiles(sFolder, "*", SearchOption.AllDirectories)
+        For idx As Integer = 0 To sFiles.Length - 1
+            UpdateStatusMessage("Validating " & (idx + 1) & " of " & sFiles.Length & " in " & sFolder)
+            Dim sBlobName As String = sFiles(idx).Substring(sUploadRootFolder.Length).TrimStart("\"c, "/"c).Replace("\", "/")
+            If Not dBlobSizes.ContainsKey(sBlobName) OrElse dBlobSizes(sBlobName) <> pelritoUtils.GetFileLength(sFiles(idx)) Then
+                CreateSimpleAzureUploadInstruction(sFiles(idx), sContainer, sBlobName.Substring(0, sBlobName.LastIndexOf("/")))
+            End If
+        Next
+    End Sub
+
+    ' The container BuildMockFolderStructure2 mirrors, for DownloadTIFsAndGenScript to download from.
+    Private oMockContainer As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer
+
+    ''' <summary>
+    ''' Makes under the KStore folder a folder for each folder of the container's blobs, e.g. blob
+    ''' A/b/c.tif gives KStore\A\b.
+    ''' </summary>
+    Private Sub BuildMockFolderStructure2(ByVal sContainer As String, ByVal sKstoreFolder As String)
+        oMockContainer = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
+        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oMockContainer.ListBlobs(Nothing, True)
+            If oBlob.Name.Contains("/") Then IO.Directory.CreateDirectory(sKstoreFolder & "\" & oBlob.Name.Substring(0, oBlob.Name.LastIndexOf("/")).Replace("/", "\"))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Downloads every .tif/.tiff blob of the mirrored container to the same path under the KStore
+    ''' folder, then writes KStore\goTif.bat for the TIFs there.
+    ''' </summary>
+    Private Sub DownloadTIFsAndGenScript(ByVal sKstoreFolder As String)
+        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oMockContainer.ListBlobs(Nothing, True)
+            If IO.Path.GetExtension(oBlob.Name).ToLower.StartsWith(".tif") Then
+                UpdateStatusMessage("Downloading " & oBlob.Name)
+                oBlob.DownloadToFile(sKstoreFolder & "\" & oBlob.Name.Replace("/", "\"), FileMode.Create)
+            End If
+        Next
+        GenerateTifToWMSScript(sKstoreFolder, sKstoreFolder & "\goTif.bat", True)
+    End Sub
+
     Public Sub DownloadTifsFromAzure(ByVal sContainer As String, ByVal sKstoreFolder As String)
 
         CreateAzureContainer(sContainer.ToLower)
@@ -82,7 +137,7 @@ Partial Public Class frmUtils
 
 
     End Sub
-    Private Sub LinkLabel23_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel23_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel23.LinkClicked
         Dim sCompany As String = InputBox("Enter Company", "", "DalteLin")
         If sCompany = "" Then Exit Sub
         Dim sKstoreFolder As String = InputBox("Enter KStore Folder ", "", "Z:\Kstore\DalteLin-WMS")
@@ -109,24 +164,59 @@ Partial Public Class frmUtils
             End If
         Next
     End Sub
-    Private Sub LinkLabel24_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel24_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel24.LinkClicked
         Dim sFolder As String = InputBox("Enter Tif Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         SplitIntoDepthFolders(sFolder)
         MessageBox.Show("done")
     End Sub
 
-    Private Sub LinkLabel25_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    ''' <summary>
+    ''' The script opens the OSGeo4W environment, then has a gdal2tiles line per TIF (with
+    ''' bAllfolders, the TIFs of every subfolder too).
+    ''' </summary>
+    Private Sub GenerateTifToWMSScript(ByVal sFolder As String, ByVal sScript As String, ByVal bAllfolders As Boolean)
+        pelritoUtils.WriteCompleteFile(sScript, "call ""C:\Program Files\QGIS 3.28.8\bin\o4w_env.bat""" & Environment.NewLine)
+        ' Any case of .tif or .tiff, but not side files such as x.tif.aux.xml.
+        Dim sFiles() As String = IO.Directory.GetFiles(sFolder, "*", If(bAllfolders, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
+        For Each sFile As String In sFiles
+            If IO.Path.GetExtension(sFile).ToLower.StartsWith(".tif") Then AppendToStandardConversionScriptV2(sScript, sFile, bAllfolders)
+        Next
+    End Sub
+
+    Private Sub LinkLabel25_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel25.LinkClicked
         Dim sFolder As String = InputBox("Enter Tif Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         GenerateTifToWMSScript(sFolder, sFolder & "\goTif.bat", True)
         MessageBox.Show("done")
     End Sub
 
-    Private Sub LinkLabel26_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel26_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel26.LinkClicked
         Dim sApp As String = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\QGIS 3.8\OSGeo4W Shell.lnk"
         pelritoUtils.StartNewApp(sApp, "", True, False, False)
 
+    End Sub
+    ''' <summary>
+    ''' Brings the PNG tiles of every tile folder in sFolder into sMergedFolder at the same z\x\y
+    ''' path; where a tile is already there the new one is drawn over it, so neither is lost.
+    ''' </summary>
+    Private Sub MergeTileFolders(ByVal sFolder As String, ByVal sMergedFolder As String)
+        For Each sTileFolder As String In IO.Directory.GetDirectories(sFolder)
+            If IO.Path.GetFileName(sTileFolder) = IO.Path.GetFileName(sMergedFolder) Then Continue For
+            For Each sTile As String In IO.Directory.GetFiles(sTileFolder, "*.png", SearchOption.AllDirectories)
+                Dim sTarget As String = sMergedFolder & sTile.Substring(sTileFolder.Length)
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sTarget))
+                If Not IO.File.Exists(sTarget) Then
+                    IO.File.Copy(sTile, sTarget)
+                Else
+                    ' Read and written through streams, so the file is not held open while it is rewritten.
+                    Using bmMerged As New Bitmap(Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTarget)))), bmTile As Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTile))), g As Graphics = Graphics.FromImage(bmMerged), oOut As IO.FileStream = IO.File.Create(sTarget)
+                        g.DrawImage(bmTile, 0, 0, bmMerged.Width, bmMerged.Height)
+                        bmMerged.Save(oOut, System.Drawing.Imaging.ImageFormat.Png)
+                    End Using
+                End If
+            Next
+        Next
     End Sub
     Private Sub MergeTileSubFolders(ByVal sRootFolder As String)
         Dim sSubFolders() As String = IO.Directory.GetDirectories(sRootFolder)
@@ -136,7 +226,7 @@ Partial Public Class frmUtils
             MergeTileFolders(sSubFolder, sImageSubFolder)
         Next
     End Sub
-    Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel27.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         Dim sRoot As String = sFolder
@@ -154,7 +244,7 @@ Partial Public Class frmUtils
             End If
         Next
     End Sub
-    Private Sub LinkLabel28_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel28_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel28.LinkClicked
         Dim sFolder As String = InputBox("Enter Root Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         Dim sRoot As String = sFolder
@@ -345,7 +435,7 @@ Partial Public Class frmUtils
         Next
         Return iCount
     End Function
-    Private Sub LinkLabel29_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel29_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel29.LinkClicked
         'first job is to convert XLSX TO CSV
         Dim sFolder As String = InputBox("Enter XLS Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR-XLS")
         If sFolder = "" Then Exit Sub
@@ -405,6 +495,11 @@ Partial Public Class frmUtils
 
 
     End Function
+    Private Sub UpdateStatusMessage(ByVal sMessage As String)
+        lblStatus.Text = sMessage
+        ' Refresh repaints at once, so the message shows while a long job holds the window.
+        lblStatus.Refresh()
+    End Sub
 #End Region
 
 
@@ -491,7 +586,7 @@ Partial Public Class frmUtils
         sw.Close()
     End Sub
 
-    Private Sub LinkLabel30_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel30_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel30.LinkClicked
 
         Dim sCompany As String = InputBox("Enter Company", "", "DemoClouds")
         If sCompany = "" Then Exit Sub
@@ -554,7 +649,7 @@ Partial Public Class frmUtils
             ValidAnnotationJson(sFile)
         Next
     End Sub
-    Private Sub LinkLabel31_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel31_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel31.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "C:\daldarix\My TMX Export\Project3")
         UpdateImageSizes(sFolder)
         MessageBox.Show("done")
