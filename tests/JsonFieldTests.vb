@@ -24,3 +24,15 @@ Public Class JsonFieldTests
         Assert.Equal("{""_CLASS"":""Gully"",""_FOID"":""12"",""Depth"":""1""},", pelritoUtils.UpdateJSONField("Depth", "1", sLine))
     End Sub
 End Class
+
+Public Class WindowTests
+    <Fact>
+    Public Sub WindowStartsWithItsLinksAndStatusLine()
+        Using oForm As New telveLio.frmUtils
+            oForm.Show()
+            Assert.Equal("1) MX OrthoMerge", oForm.LinkLabel32.Text)
+            CallPrivate(oForm, "UpdateStatusMessage", "Working")
+            Assert.Equal("Working", oForm.lblStatus.Text)
+        End Using
+    End Sub
+End Class

@@ -2,7 +2,7 @@
 # Builds everything and runs the tests under Mono, with an X display; prints "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
 export MONO_IOMAP=all
-dotnet build tests/Tests.vbproj -v q -nologo || exit 1
+dotnet build telveLio.sln -v q -nologo || exit 1
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 xvfb-run -a mono "$RUNNER" tests/bin/Debug/net48/Tests.dll -parallel none 2>&1 | tee /tmp/xunit.out
 RC=${PIPESTATUS[0]}
