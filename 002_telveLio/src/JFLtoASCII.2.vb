@@ -211,7 +211,7 @@ Partial Public Class JFLtoASCII
             ElseIf sFn = "wkt_geom" Then
                 ' For example "Point (1 2)" becomes "POINT(1 2)".
                 sGeomWKT = sFv.ToUpper()
-                sGeomWKT = sGeomWKT.Replace(" (", "(")
+                sGeomWKT = sGeomWKT.Replace(" (", "(").Replace(";", ",")
 
             Else
                 If sFv.ToUpper().EndsWith(".JPG") Then

@@ -16,7 +16,7 @@ Partial Public Class JFLtoASCII
             Dim dPTs As New dPT3d
             Dim dPT As New dPT3d(sGEOM)
             dPTs = quickENtoLatLng(dPT)
-            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red|" + dPTs.Y.ToString("0.000000") + "," + dPTs.X.ToString("0.000000")
+            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red%7C" + dPTs.Y.ToString("0.000000") + "," + dPTs.X.ToString("0.000000")
         End If
         If sURL <> "" Then sURL = "=hyperlink(" + Chr(34) + sURL + Chr(34) + "," + Chr(34) + "map" + Chr(34) + ")"
         Return sURL
@@ -243,7 +243,7 @@ Partial Public Class JFLtoASCII
                                 sCSVheader = sCSVheader.Replace("_GEOM", sXYZ)
                             End If
                             If bIncludeSpecialFields = False Then
-                                sCSVheader = sCSVheader.Replace("_CLASS,", "").Replace("_GEOM,", "")
+                                sCSVheader = sCSVheader.Replace("_CLASS" + _sDelimiter, "").Replace("_GEOM" + _sDelimiter, "")
                             End If
                             ' The definition starts equal to the header. The class template is
                             ' then applied, followed by the report template.
@@ -472,8 +472,8 @@ Partial Public Class JFLtoASCII
     ''' Consumes the lines after the menu line that are indented by six spaces, starting at index 1.
     ''' Index 0 is the current line, which the caller removes. Removing the entries here keeps the
     ''' caller from reading them as fields. "name,[code]" becomes "code| name", and an entry marked
-    ''' "default" sets the default, with the last one winning. A menu line must have a line after
-    ''' it, or sLines(1) throws.
+    ''' "default" sets the default, with the last one winning. The entries may run to the end of the
+    ''' file.
     ''' </summary>
     Private Function DDFListField(ByVal sLine As String, ByVal sFieldName As String, ByVal sLines As List(Of String)) As String
         Dim bMandatory As Boolean = False
@@ -486,7 +486,7 @@ Partial Public Class JFLtoASCII
             sTidyName = ""
         End If
         Dim sListDefault As String = ""
-        Do While sLines(1).StartsWith("      ")
+        Do While sLines.Count > 1 AndAlso sLines(1).StartsWith("      ")
             Dim sEntry As String = sLines(1).Replace(Chr(34), "").Trim
             sEntry = ReplaceExtendedChars(sEntry)
             If sEntry.Contains(",") Then
@@ -515,7 +515,7 @@ Partial Public Class JFLtoASCII
         sOut += "FieldType:" + Chr(34) + "List" + Chr(34) + ","
         sOut += "ListEntries:" + Chr(34) + sListEntries.Trim(",") + Chr(34) + ","
         If sListDefault <> "" Then
-            sOut += mkJSONpair("Default", sListDefault)
+            sOut += mkJSONpair("Default", sListDefault) + ","
         End If
         If bMandatory Then
             sOut += "Mandatory:" + Chr(34) + "True" + Chr(34) + ","
@@ -682,6 +682,7 @@ Partial Public Class JFLtoASCII
             oLines.RemoveAt(0)
         Loop Until oLines.Count = 0
         If Not swJSON Is Nothing Then
+            swJSON.WriteLine("]")
             swJSON.Close()
         End If
         Return True

@@ -160,7 +160,9 @@ Partial Public Class JFLtoASCII
         Loop While (myListBufferStage1.Count > 0)
 
         If Not swForm Is Nothing Then
+            swForm.WriteLine("]")
             swForm.Close()
+            If iFields = 0 Then pelritoUtils.DeleteFile(pelritoUtils.GetFormFilePath(sClass))
         End If
         Return True
     End Function
@@ -405,7 +407,7 @@ Partial Public Class JFLtoASCII
                             bMandatory = True
                             sATPDef = sATPDef.Substring(1)
                         End If
-                        Dim sFieldLine As String = "{" & ExportHelper.mkJSONpair("Fieldname", sField) & ","
+                        Dim sFieldLine As String = "{" & ExportHelper.mkJSONpair("FieldName", sField) & ","
                         Dim sDefault As String = ""
                         Dim sNestedField As String = ""
                         Dim sNestedGarbage As String = ""
@@ -447,16 +449,16 @@ Partial Public Class JFLtoASCII
                             Case "N"
                                 sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Numeric") & ","
                                 sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldLength", iDBFieldLen.ToString) & ","
-                                sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldDecimal", iDBDec.ToString)
+                                sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldDecimals", iDBDec.ToString)
                                 ' For numbers the whole definition becomes the default.
                                 sDefault = sATPDef
                             Case Else
                                 ' Photo and sketch fields carry no length and no default.
                                 If sATPDef = "!HOT" Then
-                                    sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Photo") & ","
+                                    sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Photo")
                                     sATPDef = ""
                                 ElseIf sATPDef = "!HOTBMP" Then
-                                    sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Sketch") & ","
+                                    sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Sketch")
                                     sATPDef = ""
                                 Else
                                     sFieldLine = sFieldLine & ExportHelper.mkJSONpair("FieldType", "Text") & ","
