@@ -41,7 +41,7 @@ Partial Public Class JFLtoASCII
                     iFOID += 1
                 End If
             Loop
-            sWKT = sWKT.Trim(",") & ")"
+            sWKT = sWKT.TrimEnd(","c, " "c) & ")"
 
             ' The line feature takes the FOID after the last node, so it never collides with a
             ' node FOID.
@@ -171,7 +171,7 @@ Partial Public Class JFLtoASCII
                     sjson = sjson.Trim(",")
                     Dim sWKT = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & ")"
                     Dim sStyle = ExportHelper.FindAppropiateStyle(sClass, "NA")
-                    Dim s2 = "{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & "," & sjson & "},"
+                    Dim s2 = "{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sjson = "", "", "," & sjson) & "},"
                     sw.WriteLine(s2)
                     iFOID += 1
                 ElseIf sLine.StartsWith(" <") Then
@@ -585,6 +585,8 @@ Partial Public Class JFLtoASCII
                 sWKT = dPos.asWKT
             End If
         End If
+        ' A row with neither projected nor lat/lng position keeps the placeholder, counted below.
+        If dX = 0 And dY = 0 And dLat = 0 And dLng = 0 Then sWKT = "POINT(0 0)"
 
         sExtraJSON = sExtraJSON & pelritoUtils.mkJSONpair("Z", dZ.ToString("0.000")) & ","
         If sExtraJSON.Length > 0 Then sExtraJSON = sExtraJSON.Substring(0, sExtraJSON.Length - 1) 'remove extra comma From above

@@ -109,6 +109,8 @@ Partial Public Class JFLtoASCII
         If Math.Abs(xyz.X) < 180 And Math.Abs(xyz.Y) < 180 Then
             sWKT = xyz.asWKT7dp
         End If
+        ' A row without lat/lon keeps the placeholder, counted below.
+        If lat = 0 And lon = 0 Then sWKT = "POINT(0 0)"
         Dim z1 As Double = xyz.Z
 
         sJSON = sJSON & pelritoUtils.mkJSONpair("Z", z1.ToString("0.000")) & ","
@@ -290,7 +292,7 @@ Partial Public Class JFLtoASCII
         End If
 
         xyz = New dPT3d(x, y, z)
-        sWKT = xyz.asWKT
+        If x <> 0 Or y <> 0 Then sWKT = xyz.asWKT
 
 
         If sJSON.Length > 0 Then sJSON = sJSON.Substring(0, sJSON.Length - 1)
@@ -650,7 +652,7 @@ Partial Public Class JFLtoASCII
         sJSON = sJSON & pelritoUtils.mkJSONpair("PanoBatch", sPanoFolder) & ","
 
         xyz = New dPT3d(x, y, z)
-        sWKT = xyz.asWKT
+        If x <> 0 Or y <> 0 Then sWKT = xyz.asWKT
 
         sJSON = sJSON & pelritoUtils.mkJSONpair("Z", z.ToString("0.000")) & ","
 
@@ -791,7 +793,7 @@ Partial Public Class JFLtoASCII
         sJSON = sJSON & pelritoUtils.mkJSONpair("PanoBatch", sPanoFolder) & ","
 
         xyz = New dPT3d(x, y, z)
-        sWKT = xyz.asWKT
+        If x <> 0 Or y <> 0 Then sWKT = xyz.asWKT
 
         sJSON = sJSON & pelritoUtils.mkJSONpair("Z", z.ToString("0.000")) & ","
 

@@ -186,7 +186,8 @@ Partial Public Class JFLtoASCII
     End Function
 
     ''' <summary>
-    ''' Only POLYGON values are converted, with each vertex passed through quickLatLngtoEN in order.
+    ''' Only POLYGON values are converted, with each vertex passed through quickLatLngtoEN in order;
+    ''' other geometry comes back as it was.
     ''' </summary>
     Private Function ConvertLLGeomToGeom(sLLGeom As String) As String
         If sLLGeom.StartsWith("POLYGON") Then
@@ -200,6 +201,7 @@ Partial Public Class JFLtoASCII
             Next
             Return pelritoMaths.PolyLinetoWKT(enEastingNorings, True)
         End If
+        Return sLLGeom
     End Function
     ''' <summary>
     ''' Lines without a _GEOM field are copied unchanged.

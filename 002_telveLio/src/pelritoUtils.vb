@@ -256,6 +256,7 @@ Public Module pelritoUtils
     Private Function FindJSONfield(ByVal sField As String, ByVal sJSON As String, ByRef iStart As Integer, ByRef iEnd As Integer) As Boolean
         If sJSON Is Nothing Then Return False
         sField = sField.Trim(""""c)
+        If sField = "" Then Return False
         Dim iPos As Integer = 0
         Do
             iPos = sJSON.IndexOf(sField, iPos, StringComparison.Ordinal)
