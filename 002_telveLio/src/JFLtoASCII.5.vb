@@ -72,9 +72,10 @@ Partial Public Class JFLtoASCII
 
         _myExportHelper.ReadJPGOptions(sFolder)
 
-        Dim myClasses As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
-
         Try
+            ' Inside the Try so a missing JFL returns False like any other failure.
+            Dim myClasses As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
+
             srJFL = New StreamReader(sJFL)
             For Each [myClass] As ExportHelper.ClassSummaryType In myClasses
                 Dim myMIFatp As New List(Of ExportHelper.FieldDefEntry)
@@ -382,7 +383,7 @@ Partial Public Class JFLtoASCII
 
                                 ' Each record ends with a comma, following the JFL
                                 ' one-record-per-line layout.
-                                Dim sOut As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", sFoid) & "," & ExportHelper.mkJSONpair("_GEOM", sMyGeom) & "," & ExportHelper.mkJSONpair("_STYLE", sStyle) & "," & sJSON & "},"
+                                Dim sOut As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", sFoid) & "," & ExportHelper.mkJSONpair("_GEOM", sMyGeom) & "," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sJSON = "", "", "," & sJSON) & "},"
 
                                 If sMyGeom.StartsWith("SMALL") Then bSkip = True
 

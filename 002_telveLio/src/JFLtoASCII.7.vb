@@ -616,9 +616,9 @@ Partial Public Class JFLtoASCII
 
         End If
 
-        ' Strips the leading and trailing line-break characters before the final two characters
-        ' are cut off.
-        sLayersSection = sLayersSection.Trim(Environment.NewLine)
+        ' The templates' line breaks are CRLF on every platform: a stray CR at either end is
+        ' trimmed, then the final CRLF is cut off.
+        sLayersSection = sLayersSection.Trim(vbCrLf)
         sLayersSection = sLayersSection.Substring(0, sLayersSection.Length - 2)
 
 
