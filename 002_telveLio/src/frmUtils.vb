@@ -193,6 +193,8 @@ Partial Public Class frmUtils
 
     Private Sub LinkLabel26_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel26.LinkClicked
         Dim sApp As String = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\QGIS 3.8\OSGeo4W Shell.lnk"
+        ' A setting OSGEO4WSHELL names another shell to start, e.g. stubs/OSGeo4WShell.sh on Linux.
+        If pelritoUtils.GetConfigSetting("OSGEO4WSHELL") <> "" Then sApp = pelritoUtils.GetConfigSetting("OSGEO4WSHELL")
         pelritoUtils.StartNewApp(sApp, "", True, False, False)
 
     End Sub
@@ -254,7 +256,8 @@ Partial Public Class frmUtils
     End Sub
 
     Private Function ConvertXLStoCSV(sXLS As String) As Boolean
-        Dim sCSV2XLSAppPath As String = pelritoUtils.getAppPath & "\CSV2XLS\pelritoJFLtoXLSXContainer.exe"
+        ' Path.Combine gives the converter its own folder as its base under Mono too, where it finds its libraries.
+        Dim sCSV2XLSAppPath As String = IO.Path.Combine(pelritoUtils.getAppPath, "CSV2XLS", "pelritoJFLtoXLSXContainer.exe")
         ' The mode and path go as one quoted argument so a path with spaces stays whole.
         Dim sWrapper As String = """XLS2CSV|" & sXLS & """"
         ' This path must match where the converter writes: a CSVs subfolder beside the workbook,
@@ -616,7 +619,8 @@ Partial Public Class frmUtils
         End If
 
         Dim bmm As Bitmap
-        bmm = New Bitmap(sImage)
+        ' Read through a stream: Mono's Bitmap does not map backslash paths.
+        bmm = New Bitmap(New IO.MemoryStream(IO.File.ReadAllBytes(sImage)))
         Dim w As Integer = bmm.Width
         Dim h As Integer = bmm.Height
 
@@ -646,11 +650,13 @@ Partial Public Class frmUtils
     Private Sub UpdateImageSizes(ByVal sFolder As String)
         Dim sFiles() As String = IO.Directory.GetFiles(sFolder, "*.json", SearchOption.AllDirectories)
         For Each sFile As String In sFiles
-            ValidAnnotationJson(sFile)
+            ' Backslashed as on Windows (there a no-op), so the \JSON\ and \Project3\ replacements match under Mono too.
+            ValidAnnotationJson(sFile.Replace(IO.Path.DirectorySeparatorChar, "\"c))
         Next
     End Sub
     Private Sub LinkLabel31_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel31.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "C:\daldarix\My TMX Export\Project3")
+        If sFolder = "" Then Exit Sub
         UpdateImageSizes(sFolder)
         MessageBox.Show("done")
     End Sub
