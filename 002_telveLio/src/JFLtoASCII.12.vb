@@ -676,7 +676,7 @@ Partial Public Class JFLtoASCII
         Return False
     End Function
     ''' <summary>
-    ''' Returns 3 when no Carriageway_Polygon on this XSP has both STAR_CHAIN and Width. Otherwise
+    ''' Returns 3 when no Carriageway_Polygon on this XSP has both STAR_CHAIN and WIDTH. Otherwise
     ''' the last matching line in list order that starts at or before dRunChn wins, so the list
     ''' needs to be in chainage order. For example, polygons at 0 (width 3.5) and 100 (width 6.0)
     ''' give 6.0 at chainage 150 and 3.5 at chainage 50.
@@ -689,7 +689,7 @@ Partial Public Class JFLtoASCII
 
             If sClass = "Carriageway_Polygon" And sXSP = sDefectXSPToProcess Then
                 Dim sChain = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sLine)
-                Dim sWidth = pelritoUtils.ExtractJSONfield("Width", sLine)
+                Dim sWidth = pelritoUtils.ExtractJSONfield("WIDTH", sLine)
                 If sChain <> "" And sWidth <> "" Then
                     If pelritoUtils.ToDouble(sChain) <= dRunChn Then
                         result = pelritoUtils.ToDouble(sWidth)

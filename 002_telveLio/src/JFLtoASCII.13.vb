@@ -71,7 +71,7 @@ Partial Public Class JFLtoASCII
                     Dim sCode As String = pelritoUtils.ExtractJSONfield("CODE", sObs)
                     ' NLFU is keyed with its Attrib3 value appended, so each NLFU variant on a
                     ' lane is grouped as a separate defect.
-                    If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("Attrib3", sObs)
+                    If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("ATTRIB3", sObs)
                     Dim sSECTM As String = pelritoUtils.ExtractJSONfield("XSP", sObs)
                     Dim LSTR As String = sCode & "," & sSECTM
                     pelritoUtils.AppendToFile(sLogFileNAm, "  DefectFound:" & LSTR)
@@ -101,7 +101,7 @@ Partial Public Class JFLtoASCII
                     Dim bSectionActions As Boolean = False
                     For Each sObs In lOBS
                         Dim sCode As String = pelritoUtils.ExtractJSONfield("CODE", sObs)
-                        If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("Attrib3", sObs)
+                        If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("ATTRIB3", sObs)
                         Dim sDefType As String = pelritoUtils.ExtractJSONfield("DEFECT_TYP", sObs)
                         Dim sSECTM As String = pelritoUtils.ExtractJSONfield("XSP", sObs)
                         If sCode <> sTargDefect Or sSECTM <> sTargSect Then

@@ -97,8 +97,8 @@ Partial Public Class JFLtoASCII
                             ' clamped.
                             If sMaxChain > stotalLen Then sMaxChain = stotalLen
                             If sMinChain > stotalLen Then sMinChain = stotalLen
-                            line = pelritoUtils.ReplaceJSONfield("StartChain", sMinChain.ToString("0.0"), line)
-                            line = pelritoUtils.ReplaceJSONfield("EndChain", sMaxChain.ToString("0.0"), line)
+                            line = pelritoUtils.UpdateJSONField("StartChain", sMinChain.ToString("0.0"), line)
+                            line = pelritoUtils.UpdateJSONField("EndChain", sMaxChain.ToString("0.0"), line)
                             Dim sWKTFeatline As String = pelritoMaths.PolyLinetoWKT(FeatPts, False)
                             ' The feature's _GEOM is replaced with WKT rebuilt from the same
                             ' points that the chainage was measured from.
@@ -122,8 +122,9 @@ Partial Public Class JFLtoASCII
                 System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sMHVFilename))
                 ' Both conversions read the temporary file written just above, so it must be
                 ' written first. They also share one error string.
-                ConvertJFLtoHMV(sTMP, IO.Path.ChangeExtension(sMHVFilename, ".HMV"), sErrors)
+                ' HMD starts the shared .txt log afresh and HMV appends to it, so HMD goes first.
                 ConvertJFLtoHMD(sTMP, IO.Path.ChangeExtension(sMHVFilename, ".HMD"), sErrors)
+                ConvertJFLtoHMV(sTMP, IO.Path.ChangeExtension(sMHVFilename, ".HMV"), sErrors)
 
             Else
                 ShowError("No Section Ref:" & sDVINetRef)

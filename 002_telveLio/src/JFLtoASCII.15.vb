@@ -78,6 +78,10 @@ Partial Public Class JFLtoASCII
     ''' </summary>
     Private Function ValidateFeature(scompany As String, sClass As String, sLine As String, sValidationReport As String)
         Dim sTargetFormSpecJSN As String = "c:\daldarix\masterconsoledata\" & scompany & " DaldaRix\forms\" & sClass & ".JSN"
+        ' The MASTERCONSOLEDATA setting names a folder to use in place of c:\daldarix\masterconsoledata
+        ' (drive letters do not map under Mono); unset, the path above stands.
+        Dim sMasterConsoleData As String = kmtUtils.GetConfigSetting("MASTERCONSOLEDATA")
+        If sMasterConsoleData <> "" Then sTargetFormSpecJSN = sMasterConsoleData & "\" & scompany & " DaldaRix\forms\" & sClass & ".JSN"
 
         If Not IO.File.Exists(sTargetFormSpecJSN) Then Return True
 
@@ -649,7 +653,6 @@ Partial Public Class JFLtoASCII
                             lPropNamesAdded.Add(sFieldName)
 
                             Dim sFieldValue As String = kmtUtils.ExtractJSONfield(sFieldName, sJFL_JSON)
-                            sFieldName = """" & sFieldName & """"
                             sGeoJsonFeature += kmtUtils.mkJSONpair(sFieldName, sFieldValue) & " ,"
                         End If
                     Next
