@@ -108,6 +108,7 @@ Partial Public Class frmUtils
     ''' A/b/c.tif gives KStore\A\b.
     ''' </summary>
     Private Sub BuildMockFolderStructure2(ByVal sContainer As String, ByVal sKstoreFolder As String)
+        IO.Directory.CreateDirectory(sKstoreFolder)
         oMockContainer = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
         For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oMockContainer.ListBlobs(Nothing, True)
             If oBlob.Name.Contains("/") Then IO.Directory.CreateDirectory(sKstoreFolder & "\" & oBlob.Name.Substring(0, oBlob.Name.LastIndexOf("/")).Replace("/", "\"))
