@@ -916,6 +916,25 @@ Partial Public Class frmUtils
         Return sGoTif
     End Function
 
+    Private Sub LinkLabel32_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel32.LinkClicked
+        Dim sCompany As String = InputBox("Enter Company", "", "FenmeDor")
+        If sCompany = "" Then Exit Sub
+        Dim sJob As String = InputBox("Enter Job", "", "")
+        If sJob = "" Then Exit Sub
+        Dim sRootFolder As String = InputBox("Enter Root Folder", "", "D:\Processing\MX Orthos")
+        If sRootFolder = "" Then Exit Sub
+        Dim sSRID As String = InputBox("Enter SRID", "", "27700")
+        If sSRID = "" Then Exit Sub
+
+        ' BuildMXProjectJFL shows its own message when it fails.
+        If Not BuildMXProjectJFL(sCompany, sJob, sRootFolder, sSRID) Then Exit Sub
+        If Not GenerateMiniOrthos(sCompany, sJob, sRootFolder) Then
+            MessageBox.Show("Mini Ortho Failed")
+            Exit Sub
+        End If
+        MessageBox.Show("done " & TifToTileMiniOrthos(sCompany, sJob, sRootFolder, sSRID))
+    End Sub
+
 
 #End Region
 
