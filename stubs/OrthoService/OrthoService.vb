@@ -19,7 +19,7 @@ Module OrthoService
                 ' A proxied request names the whole address: GET http://host/path/?query HTTP/1.1
                 Dim sRequest As String = oReader.ReadLine()
                 ' A connection that sends nothing, such as a check that the service is up.
-                If sRequest Is Nothing Then Continue Do
+                If String.IsNullOrEmpty(sRequest) Then Continue Do
                 Do While oReader.ReadLine() <> ""
                 Loop
                 Console.WriteLine(sRequest)
