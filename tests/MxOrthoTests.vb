@@ -88,8 +88,9 @@ Public Class MxOrthoTests
                 ElseIf sRequest.Contains("/job-status/") Then
                     sAnswer = "{""status"":""" & If(sCompany = "failed", "-1", "Complete") & """}"
                 End If
-                Dim bAnswer() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & sAnswer.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & sAnswer)
+                Dim bAnswer() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & sAnswer.Length & vbCrLf & "Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf & sAnswer)
                 oStream.Write(bAnswer, 0, bAnswer.Length)
+                oClient.Client.Shutdown(Sockets.SocketShutdown.Send)
             End Using
             oClient.Close()
         Loop

@@ -32,9 +32,10 @@ Module OrthoService
                 Dim bBody() As Byte = Answer(oUri.AbsolutePath, dArgs, sType)
                 Dim sHead As String = If(bBody Is Nothing, "404 Not Found", "200 OK")
                 If bBody Is Nothing Then bBody = New Byte() {}
-                Dim bHead() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & sHead & vbCrLf & "Content-Type: " & sType & vbCrLf & "Content-Length: " & bBody.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                Dim bHead() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & sHead & vbCrLf & "Content-Type: " & sType & vbCrLf & "Content-Length: " & bBody.Length & vbCrLf & "Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf)
                 oStream.Write(bHead, 0, bHead.Length)
                 oStream.Write(bBody, 0, bBody.Length)
+                oClient.Client.Shutdown(Sockets.SocketShutdown.Send)
             End Using
         Loop
     End Sub
