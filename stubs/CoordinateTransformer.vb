@@ -1,7 +1,5 @@
 ' Stands in for the outside PFTCoordinateTransformer: a small working replacement whose settings
 ' text is the OGC WKT of a coordinate system, converted to and from WGS84 with ProjNET.
-Imports ProjNet.CoordinateSystems
-Imports ProjNet.CoordinateSystems.Transformations
 
 Namespace PFTCoordinateTransformer
     Public Enum CoordinateTransformerErrorCode

@@ -1,7 +1,5 @@
 ' Stands in for pelrito's outside UKCoordSys: a small working replacement converting WGS84 to and
 ' from British National Grid (through an OSTN02 grid file), Irish Grid (TM75) or ITM, with ProjNET.
-Imports ProjNet.CoordinateSystems
-Imports ProjNet.CoordinateSystems.Transformations
 
 Namespace pelrito
     Public Class UKCoordSys

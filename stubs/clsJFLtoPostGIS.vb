@@ -1,7 +1,5 @@
 ' Stand-in for the outside pelrito PostGIS library: runs a query against PostgreSQL/PostGIS
 ' through Npgsql and writes the rows as a JFL (a job header, then one feature a line).
-Imports System.IO
-Imports Npgsql
 
 Namespace pelrito
     Public Class clsJFLtoPostGIS

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports Xunit
-Imports Microsoft.WindowsAzure.Storage
-Imports Microsoft.WindowsAzure.Storage.Blob
-
 ' The window's Azure links against the local emulator (azurite, blob endpoint 127.0.0.1:10000),
 ' each test in containers of its own.
 Public Class AzureTests

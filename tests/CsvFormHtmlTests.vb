@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Windows.Forms
-Imports Xunit
 Imports telveLio
 Imports dPT3d = telveLio.pelritoMaths.dPT3d
 

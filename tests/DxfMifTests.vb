@@ -1,6 +1,4 @@
-Imports System.IO
 Imports telveLio
-Imports Xunit
 
 ' The DXF, MID/MIF, viewer link and survey certificate jobs (JOBS.md 24 to 30), each run as a
 ' calling program runs it: a new JFLtoASCII, its public method, settings in the DaldaRix folder.

@@ -1,4 +1,3 @@
-Imports Xunit
 Imports fenveNia
 
 ' The JFL field rules every job rests on: quoted, bare and pre-quoted keys.

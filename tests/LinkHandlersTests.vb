@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Drawing
-Imports Xunit
 Imports telveLio
 
 ' The window's links 1 to 14 (JOBS.md 52 to 65), through frmUtils's own methods as the links call

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Threading.Tasks
-Imports Xunit
-
 ' The MX OrthoMerge link's job: MX points from PostGIS (kglobal.tblAsset), a mini ortho from the
 ' ortho-mosaic service for every fifth point of a PanoBatch, and GoTif.bat for the PNGs.
 Public Class MxOrthoTests

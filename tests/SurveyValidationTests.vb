@@ -1,5 +1,3 @@
-Imports System.IO
-Imports Xunit
 Imports telveLio
 
 ' Jobs 42-50: MX input, HMD/HMV survey files and their bundle, RepairDesign validation, the 1D

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-
 ' Shared by the tests: a fresh folder per test, a DaldaRix folder copied from the one shipped
 ' beside the program (so settings written by a test stay in it), and calls to frmUtils's
 ' private methods as its links make them.

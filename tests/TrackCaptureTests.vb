@@ -1,5 +1,3 @@
-Imports System.IO
-Imports Xunit
 Imports telveLio
 
 ' Track, log and capture-system imports (jobs 31 to 41), each through a new JFLtoASCII with

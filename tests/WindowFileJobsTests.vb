@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Drawing
-Imports Xunit
 Imports telveLio
 
 ' The window's file jobs (JOBS.md 4 to 11), through frmUtils's own methods as its links call them.

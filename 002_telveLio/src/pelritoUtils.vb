@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Globalization
-
 ''' <summary>
 ''' Shared helpers for files, settings, CSV and JFL (one JSON feature a line) text. The same
 ''' source is built into fenveNia and telveLio.

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Globalization
-
 ''' <summary>
 ''' Started with one argument "XLS2CSV|&lt;workbook&gt;": writes the first sheet of the workbook
 ''' (.xls or .xlsx) as tab-separated lines to &lt;workbook folder&gt;\CSVs\&lt;name&gt;.TXT.

@@ -1,11 +1,6 @@
 ' Stand-in for the ortho-mosaic web service: answers submit-job, job-status, world-file and
 ' download-image on 127.0.0.1:8765, where the program's HTTP proxy setting sends its requests.
 ' A job is the box it was submitted with; its image is a 400 x 400 PNG covering that box.
-Imports System.Drawing
-Imports System.Globalization
-Imports System.IO
-Imports System.Net
-Imports System.Text
 
 Module OrthoService
     Private dJobs As New Dictionary(Of String, Double())
