@@ -193,6 +193,8 @@ Public Module pelritoMaths
     ''' </summary>
     Public Function PolyLinetoWKT(ByVal pts As List(Of dPT3d), ByVal bClosed As Boolean) As String
         Dim sCoords As String = String.Join(",", pts.Select(Function(p) p.asWKTcoord()))
+        ' A closed ring ends on its first point, which is added when the points don't already.
+        If bClosed And pts.Last.asWKTcoord() = pts.First.asWKTcoord() Then Return "POLYGON((" & sCoords & "))"
         If bClosed Then Return "POLYGON((" & sCoords & "," & pts.First.asWKTcoord() & "))"
         Return "LINESTRING(" & sCoords & ")"
     End Function
