@@ -1,3 +1,5 @@
+' Stand-in for the outside workbook converter pelritoJFLtoXLSXContainer.exe (a small working
+' replacement reading workbooks through ExcelDataReader).
 ''' <summary>
 ''' Started with one argument "XLS2CSV|&lt;workbook&gt;": writes the first sheet of the workbook
 ''' (.xls or .xlsx) as tab-separated lines to &lt;workbook folder&gt;\CSVs\&lt;name&gt;.TXT.
