@@ -209,7 +209,10 @@ Public Class LinkHandlersTests
         File.WriteAllText(sFolder & "/shell.sh", "#!/bin/sh" & vbLf & "touch """ & sFolder & "/ran""" & vbLf)
         pelritoUtils.StartNewApp("chmod", "+x """ & sFolder & "/shell.sh""", True, True, False)
         NewDaldarix("OSGEO4WSHELL=" & sFolder & "/shell.sh")
-        RunPrivate("LinkLabel14_LinkClicked", Nothing, Nothing)
+        ' A click on link 14 itself, so its wiring to the shell start is what is tested.
+        Using frm As New frmUtils
+            CallPrivate(frm.LinkLabel14, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(frm.LinkLabel14.Links(0)))
+        End Using
         Assert.True(File.Exists(sFolder & "/ran"))
     End Sub
 End Class

@@ -112,7 +112,7 @@ Partial Public Class frmUtils
     ''' A/b/c.jpg to Folder\A\b\c.jpg.
     ''' </summary>
     Private Sub DownloadAllMXImages(ByVal sContainer As String, ByVal sFolder As String)
-        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower).ListBlobs(Nothing, True)
+        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In GetAzureContainer(sContainer).ListBlobs(Nothing, True)
             If IO.Path.GetExtension(oBlob.Name).ToLower = ".jpg" Then
                 UpdateStatusMessage("Downloading " & oBlob.Name)
                 Dim sImage As String = sFolder & "\" & oBlob.Name.Replace("/", "\")
@@ -235,13 +235,6 @@ Partial Public Class frmUtils
         If sFolder = "" Then Exit Sub
         WarpImagesAndGenScript(sFolder, sFolder & "\mkTiles.bat")
         MessageBox.Show("done")
-    End Sub
-
-    Private Sub LinkLabel14_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel14.LinkClicked
-        Dim sApp As String = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\QGIS 3.8\OSGeo4W Shell.lnk"
-        ' As LinkLabel26: a setting OSGEO4WSHELL names another shell to start.
-        If pelritoUtils.GetConfigSetting("OSGEO4WSHELL") <> "" Then sApp = pelritoUtils.GetConfigSetting("OSGEO4WSHELL")
-        pelritoUtils.StartNewApp(sApp, "", True, False, False)
     End Sub
 
     Private Sub LinkLabel7_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel7.LinkClicked

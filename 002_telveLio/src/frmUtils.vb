@@ -73,8 +73,12 @@ Partial Public Class frmUtils
 
 
     End Sub
+    ''' <summary>The blob container of the storage account AZURESTORAGECONNECTION names; container names are lower case.</summary>
+    Private Function GetAzureContainer(ByVal sContainer As String) As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer
+        Return Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
+    End Function
     Private Sub CreateAzureContainer(ByVal sContainer As String)
-        Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower).CreateIfNotExists()
+        GetAzureContainer(sContainer).CreateIfNotExists()
     End Sub
 
     ''' <summary>
@@ -83,7 +87,7 @@ Partial Public Class frmUtils
     ''' instruction.
     ''' </summary>
     Private Sub ValidatePotreeUpload(ByVal sContainer As String, ByVal sFolder As String, ByVal sUploadRootFolder As String)
-        Dim oContainer As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
+        Dim oContainer As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer = GetAzureContainer(sContainer)
         Dim sPrefix As String = sFolder.Substring(sUploadRootFolder.Length).Trim("\"c, "/"c).Replace("\", "/") & "/"
         Dim dBlobSizes As New Dictionary(Of String, Long)
         For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oContainer.ListBlobs(sPrefix, True)
@@ -109,7 +113,7 @@ Partial Public Class frmUtils
     ''' </summary>
     Private Sub BuildMockFolderStructure2(ByVal sContainer As String, ByVal sKstoreFolder As String)
         IO.Directory.CreateDirectory(sKstoreFolder)
-        oMockContainer = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(pelritoUtils.GetConfigSetting("AZURESTORAGECONNECTION")).CreateCloudBlobClient.GetContainerReference(sContainer.ToLower)
+        oMockContainer = GetAzureContainer(sContainer)
         For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oMockContainer.ListBlobs(Nothing, True)
             If oBlob.Name.Contains("/") Then IO.Directory.CreateDirectory(sKstoreFolder & "\" & oBlob.Name.Substring(0, oBlob.Name.LastIndexOf("/")).Replace("/", "\"))
         Next
@@ -192,7 +196,7 @@ Partial Public Class frmUtils
         MessageBox.Show("done")
     End Sub
 
-    Private Sub LinkLabel26_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel26.LinkClicked
+    Private Sub LinkLabel26_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel26.LinkClicked, LinkLabel14.LinkClicked
         Dim sApp As String = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\QGIS 3.8\OSGeo4W Shell.lnk"
         ' A setting OSGEO4WSHELL names another shell to start, e.g. stubs/OSGeo4WShell.sh on Linux.
         If pelritoUtils.GetConfigSetting("OSGEO4WSHELL") <> "" Then sApp = pelritoUtils.GetConfigSetting("OSGEO4WSHELL")
