@@ -120,6 +120,9 @@ Public Class CsvFormHtmlTests
         ' For Excel: tabs and hyperlinks to photos beside the output.
         Assert.True(New JFLtoASCII().ConvertJFLtoCSV(sIn, sFolder & "\x.csv", True, False, False, sErr))
         Assert.Equal(String.Join(vbTab, {"MH1", "715830.000", "734697.000", "10.000", "Round", "=hyperlink(""" & sFolder & "\mh1.jpg"",""mh1"")", "01/02/2020", ""}), File.ReadAllLines(sFolder & "\x.csv")(1))
+        ' A field's name inside another field's text is no key.
+        Assert.True(New JFLtoASCII().ConvertJFLtoCSV(MakeFile(sFolder, "n.jfl", sJFL(0), "{'_CLASS':'MH','_FOID':'M9','_GEOM':'POINT(715830 734697 3)','Note':'lid cracked, Depth: x','Depth':'1.5'},"), sFolder & "\n.csv", False, False, True, sErr))
+        Assert.Equal("MH,M9,715830.000,734697.000,3.000,""lid cracked, Depth: x"",1.5", File.ReadAllLines(sFolder & "\n.csv")(1))
         NewDaldarix("SEPARATECSV=1")
         Assert.True(New JFLtoASCII().ConvertJFLtoCSV(sIn, sFolder & "\sep.csv", False, False, True, sErr))
         Assert.Equal(3, File.ReadAllLines(sFolder & "\sep\Manhole.csv").Length)

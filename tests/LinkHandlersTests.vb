@@ -114,10 +114,10 @@ Public Class LinkHandlersTests
         Dim sRoot As String = NewFolder()
         SaveOrtho(sRoot & "/o1/o1.png", 0.5, 0, 0, -0.5, 500000.25, 200000.25)
         SaveOrtho(sRoot & "/o2/plain.png")
-        RunPrivate("WarpImagesAndGenScript", sRoot, sRoot & "/mkTiles.bat")
+        RunPrivate("WarpImagesAndGenScript", sRoot, sRoot & "/mkTiles.bat", "2157")
         Assert.True(File.Exists(sRoot & "/o1/o1.tif"))
         Assert.False(File.Exists(sRoot & "/o2/plain.tif"))
-        Assert.Equal({"call ""C:\Program Files\QGIS 3.28.8\bin\o4w_env.bat""", "cd """ & sRoot & "/o1""", "call gdal2tiles -z 6-23 -a 0,0,0 -s EPSG:27700 o1.tif " & sRoot & "\o1"}, File.ReadAllLines(sRoot & "/mkTiles.bat"))
+        Assert.Equal({"call ""C:\Program Files\QGIS 3.28.8\bin\o4w_env.bat""", "cd """ & sRoot & "/o1""", "call gdal2tiles -z 6-23 -a 0,0,0 -s EPSG:2157 o1.tif " & sRoot & "\o1"}, File.ReadAllLines(sRoot & "/mkTiles.bat"))
     End Sub
 
     ' The outline runs round the outer pixel edges, rotation terms included.
@@ -197,7 +197,7 @@ Public Class LinkHandlersTests
             oContainer.GetBlockBlobReference(sBlob).UploadText(sBlob)
         Next
         Dim sFolder As String = NewFolder()
-        RunPrivate("DownloadAllMXImages", sContainer, sFolder)
+        RunPrivate("DownloadBlobs", oContainer, ".jpg", sFolder)
         Assert.Equal("J1/cube/Scan 01/a.jpg", File.ReadAllText(sFolder & "/J1/cube/Scan 01/a.jpg"))
         Assert.True(File.Exists(sFolder & "/b.JPG"))
         Assert.False(File.Exists(sFolder & "/J1/readme.txt"))

@@ -21,12 +21,13 @@ Public Class SurveyOutputTests
             Feature("_CLASS", "Kerb", "Code", "KB*", "_GEOM", "LINESTRING(100 200 0,110 200 5)", "Z", "7"),
             Feature("_CLASS", "Kerb", "Code", "KB", "_GEOM", "LINESTRING(100 210 1,110 210 1)"),
             Feature("_CLASS", "Pole", "_GEOM", "POINT(5 6 0)", "Z", "2.5"),
+            Feature("_CLASS", "Area", "Code", "AR", "_GEOM", "POLYGON((1 2 3,4 5 6,1 2 3))"),
             Feature("_CLASS", "Tree")})
         Assert.True(New JFLtoASCII().ConvertJFLtoMXINP(sFolder & "/a.JFL", sFolder & "/JOB1.INP", ""))
         Assert.Equal({"delete,JOB1", "create,JOB1", "survey,JOB1", "200,3=REAL",
                       "201,3=KB01,,100.000,200.000,7.000", "201,3=KB01,,110.000,200.000,5.000",
                       "201,3=KB02,,100.000,210.000,1.000", "201,3=KB02,,110.000,210.000,1.000",
-                      "201,3=Pole,,5.000,6.000,2.500", "999"}, File.ReadAllLines(sFolder & "/JOB1.INP"))
+                      "201,3=Pole,,5.000,6.000,2.500", "201,3=AR01,,1.000,2.000,3.000", "201,3=AR01,,4.000,5.000,6.000", "201,3=AR01,,1.000,2.000,3.000", "999"}, File.ReadAllLines(sFolder & "/JOB1.INP"))
     End Sub
 
     <Fact>
@@ -78,7 +79,8 @@ Public Class SurveyOutputTests
         Dim oJob As New JFLtoASCII
         File.WriteAllLines(sFolder & "/in.JFL", {Feature("jobname", "J"),
             Feature("_FOID", "I1", "_CLASS", "DVIInventry", "section_rf", "R1/2", "XSP", "CL1", "Width", "7.3", "Inventry", "CW|Carriageway", "Surface", "BITM|Bit", "_GEOM", "LINESTRING(10 2 0,190 1 0)"),
-            Feature("_FOID", "D1", "_CLASS", "DVIDefect", "section_rf", "R1/2", "XSP", "CL1", "Width", "0.5", "DefectType", "BCRN|Crazing", "_GEOM", "LINESTRING(45 1 0,15 1 0)")})
+            Feature("_FOID", "D1", "_CLASS", "DVIDefect", "section_rf", "R1/2", "XSP", "CL1", "Width", "0.5", "DefectType", "BCRN|Crazing", "_GEOM", "LINESTRING(45 1 0,15 1 0)"),
+            Feature("_FOID", "D2", "_CLASS", "DVIDefect", "section_rf", "R1/2", "XSP", "CL1", "Width", "0.5", "DefectType", "BCRN|Crazing", "_GEOM", "LINESTRING(150 1 0,203.2 1 0)")})
         ' No network in "source" two folders up: nothing is written.
         oJob.JFLtoHMDBundle(sFolder & "/in.JFL", sExport)
         Assert.False(Directory.Exists(sExport))
@@ -89,6 +91,8 @@ Public Class SurveyOutputTests
         Dim sSection As String = File.ReadAllText(sExport & "/R1!!2.JFL")
         Assert.Contains("""StartChain"":""10.0"",""EndChain"":""190.0""", sSection)
         Assert.Contains("""StartChain"":""15.0"",""EndChain"":""45.0""", sSection)
+        ' Past the end, the last segment is extended and the chainage clamped to the length.
+        Assert.Contains("""StartChain"":""150.0"",""EndChain"":""200.0""", sSection)
         Assert.Equal({"CL1|0010.00|S|CW|I1|", "CL1|0190.00|E|CW|I1|"}, File.ReadAllLines(sExport & "/R1!!2.TXT"))
         Assert.Contains("OBSERV\1,BCRN,,CL1,0,20;", File.ReadAllLines(sExport & "/HMD/R1!!2.HMD"))
         Assert.Contains("ITEM\UKPMS,CW,10,190,CL1,0,7.3,7.3,;", File.ReadAllLines(sExport & "/HMD/R1!!2.HMV"))

@@ -141,7 +141,7 @@ Public Class TrackCaptureTests
     <Fact>
     Public Sub MX7toJFLReadsMX8RowsAndKellysFolders()
         Dim sD = Folder()
-        File.WriteAllLines(sD & "/run2.csv", {"T3DFrameNo,GpsSeconds,X-Sensor,Y-Sensor,Z-Sensor,H-Veh,P-Veh,R-Veh,ImageName", "1,1272000017,715830.1,734697.2,12.5,90,1,2,Proj_Run_0012.jpg"})
+        File.WriteAllLines(sD & "/run2.csv", {"T3DFrameNo,GpsSeconds,X-Sensor,Y-Sensor,Z-Sensor,H-Veh,P-Veh,R-Veh,ImageName", "1,1272000017,715830.1,734697.2,12.5,90,1,2,Proj_Run_0012.jpg", "2,1272000018,715831,734698,12.5,90,1,2,Proj_Run_0015L.jpg"})
         Directory.CreateDirectory(sD & "/PC_run2")
         Directory.CreateDirectory(sD & "/BD_run2")
         File.WriteAllText(sD & "/BD_run2/BD_Proj_Run_0012.JPG", "")
@@ -150,6 +150,7 @@ Public Class TrackCaptureTests
         Assert.Equal("POINT(715830.100 734697.200 12.500)", F("_GEOM", sRow))
         Assert.Equal({"270.000", "1", "2", "12", "run2/Proj_Run", "MX8", "-1"}, {"heading", "pitch", "roll", "PanoNum", "PanoBatch", "pointcloud", "VehConf"}.Select(Function(s) F(s, sRow)).ToArray)
         Assert.Equal("BD_run2\BD_Proj_Run_0012.JPG", F("BD", sRow).Replace("/", "\"))
+        Assert.Equal("15", F("PanoNum", Lines(sD & "/out/run2.jfl")(2)))
 
         Dim sF = sD & "/Client/Proj/x/Road/Dir"
         Directory.CreateDirectory(sF)

@@ -109,14 +109,16 @@ Public Class WindowFileJobsTests
     End Sub
 
     ' Through the converter program built into CSV2XLS beside the tests, then to JFL with
-    ' WGS84 to ITM grid; the row whose header has no latitude is left out.
+    ' WGS84 to ITM grid; a row with an empty latitude cell, and the rows of a workbook whose
+    ' header has no latitude, are left out.
     <Fact>
     Public Sub XLStoAssetJFLConvertsWorkbooksToGridPoints()
         NewDaldarix("GPSCOORDSYS=Integrated ITM")
         Dim sFolder As String = NewFolder()
         SaveWorkbook(sFolder & "/Scan01_Layer.xlsx",
             New Object() {"X [m]", "Latitude", "Longitude", "Altitude [m]", "Amplitude: Depth [m]"},
-            New Object() {0.5, "53°20'57.6''N", "6°15'36''W", 10.25, 0.35})
+            New Object() {0.5, "53°20'57.6''N", "6°15'36''W", 10.25, 0.35},
+            New Object() {1.5, "", "6°15'36''W", 10.5, 0.4})
         SaveWorkbook(sFolder & "/Other.xlsx", New Object() {"X [m]"}, New Object() {1})
         Using frm As New frmUtils
             Assert.Equal(1, CallPrivate(frm, "ConvertAllXLStoCSV", sFolder, "Scan*_Layer.xlsx"))

@@ -105,7 +105,11 @@ Public Class ExportHelper
         Dim myClasses As New List(Of ClassSummaryType)
         For Each sLine As String In IO.File.ReadLines(sJFL)
             Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
-            If sClass <> "" AndAlso Not myClasses.Exists(Function(cs) cs.sClass = sClass) Then
+            Dim bFound As Boolean = False
+            For Each cs As ClassSummaryType In myClasses
+                If cs.sClass = sClass Then bFound = True
+            Next
+            If sClass <> "" AndAlso Not bFound Then
                 myClasses.Add(New ClassSummaryType With {.sClass = sClass})
             End If
         Next

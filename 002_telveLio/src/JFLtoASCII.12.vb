@@ -301,7 +301,7 @@ Partial Public Class JFLtoASCII
             ' Records without a code or without geometry produce no output.
             If sCode <> "" And geom <> "" Then
                 Dim enTrace As New List(Of pelritoMaths.dPT3d)
-                If geom.StartsWith("P") Then
+                If geom.StartsWith("POINT") Then
                     enTrace.Add(New pelritoMaths.dPT3d(geom))
                 Else
                     pelritoMaths.WKTtoPTS(geom, enTrace)

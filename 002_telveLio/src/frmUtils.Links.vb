@@ -107,20 +107,6 @@ Partial Public Class frmUtils
         MessageBox.Show("done")
     End Sub
 
-    ''' <summary>
-    ''' Downloads every .jpg blob of the container to the same path under the folder, e.g. blob
-    ''' A/b/c.jpg to Folder\A\b\c.jpg.
-    ''' </summary>
-    Private Sub DownloadAllMXImages(ByVal sContainer As String, ByVal sFolder As String)
-        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In GetAzureContainer(sContainer).ListBlobs(Nothing, True)
-            If IO.Path.GetExtension(oBlob.Name).ToLower = ".jpg" Then
-                UpdateStatusMessage("Downloading " & oBlob.Name)
-                Dim sImage As String = sFolder & "\" & oBlob.Name.Replace("/", "\")
-                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sImage))
-                oBlob.DownloadToFile(sImage, IO.FileMode.Create)
-            End If
-        Next
-    End Sub
     Private Sub LinkLabel10_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel10.LinkClicked
         Dim sCompany As String = InputBox("Enter Company", "", "FenmeDor")
         If sCompany = "" Then Exit Sub
@@ -128,7 +114,7 @@ Partial Public Class frmUtils
         If sFolder = "" Then Exit Sub
         ' The company's MX images are in its "<company>-mx" container, as its point clouds are in "-pc".
         CreateAzureContainer(sCompany.ToLower & "-mx")
-        DownloadAllMXImages(sCompany.ToLower & "-mx", sFolder)
+        DownloadBlobs(GetAzureContainer(sCompany & "-mx"), ".jpg", sFolder)
         UpdateStatusMessage("Ready")
     End Sub
 
@@ -137,13 +123,19 @@ Partial Public Class frmUtils
     ''' (EXIF latitude, longitude and altitude), taken to grid through quickLatLngtoEN; PanoNum
     ''' counts the images in name order.
     ''' </summary>
+    Private Function ExifDegrees(ByVal oItem As System.Drawing.Imaging.PropertyItem) As Double
+        ' EXIF GPS degrees, minutes and seconds are three rationals.
+        Dim dDegs As Double = 0
+        For i As Integer = 0 To 2
+            dDegs += BitConverter.ToUInt32(oItem.Value, i * 8) / BitConverter.ToUInt32(oItem.Value, i * 8 + 4) / 60 ^ i
+        Next
+        Return dDegs
+    End Function
     Private Sub BuildGoProJFL(sCompany As String, sFolder As String, sJFL As String)
         Dim sFiles() As String = IO.Directory.GetFiles(sFolder, "*")
         Array.Sort(sFiles)
         Dim sJOBnum As String = pelritoUtils.GetFolderLevel(1, sFolder)
         Dim oJFL As New JFLtoASCII
-        ' EXIF GPS degrees, minutes and seconds are three rationals.
-        Dim fDegs = Function(oItem As System.Drawing.Imaging.PropertyItem) Enumerable.Range(0, 3).Sum(Function(i) BitConverter.ToUInt32(oItem.Value, i * 8) / BitConverter.ToUInt32(oItem.Value, i * 8 + 4) / 60 ^ i)
         Dim iPanoNum As Integer = 0
         Dim sw As New IO.StreamWriter(sJFL)
         sw.WriteLine(pelritoUtils.mkExtendedJobHeader(sJOBnum, "GoPro Upload", "Loader", "", "", sJOBnum, sCompany))
@@ -152,8 +144,8 @@ Partial Public Class frmUtils
             Dim dLL As New pelritoMaths.dPT3d
             Using oImg As Image = Image.FromFile(sImage)
                 If Not oImg.PropertyIdList.Contains(2) Or Not oImg.PropertyIdList.Contains(4) Then Continue For
-                dLL.Y = fDegs(oImg.GetPropertyItem(2)) * If(Chr(oImg.GetPropertyItem(1).Value(0)) = "S", -1, 1)
-                dLL.X = fDegs(oImg.GetPropertyItem(4)) * If(Chr(oImg.GetPropertyItem(3).Value(0)) = "W", -1, 1)
+                dLL.Y = ExifDegrees(oImg.GetPropertyItem(2)) * If(Chr(oImg.GetPropertyItem(1).Value(0)) = "S", -1, 1)
+                dLL.X = ExifDegrees(oImg.GetPropertyItem(4)) * If(Chr(oImg.GetPropertyItem(3).Value(0)) = "W", -1, 1)
                 If oImg.PropertyIdList.Contains(6) Then dLL.Z = BitConverter.ToUInt32(oImg.GetPropertyItem(6).Value, 0) / BitConverter.ToUInt32(oImg.GetPropertyItem(6).Value, 4)
             End Using
             Dim dPt As pelritoMaths.dPT3d = oJFL.quickLatLngtoEN(dLL)
@@ -216,7 +208,7 @@ Partial Public Class frmUtils
     ''' through gdalwarp, and writes the script: the OSGeo4W environment, then a gdal2tiles line
     ''' per TIF as AppendToStandardConversionScriptV3 writes it.
     ''' </summary>
-    Private Sub WarpImagesAndGenScript(ByVal sFolder As String, ByVal sScript As String)
+    Private Sub WarpImagesAndGenScript(ByVal sFolder As String, ByVal sScript As String, ByVal sSRID As String)
         pelritoUtils.WriteCompleteFile(sScript, "call ""C:\Program Files\QGIS 3.28.8\bin\o4w_env.bat""" & Environment.NewLine)
         For Each sWorld As String In IO.Directory.GetFiles(sFolder, "*.wld", IO.SearchOption.AllDirectories)
             Dim sImage As String = IO.Path.ChangeExtension(sWorld, ".png")
@@ -227,27 +219,16 @@ Partial Public Class frmUtils
             ' As TifToTileMiniOrthos lays them out: the line names the bare TIF, so the script
             ' changes into its folder first; its tiles go to Folder\<name>, for "3) Merge Tiles".
             pelritoUtils.AppendToFile(sScript, "cd """ & IO.Path.GetDirectoryName(sTif) & """")
-            AppendToStandardConversionScriptV3(sScript, sTif, sFolder & "\" & IO.Path.GetFileNameWithoutExtension(sTif), False)
+            AppendToStandardConversionScriptV3(sScript, sTif, sFolder & "\" & IO.Path.GetFileNameWithoutExtension(sTif), False, sSRID)
         Next
     End Sub
     Private Sub LinkLabel6_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel6.LinkClicked
         Dim sFolder As String = InputBox("Enter Image Folder", "", "D:\Processing\MX Orthos")
         If sFolder = "" Then Exit Sub
-        WarpImagesAndGenScript(sFolder, sFolder & "\mkTiles.bat")
-        MessageBox.Show("done")
-    End Sub
-
-    Private Sub LinkLabel7_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel7.LinkClicked
-        Dim sFolder As String = InputBox("Enter Folder", "", "D:\Processing\MX Orthos")
-        If sFolder = "" Then Exit Sub
-        MergeTileSubFolders(sFolder)
-        MessageBox.Show("done")
-    End Sub
-
-    Private Sub LinkLabel9_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel9.LinkClicked
-        Dim sFolder As String = InputBox("Enter Tif Folder", "", "Z:\Kstore\DalteLin-WMS")
-        If sFolder = "" Then Exit Sub
-        GenerateTifToWMSScript(sFolder, sFolder & "\goTif.bat", True)
+        ' The orthos come from "1) MX OrthoMerge", in the SRID it was given.
+        Dim sSRID As String = InputBox("Enter SRID", "", "27700")
+        If sSRID = "" Then Exit Sub
+        WarpImagesAndGenScript(sFolder, sFolder & "\mkTiles.bat", sSRID)
         MessageBox.Show("done")
     End Sub
 
@@ -263,7 +244,11 @@ Partial Public Class frmUtils
             Dim sImage As String = IO.Path.ChangeExtension(sWorld, ".png")
             If Not IO.File.Exists(sImage) Then Continue For
             ' A, D, B, E, C, F: pixel (col, row) centre is at (A*col + B*row + C, D*col + E*row + F).
-            Dim d() As Double = IO.File.ReadAllLines(sWorld).Take(6).Select(Function(s) pelritoUtils.ToDouble(s.Trim)).ToArray
+            Dim sWorldLines() As String = IO.File.ReadAllLines(sWorld)
+            Dim d(5) As Double
+            For i As Integer = 0 To 5
+                d(i) = pelritoUtils.ToDouble(sWorldLines(i).Trim)
+            Next
             Dim dPts As New List(Of pelritoMaths.dPT3d)
             Using oImg As Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sImage)))
                 Dim iCols() As Integer = {0, oImg.Width, oImg.Width, 0}, iRows() As Integer = {0, 0, oImg.Height, oImg.Height}

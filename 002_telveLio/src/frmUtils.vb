@@ -124,13 +124,23 @@ Partial Public Class frmUtils
     ''' folder, then writes KStore\goTif.bat for the TIFs there.
     ''' </summary>
     Private Sub DownloadTIFsAndGenScript(ByVal sKstoreFolder As String)
-        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oMockContainer.ListBlobs(Nothing, True)
-            If IO.Path.GetExtension(oBlob.Name).ToLower.StartsWith(".tif") Then
+        DownloadBlobs(oMockContainer, ".tif", sKstoreFolder)
+        GenerateTifToWMSScript(sKstoreFolder, sKstoreFolder & "\goTif.bat", True)
+    End Sub
+
+    ''' <summary>
+    ''' Downloads every blob of the container whose extension starts with sExtension (".tif" takes
+    ''' .tiff too) to the same path under the folder, e.g. blob A/b/c.jpg to Folder\A\b\c.jpg.
+    ''' </summary>
+    Private Sub DownloadBlobs(ByVal oContainer As Microsoft.WindowsAzure.Storage.Blob.CloudBlobContainer, ByVal sExtension As String, ByVal sFolder As String)
+        For Each oBlob As Microsoft.WindowsAzure.Storage.Blob.CloudBlob In oContainer.ListBlobs(Nothing, True)
+            If IO.Path.GetExtension(oBlob.Name).ToLower.StartsWith(sExtension) Then
                 UpdateStatusMessage("Downloading " & oBlob.Name)
-                oBlob.DownloadToFile(sKstoreFolder & "\" & oBlob.Name.Replace("/", "\"), FileMode.Create)
+                Dim sFile As String = sFolder & "\" & oBlob.Name.Replace("/", "\")
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sFile))
+                oBlob.DownloadToFile(sFile, FileMode.Create)
             End If
         Next
-        GenerateTifToWMSScript(sKstoreFolder, sKstoreFolder & "\goTif.bat", True)
     End Sub
 
     Public Sub DownloadTifsFromAzure(ByVal sContainer As String, ByVal sKstoreFolder As String)
@@ -189,7 +199,7 @@ Partial Public Class frmUtils
         Next
     End Sub
 
-    Private Sub LinkLabel25_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel25.LinkClicked
+    Private Sub LinkLabel25_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel25.LinkClicked, LinkLabel9.LinkClicked
         Dim sFolder As String = InputBox("Enter Tif Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         GenerateTifToWMSScript(sFolder, sFolder & "\goTif.bat", True)
@@ -217,9 +227,15 @@ Partial Public Class frmUtils
                     IO.File.Copy(sTile, sTarget)
                 Else
                     ' Read and written through streams, so the file is not held open while it is rewritten.
-                    Using bmMerged As New Bitmap(Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTarget)))), bmTile As Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTile))), g As Graphics = Graphics.FromImage(bmMerged), oOut As IO.FileStream = IO.File.Create(sTarget)
-                        g.DrawImage(bmTile, 0, 0, bmMerged.Width, bmMerged.Height)
-                        bmMerged.Save(oOut, System.Drawing.Imaging.ImageFormat.Png)
+                    Using bmMerged As New Bitmap(Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTarget))))
+                        Using bmTile As Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(sTile)))
+                            Using g As Graphics = Graphics.FromImage(bmMerged)
+                                g.DrawImage(bmTile, 0, 0, bmMerged.Width, bmMerged.Height)
+                            End Using
+                        End Using
+                        Using oOut As IO.FileStream = IO.File.Create(sTarget)
+                            bmMerged.Save(oOut, System.Drawing.Imaging.ImageFormat.Png)
+                        End Using
                     End Using
                 End If
             Next
@@ -233,7 +249,7 @@ Partial Public Class frmUtils
             MergeTileFolders(sSubFolder, sImageSubFolder)
         Next
     End Sub
-    Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel27.LinkClicked
+    Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel27.LinkClicked, LinkLabel7.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
         Dim sRoot As String = sFolder
@@ -379,13 +395,13 @@ Partial Public Class frmUtils
                     Dim shead As String = sHeaderFields(idx)
                     Dim sValue As String = pelritoUtils.getCSVField(idx, sLine, vbTab)
                     Dim sJFLfield As String = FixGPRFieldName(shead)
-                    If sJFLfield = "GPSLatitude" Then
+                    If sJFLfield = "GPSLatitude" And sValue <> "" Then
                         ' Latitude and longitude are rewritten as decimal degrees with nine
                         ' places.
                         sLat = DMStoDecimal(sValue).ToString("0.000000000")
                         sValue = sLat
                     End If
-                    If sJFLfield = "GPSLongitude" Then
+                    If sJFLfield = "GPSLongitude" And sValue <> "" Then
                         sLong = DMStoDecimal(sValue).ToString("0.000000000")
                         sValue = sLong
                     End If

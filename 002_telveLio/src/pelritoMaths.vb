@@ -127,7 +127,9 @@ Public Module pelritoMaths
     ''' <summary>
     ''' Projects pt square onto the line: dChainage is the distance down the line to the foot and
     ''' dOffset the distance right of the line (negative left). Of the segments the foot falls
-    ''' within, the nearest is taken. False, with both left as they were, when it falls within none.
+    ''' within, the nearest is taken; the first segment is extended before the start (a negative
+    ''' chainage) and the last past the end. False, with both left as they were, for a line of
+    ''' fewer than two points.
     ''' </summary>
     Public Function CalcChainageDownLine(ByVal pts As List(Of dPT3d), ByVal pt As dPT3d, ByRef dChainage As Double, ByRef dOffset As Double) As Boolean
         Dim bFound As Boolean = False
@@ -138,7 +140,7 @@ Public Module pelritoMaths
             Dim dUY As Double = (pts(i + 1).Y - pts(i).Y) / dLen
             Dim dAlong As Double = (pt.X - pts(i).X) * dUX + (pt.Y - pts(i).Y) * dUY
             Dim dAcross As Double = (pt.X - pts(i).X) * dUY - (pt.Y - pts(i).Y) * dUX
-            If dAlong >= 0 And dAlong <= dLen And (Not bFound Or Math.Abs(dAcross) < Math.Abs(dOffset)) Then
+            If (dAlong >= 0 Or i = 0) And (dAlong <= dLen Or i = pts.Count - 2) And (Not bFound Or Math.Abs(dAcross) < Math.Abs(dOffset)) Then
                 dChainage = dSoFar + dAlong
                 dOffset = dAcross
                 bFound = True
@@ -163,7 +165,12 @@ Public Module pelritoMaths
             If sGEOM.StartsWith("LINESTRING") And pts.Count > 1 Then
                 pt = CalcXYDownLine(pts, CalcTotalLength(pts, False) / 2, 0)
             Else
-                pt = New dPT3d((pts.Min(Function(p) p.X) + pts.Max(Function(p) p.X)) / 2, (pts.Min(Function(p) p.Y) + pts.Max(Function(p) p.Y)) / 2, 0)
+                Dim dMinX As Double = pts(0).X, dMaxX As Double = pts(0).X, dMinY As Double = pts(0).Y, dMaxY As Double = pts(0).Y
+                For Each p As dPT3d In pts
+                    dMinX = Math.Min(dMinX, p.X) : dMaxX = Math.Max(dMaxX, p.X)
+                    dMinY = Math.Min(dMinY, p.Y) : dMaxY = Math.Max(dMaxY, p.Y)
+                Next
+                pt = New dPT3d((dMinX + dMaxX) / 2, (dMinY + dMaxY) / 2, 0)
             End If
         End If
         If sFieldName.EndsWith("Easting") Then Return pt.X.ToString("0.000")
@@ -192,7 +199,10 @@ Public Module pelritoMaths
     ''' LINESTRING of the points, or when bClosed a POLYGON closed by repeating the first point.
     ''' </summary>
     Public Function PolyLinetoWKT(ByVal pts As List(Of dPT3d), ByVal bClosed As Boolean) As String
-        Dim sCoords As String = String.Join(",", pts.Select(Function(p) p.asWKTcoord()))
+        Dim sCoords As String = ""
+        For Each p As dPT3d In pts
+            sCoords &= If(sCoords = "", "", ",") & p.asWKTcoord()
+        Next
         ' A closed ring ends on its first point, which is added when the points don't already.
         If bClosed And pts.Last.asWKTcoord() = pts.First.asWKTcoord() Then Return "POLYGON((" & sCoords & "))"
         If bClosed Then Return "POLYGON((" & sCoords & "," & pts.First.asWKTcoord() & "))"

@@ -74,7 +74,7 @@ Public Module pelritoUtils
     End Function
 
     Public Function ReadAllLines(ByVal sFile As String) As List(Of String)
-        Return File.ReadAllLines(sFile).ToList
+        Return New List(Of String)(File.ReadAllLines(sFile))
     End Function
 
     Public Sub WriteCompleteFile(ByVal sFile As String, ByVal sText As String)
@@ -130,7 +130,9 @@ Public Module pelritoUtils
         Dim sFile As String = GetMyDaldarixFolder() & "\Settings.txt"
         Dim lLines As New List(Of String)
         If File.Exists(sFile) Then lLines = ReadAllLines(sFile)
-        lLines.RemoveAll(Function(sLine) sLine.StartsWith(sName & "="))
+        For i As Integer = lLines.Count - 1 To 0 Step -1
+            If lLines(i).StartsWith(sName & "=") Then lLines.RemoveAt(i)
+        Next
         lLines.Add(sName & "=" & sValue)
         Directory.CreateDirectory(GetMyDaldarixFolder())
         File.WriteAllLines(sFile, lLines)
@@ -153,8 +155,9 @@ Public Module pelritoUtils
         Return dVal
     End Function
 
+    ''' <summary>The leading number of the text, as Val reads it ("0015L" is 15), truncated.</summary>
     Public Function ToInt(ByVal sVal As String) As Integer
-        Return CInt(Math.Truncate(ToDouble(sVal)))
+        Return CInt(Math.Truncate(Val(sVal)))
     End Function
 
     ''' <summary>Reads day-first dates (dd/MM/yyyy) as well as ISO ones; Date.MinValue when unreadable.</summary>
@@ -269,7 +272,12 @@ Public Module pelritoUtils
             Do While iColon < sJSON.Length AndAlso sJSON(iColon) = " "c
                 iColon += 1
             Loop
-            If iColon < sJSON.Length AndAlso sJSON(iColon) = ":"c AndAlso "{, ".Contains(sBefore) Then
+            ' A key stands outside quoted text: an even number of unescaped quotes comes before it.
+            Dim iQuotes As Integer = 0
+            For i As Integer = 0 To iBefore
+                If sJSON(i) = """"c AndAlso (i = 0 OrElse sJSON(i - 1) <> "\"c) Then iQuotes += 1
+            Next
+            If iColon < sJSON.Length AndAlso sJSON(iColon) = ":"c AndAlso "{, ".Contains(sBefore) AndAlso Not isOdd(iQuotes) Then
                 iStart = iColon + 1
                 Do While iStart < sJSON.Length AndAlso sJSON(iStart) = " "c
                     iStart += 1
