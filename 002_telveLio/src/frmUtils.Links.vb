@@ -114,15 +114,10 @@ Partial Public Class frmUtils
         If sFolder = "" Then Exit Sub
         ' The company's MX images are in its "<company>-mx" container, as its point clouds are in "-pc".
         CreateAzureContainer(sCompany.ToLower & "-mx")
-        DownloadBlobs(GetAzureContainer(sCompany & "-mx"), ".jpg", sFolder)
+        DownloadBlobs(GetAzureContainer(sCompany.ToLower & "-mx"), ".jpg", sFolder)
         UpdateStatusMessage("Ready")
     End Sub
 
-    ''' <summary>
-    ''' An MX feature, as BuildE57JFL writes them, for each JPG of the folder with a GPS position
-    ''' (EXIF latitude, longitude and altitude), taken to grid through quickLatLngtoEN; PanoNum
-    ''' counts the images in name order.
-    ''' </summary>
     Private Function ExifDegrees(ByVal oItem As System.Drawing.Imaging.PropertyItem) As Double
         ' EXIF GPS degrees, minutes and seconds are three rationals.
         Dim dDegs As Double = 0
@@ -131,6 +126,11 @@ Partial Public Class frmUtils
         Next
         Return dDegs
     End Function
+    ''' <summary>
+    ''' An MX feature, as BuildE57JFL writes them, for each JPG of the folder with a GPS position
+    ''' (EXIF latitude, longitude and altitude), taken to grid through quickLatLngtoEN; PanoNum
+    ''' counts the images in name order.
+    ''' </summary>
     Private Sub BuildGoProJFL(sCompany As String, sFolder As String, sJFL As String)
         Dim sFiles() As String = IO.Directory.GetFiles(sFolder, "*")
         Array.Sort(sFiles)
