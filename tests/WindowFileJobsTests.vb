@@ -187,6 +187,12 @@ Public Class WindowFileJobsTests
         Assert.Equal("POINT(1000.500 2000.250 31.250)", pelritoUtils.ExtractJSONfield("_GEOM", sLines(1)))
         Assert.Equal("90.000", pelritoUtils.ExtractJSONfield("heading", sLines(1)))
         Assert.Equal("J123/cube/Scan 01", pelritoUtils.ExtractJSONfield("PanoBatch", sLines(1)))
+        ' A scan turned 30 degrees about the vertical axis heads 120.
+        File.WriteAllText(sFolder & "/Scan 01.TXT", "<pose><rotation><w type=""Float"">0.96592582628907</w><x type=""Float"">0</x><y type=""Float"">0</y><z type=""Float"">0.25881904510252</z></rotation></pose>")
+        Using frm As New frmUtils
+            CallPrivate(frm, "BuildE57JFL", "DemoClouds", sFolder, sFolder & "/E57.JFL")
+        End Using
+        Assert.Equal("120.000", pelritoUtils.ExtractJSONfield("heading", File.ReadAllLines(sFolder & "/E57.JFL")(1)))
     End Sub
 
     ' Written to the Project3new tree with the size of the JPG above the JSON folder; a file

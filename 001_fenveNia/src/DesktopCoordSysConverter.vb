@@ -47,17 +47,20 @@ Public Class DesktopCoordSysConverter
             Dim ivStartErr As PFTCoordinateTransformer.CoordinateTransformerErrorCode = myTrimbleConverter.LoadTransformerSettings(sSettings)
             If (ivStartErr <> PFTCoordinateTransformer.CoordinateTransformerErrorCode.pfCoordinateTransformerSuccess) Then
                 ' Settings the user confirms in the dialog overwrite the file, so the next
-                ' construction loads them.
+                ' construction loads them; a cancelled dialog leaves no converter, so
+                ' conversions return False.
                 If (myTrimbleConverter.ShowCoordinateSystemDialog) Then
                     myTrimbleConverter.GetTransformerSettings(sSettings)
                     Dim writer As StreamWriter = New StreamWriter(sDAT)
                     writer.Write(sSettings)
                     writer.Close()
+                Else
+                    myTrimbleConverter = Nothing
                 End If
                 Return
             End If
         Catch eX As Exception
-
+            myTrimbleConverter = Nothing
         End Try
 
     End Sub

@@ -375,75 +375,78 @@ Partial Public Class frmUtils
 
         ' Any existing JFL is overwritten; this always returns True once it finishes.
         Dim sw As New StreamWriter(sJFL)
-        sw.WriteLine(sJFLheader)
+        Try
+            sw.WriteLine(sJFLheader)
 
-        For Each sLine As String In sTxtContents
-            Dim sLat As String = ""
-            Dim sLong As String = ""
-            Dim sAlt As String = ""
-            Dim sScanField As String = "1"
+            For Each sLine As String In sTxtContents
+                Dim sLat As String = ""
+                Dim sLong As String = ""
+                Dim sAlt As String = ""
+                Dim sScanField As String = "1"
 
 
-            ' The first line is the tab-separated header; its column order decides which value
-            ' each field gets.
-            If sHeader = "" Then
-                sHeader = sLine
-                sHeaderFields = sHeader.Split(vbTab)
-            Else
-                Dim sJFLline As String = ""
-                For idx As Integer = 0 To sHeaderFields.Length - 1
-                    Dim shead As String = sHeaderFields(idx)
-                    Dim sValue As String = pelritoUtils.getCSVField(idx, sLine, vbTab)
-                    Dim sJFLfield As String = FixGPRFieldName(shead)
-                    If sJFLfield = "GPSLatitude" And sValue <> "" Then
-                        ' Latitude and longitude are rewritten as decimal degrees with nine
-                        ' places.
-                        sLat = DMStoDecimal(sValue).ToString("0.000000000")
-                        sValue = sLat
+                ' The first line is the tab-separated header; its column order decides which value
+                ' each field gets.
+                If sHeader = "" Then
+                    sHeader = sLine
+                    sHeaderFields = sHeader.Split(vbTab)
+                Else
+                    Dim sJFLline As String = ""
+                    For idx As Integer = 0 To sHeaderFields.Length - 1
+                        Dim shead As String = sHeaderFields(idx)
+                        Dim sValue As String = pelritoUtils.getCSVField(idx, sLine, vbTab)
+                        Dim sJFLfield As String = FixGPRFieldName(shead)
+                        If sJFLfield = "GPSLatitude" And sValue <> "" Then
+                            ' Latitude and longitude are rewritten as decimal degrees with nine
+                            ' places.
+                            sLat = DMStoDecimal(sValue).ToString("0.000000000")
+                            sValue = sLat
+                        End If
+                        If sJFLfield = "GPSLongitude" And sValue <> "" Then
+                            sLong = DMStoDecimal(sValue).ToString("0.000000000")
+                            sValue = sLong
+                        End If
+                        If sJFLfield = "GPSAltitude" Then
+                            sAlt = sValue
+                        End If
+
+
+                        sJFLline &= pelritoUtils.mkJSONpair(sJFLfield, sValue) & ","
+
+
+                    Next
+                    ' Rows lacking either latitude or longitude are not written and do not advance the
+                    ' sequence.
+                    If sLat <> "" And sLong <> "" Then
+                        ' The point is built as X = longitude, Y = latitude.
+                        Dim dPT As New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sLong), pelritoUtils.ToDouble(sLat), pelritoUtils.ToDouble(sAlt))
+                        Dim dest As pelritoMaths.dPT3d = sWGS84.quickLatLngtoEN(dPT)
+                        Dim sWKT As String = dest.asWKT
+
+                        Dim sSeq As String = isequence.ToString()
+
+                        ' Ids run from 1000 and restart for each file, e.g. GPR-P1_Scan01_Layer_1000.
+                        sScanField = "GPR-" & sProject & "_" & sfix & "_" & sSeq
+
+                        Dim sJSON As String = "{"
+                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sScanField) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("_CLASS", "GPR") & ","
+                        sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("SCAN", sfix) & ","
+                        ' Trimming drops the trailing comma of the field list; every record line ends
+                        ' with "},".
+                        sJSON &= sJFLline.Trim(",") & "},"
+                        sw.WriteLine(sJSON)
+                        isequence += 1
                     End If
-                    If sJFLfield = "GPSLongitude" And sValue <> "" Then
-                        sLong = DMStoDecimal(sValue).ToString("0.000000000")
-                        sValue = sLong
-                    End If
-                    If sJFLfield = "GPSAltitude" Then
-                        sAlt = sValue
-                    End If
 
 
-                    sJFLline &= pelritoUtils.mkJSONpair(sJFLfield, sValue) & ","
-
-
-                Next
-                ' Rows lacking either latitude or longitude are not written and do not advance the
-                ' sequence.
-                If sLat <> "" And sLong <> "" Then
-                    ' The point is built as X = longitude, Y = latitude.
-                    Dim dPT As New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sLong), pelritoUtils.ToDouble(sLat), pelritoUtils.ToDouble(sAlt))
-                    Dim dest As pelritoMaths.dPT3d = sWGS84.quickLatLngtoEN(dPT)
-                    Dim sWKT As String = dest.asWKT
-
-                    Dim sSeq As String = isequence.ToString()
-
-                    ' Ids run from 1000 and restart for each file, e.g. GPR-P1_Scan01_Layer_1000.
-                    sScanField = "GPR-" & sProject & "_" & sfix & "_" & sSeq
-
-                    Dim sJSON As String = "{"
-                    sJSON &= pelritoUtils.mkJSONpair("_FOID", sScanField) & ","
-                    sJSON &= pelritoUtils.mkJSONpair("_CLASS", "GPR") & ","
-                    sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
-                    sJSON &= pelritoUtils.mkJSONpair("SCAN", sfix) & ","
-                    ' Trimming drops the trailing comma of the field list; every record line ends
-                    ' with "},".
-                    sJSON &= sJFLline.Trim(",") & "},"
-                    sw.WriteLine(sJSON)
-                    isequence += 1
                 End If
 
-
-            End If
-
-        Next
-        sw.Close()
+            Next
+        Finally
+            sw.Close()
+        End Try
         Return True
 
     End Function
@@ -546,10 +549,10 @@ Partial Public Class frmUtils
         Dim dx As Double = pelritoUtils.ToDouble(GetNextXMLValue(sContents, p1, "<x type"))
         Dim dY As Double = pelritoUtils.ToDouble(GetNextXMLValue(sContents, p1, "<y type"))
         Dim dZ As Double = pelritoUtils.ToDouble(GetNextXMLValue(sContents, p1, "<z type"))
-        ' Heading is 90 plus the angle from atan2(2(yz+wx), w²−x²−y²+z²) on the rotation
-        ' quaternion, so it ranges −90 to 270; e.g. the identity quaternion w=1, x=y=z=0 gives
-        ' atan2(0,1)=0 and a heading of 90.
-        Dim dYaw As Double = Math.Atan2(2 * (dY * dZ + dw * dx), (dw * dw - dx * dx - dY * dY + dZ * dZ))
+        ' Heading is 90 plus the yaw, atan2(2(wz+xy), w²+x²−y²−z²), of the rotation quaternion
+        ' (the turn about the vertical axis), so it ranges −90 to 270; e.g. the identity
+        ' quaternion w=1, x=y=z=0 gives atan2(0,1)=0 and a heading of 90.
+        Dim dYaw As Double = Math.Atan2(2 * (dw * dZ + dx * dY), (dw * dw + dx * dx - dY * dY - dZ * dZ))
         dRotDegs = 90 + pelritoMaths.asDegs(dYaw)
 
         Dim sBatch As String = IO.Path.GetFileNameWithoutExtension(sFile)
@@ -644,6 +647,7 @@ Partial Public Class frmUtils
         bmm = New Bitmap(New IO.MemoryStream(IO.File.ReadAllBytes(sImage)))
         Dim w As Integer = bmm.Width
         Dim h As Integer = bmm.Height
+        bmm.Dispose()
 
         ' Output goes to a parallel Project3new tree; a path without \Project3\ is left unchanged
         ' and the source file is overwritten.
