@@ -39,17 +39,18 @@ Public Class SurveyOutputTests
             Feature("SECTIONREF", "S1", "CODE", "BTC1", "XSP", "CL1", "STAR_CHAIN", "30", "ATTRIB2", "7"),
             Feature("_CLASS", "Carriageway_Polygon", "SECTIONREF", "S1", "XSP", "CL1", "STAR_CHAIN", "0", "END_CHAIN", "47", "WIDTH", "7.3"),
             Feature("SECTIONREF", "S2", "CODE", "NLFU", "XSP", "CL1", "STAR_CHAIN", "2", "END_CHAIN", "6", "ATTRIB3", "1"),
-            Feature("SECTIONREF", "S2", "CODE", "NLFU", "XSP", "CL1", "STAR_CHAIN", "8", "END_CHAIN", "10", "ATTRIB3", "2")})
+            Feature("SECTIONREF", "S2", "CODE", "NLFU", "XSP", "CL1", "STAR_CHAIN", "8", "END_CHAIN", "10", "ATTRIB3", "2"),
+            Feature("SECTIONREF", "S2", "CODE", "NLFU", "XSP", "CL1", "STAR_CHAIN", "3", "END_CHAIN", "5", "ATTRIB3", "1")})
         Assert.True(New JFLtoASCII().ConvertJFLtoHMD(sFolder & "/a.JFL", sFolder & "/out.HVD", ""))
         Dim sHMD() As String = File.ReadAllLines(sFolder & "/out.HMD")
         Dim iData As Integer = Array.IndexOf(sHMD, "DSTART;")
         ' 7 cracks over a 7.3 m carriageway make one full-width equivalent; each NLFU severity is
-        ' its own observation.
+        ' its own observation, and two of one severity add their lengths.
         Assert.Equal({"SURVEY\DVI,,101,""DVI Survey "",20M,F,F;", "SECTION\UKPMS,,S1,F,F,M, 47,,010203,010203,,,""VALTAVIA"";",
                       "OBSERV\1,BCRN,,CL1,0,20;", "OBVAL\1,,7.5,V;", "OBSERV\2,BCRN,,CL1,20,40;", "OBVAL\1,,2.5,V;",
                       "OBSERV\3,BTC1,,CL1,20,40;", "OBVAL\4,,1,V;",
                       "SURVEY\DVI,,101,""DVI Survey "",20M,F,F;", "SECTION\UKPMS,,S2,F,F,M, 10,,010203,010203,,,""VALTAVIA"";",
-                      "OBSERV\1,NLFU,,CL1,0,10;", "OBVAL\2,,4,V;", "OBVAL\21,1,,;", "OBSERV\2,NLFU,,CL1,0,10;", "OBVAL\2,,2,V;", "OBVAL\21,2,,;",
+                      "OBSERV\1,NLFU,,CL1,0,10;", "OBVAL\2,,6,V;", "OBVAL\21,1,,;", "OBSERV\2,NLFU,,CL1,0,10;", "OBVAL\2,,2,V;", "OBVAL\21,2,,;",
                       "DEND\18;", "HMEND\27;"}, sHMD.Skip(iData + 1).ToArray)
         Assert.StartsWith("*****Starting Defects****", File.ReadAllText(sFolder & "/out.txt"))
     End Sub
@@ -142,7 +143,8 @@ Public Class RepairDesignValidationTests
         File.WriteAllLines(sFolder & "/net.JFL", {
             Feature("SectionID", "A12/100", "_STYLE", "Blue,3", "_GEOM", "LINESTRING(1000 2000 0,1000 2200 0)"),
             Feature("SectionID", "A12/200", "_STYLE", "Blue,3", "_GEOM", "LINESTRING(1000 2200 0,1000 2300 0)")})
-        File.WriteAllLines(sFolder & "/CSVs/Lot6 NB.TXT", {"Scheme Name" & T & "A12", "Contractor" & T & "ACME",
+        ' A repair row before any scheme row has no file to go to and is left out.
+        File.WriteAllLines(sFolder & "/CSVs/Lot6 NB.TXT", {"A12/100" & T & "10" & T & "1" & T & "" & T & "Pothole" & T & "Major", "Scheme Name" & T & "A12", "Contractor" & T & "ACME",
             "Network Section" & T & "Chainage" & T & "Lane" & T & "Position" & T & "Defect" & T & "Severity",
             "A12/100" & T & "50-60" & T & "2" & T & "" & T & "Pothole" & T & "Major" & T & "near\ngully" & T & "patch" & T & "4" & T & "2" & T & "0.1",
             "A12/100\nA12/200" & T & "" & T & "1" & T & "" & T & "Studs" & T & "Major" & T & "" & T & "road stud",
@@ -166,6 +168,30 @@ Public Class RepairDesignValidationTests
         ' Scheme B7's Severe is not on the form, so it stays .validating with a report.
         Assert.Single(Directory.GetFiles(sFolder & "/out", "B7-NB-*.validating"))
         Assert.Single(Directory.GetFiles(sFolder & "/out", "B7-NB-*.report"))
+    End Sub
+
+    <Fact>
+    Public Sub TransverseRepairsSwapLengthAndWidthInFilesWithoutThePavementLayout()
+        ' Each name takes the pavement layout once, so one run reads that file first.
+        For Each sPave As String In {"X", "Y"}
+            Dim sFolder As String = NewFolder()
+            Directory.CreateDirectory(sFolder & "/CSVs")
+            Directory.CreateDirectory(sFolder & "/out")
+            File.WriteAllLines(sFolder & "/net.JFL", {Feature("SectionID", "A12/100", "_GEOM", "LINESTRING(1000 2000 0,1000 2200 0)")})
+            For Each sName As String In {"X", "Y"}
+                If sName = sPave Then
+                    File.WriteAllLines(sFolder & "/CSVs/" & sName & " NB.TXT", {"Scheme Name" & T & "P1", "Network Section" & T & "Severity" & T & "Pavement Type"})
+                Else
+                    File.WriteAllLines(sFolder & "/CSVs/" & sName & " NB.TXT", {"Scheme Name" & T & "N1",
+                        "A12/100" & T & "50" & T & "1" & T & "" & T & "Joint (trans)" & T & "Major" & T & "" & T & "patch" & T & "4" & T & "2" & T & "0.1"})
+                End If
+            Next
+            Dim sTarget As String = sFolder & "/out/x.JFL"
+            Assert.True(New JFLtoASCII().Convert1DRepairDesignToJFL("OTHER", sFolder & "/S.xlsx", sTarget, sFolder & "/net.JFL"))
+            Dim sN1() As String = File.ReadAllLines(Directory.GetFiles(sFolder & "/out", "N1-NB-*.JFL").Single)
+            ' 2 m along the road from chainage 50, 4 m across it.
+            Assert.Equal("52.0", pelritoUtils.ExtractJSONfield("end_chain", sN1(1)))
+        Next
     End Sub
 End Class
 

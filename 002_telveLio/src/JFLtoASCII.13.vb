@@ -104,7 +104,7 @@ Partial Public Class JFLtoASCII
                         If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("ATTRIB3", sObs)
                         Dim sDefType As String = pelritoUtils.ExtractJSONfield("DEFECT_TYP", sObs)
                         Dim sSECTM As String = pelritoUtils.ExtractJSONfield("XSP", sObs)
-                        If sCode <> sTargDefect Or sSECTM <> sTargSect Then
+                        If sCode <> pelritoUtils.getCSVField(0, sddef, ",") Or sSECTM <> sTargSect Then
                             Continue For
                         End If
                         Dim sObsID As String = pelritoUtils.ExtractJSONfield("_FOID", sObs)

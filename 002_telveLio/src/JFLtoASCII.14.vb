@@ -444,13 +444,12 @@ Partial Public Class JFLtoASCII
         Dim Result As DateTime = DateTime.Now
 
         If sYearOfBirth = "" Then
-            ' Subtracting today's day number minus one moves the date to the 1st of the month,
-            ' e.g. on the 15th it subtracts 14 days. This lands on the 1st only when the month
-            ' reached after the year and month steps has today's day number. Otherwise AddMonths
-            ' has already moved the day.
-            Dim lDays As String = (Result.Day - 1).ToString
+            ' Subtracting the day number minus one moves the date to the 1st of the month, e.g.
+            ' on the 15th it subtracts 14 days. The day is read after the year and month steps,
+            ' since AddMonths may already have moved it: 31 March less a month is 28 or 29 February.
             If pelritoUtils.ToInt(sAgeY) > 0 Then Result = Result.AddYears(-1 * pelritoUtils.ToInt(sAgeY))
             If pelritoUtils.ToInt(sAgeM) > 0 Then Result = Result.AddMonths(-1 * pelritoUtils.ToInt(sAgeM))
+            Dim lDays As String = (Result.Day - 1).ToString
             If pelritoUtils.ToInt(lDays) > 0 Then Result = Result.AddDays(-1 * pelritoUtils.ToInt(lDays))
         Else
 

@@ -213,6 +213,7 @@ Partial Public Class JFLtoASCII
             Dim i_UnusedIndex As Integer = 10
 
             Dim bTransMode As Boolean = False
+            BwriteHeader = False
             'handle regional variation with NB/SB headers
             '   
             '                   NORTHBOUND JUNCTION REPAIR SCHEDULE - LOT 6
@@ -261,11 +262,11 @@ Partial Public Class JFLtoASCII
 
                         Dim sJobName As String = sThisSchemeName & "-" & ReadableDate(Now)
                         Dim sBothWays As String = sThisSchemeName & "-" & sDirection & "-" & ReadableDate(Now)
-                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sBothWays & ".JFL"
+                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sBothWays.Replace("/", "-").Replace("\", "-").Replace(":", "-") & ".JFL"
                         iosteam = New IO.StreamWriter(sTargetJFL)
 
-                        ' Only the job name in the header is escaped; the file name uses the raw
-                        ' scheme name.
+                        ' Only the job name in the header is escaped; the file name has its slashes,
+                        ' backslashes and colons replaced by dashes so it stays in the output folder.
                         sJobName = sJobName.Replace("&", "%26").Trim
 
                         Dim sHeader As String = ExportHelper.mkJobHeader(sJobName, "1D Design", sCompany)
@@ -307,9 +308,8 @@ Partial Public Class JFLtoASCII
                     End If
 
                     ' This layout replaces the shift above completely, since every index is
-                    ' assigned here. BwriteHeader is declared outside the file loop and never
-                    ' cleared, so once any file has this layout, the transverse swap below stays
-                    ' off for every later file too.
+                    ' assigned here. BwriteHeader is cleared for every file, so the transverse
+                    ' swap below is off only for files with this layout.
                     If sLine.Contains("Pavement Type") Then
                         BwriteHeader = True
                         i_SegmentIndex = 2
@@ -360,11 +360,10 @@ Partial Public Class JFLtoASCII
                         ' the data has gremlins after many rounds of repairs
                         '
                         sLaneItem = sLaneItem.Replace(" ", "")
-                        ' The FOID keeps the full chainage text because it is built before sDatum
-                        ' is cut at the dash. sDatum is overwritten inside this loop, so the
-                        ' second and later lanes of one row use the already-cut value. Example:
-                        ' section A1/23, chainage 120-145 and lane 2 give HE-1D-A1-23-120-145-2.
-                        Dim sFoid = "HE-1D-" & sSegment & "-" & sDatum & "-" & sLaneItem
+                        ' The FOID keeps the full chainage text from the row for every lane, while
+                        ' sDatum is cut at the dash below. Example: section A1/23, chainage 120-145
+                        ' and lane 2 give HE-1D-A1-23-120-145-2.
+                        Dim sFoid = "HE-1D-" & sSegment & "-" & kmtUtils.getCSVField(i_SegmentIndex, sLine, vbTab) & "-" & sLaneItem
                         'Massage the FOID so it can be used as a windows path
                         sFoid = sFoid.Replace(" ", "").Replace("/", "-").Replace("&", "-")
 
@@ -509,7 +508,8 @@ Partial Public Class JFLtoASCII
                             ' Each feature line is written ending in "},".
                             sFullJsonFeature = sFullJsonFeature.Trim(",") & "},"
 
-                            iosteam.WriteLine(sFullJsonFeature)
+                            ' A repair row before the first scheme row has no file to go to.
+                            If Not iosteam Is Nothing Then iosteam.WriteLine(sFullJsonFeature)
                         End If
                     Next
                 End If
@@ -534,7 +534,7 @@ Partial Public Class JFLtoASCII
         If sGEOM.StartsWith("POINT") Then
             Dim pt As New dPT3d(sGEOM)
             sjGEOM += " ""type"":""Point"" ,"
-            sjGEOM += """coordinates"": [" & pt.X.ToString & "," & pt.Y.ToString & "]"
+            sjGEOM += """coordinates"": [" & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "]"
         End If
 
         If sGEOM.StartsWith("LINESTRING") Then
@@ -543,7 +543,7 @@ Partial Public Class JFLtoASCII
             sjGEOM += " ""type"":""LineString"" ,"
             sjGEOM += """coordinates"": ["
             For Each pt In lPTS
-                Dim sItemtoADD As String = "[ " & pt.X.ToString & "," & pt.Y.ToString & "],"
+                Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
                 sjGEOM += sItemtoADD
             Next
             sjGEOM = sjGEOM.Trim(",") & "]"
@@ -560,7 +560,7 @@ Partial Public Class JFLtoASCII
                     'skip the second copy of a closed poly 
                 Else
 
-                    Dim sItemtoADD As String = "[ " & pt.X.ToString & "," & pt.Y.ToString & "],"
+                    Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
                     sjGEOM += sItemtoADD
                 End If
             Next
