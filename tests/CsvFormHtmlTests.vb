@@ -19,18 +19,26 @@ Public Class CsvFormHtmlTests
         "{'_CLASS':'Kerb','_FOID':'K1','_GEOM':'LINESTRING(715830 734697 1,715840 734700 2)','Type':'Dropped|DK','Note':'a, b'},",
         "{'_CLASS':'Manhole','_FOID':'MH2','_GEOM':'POINT(715835 734699 11)','Cover':'Square','Depth':'1.5'},"}
 
-    ' Answers Yes to the TXT and spreadsheet jobs' "Create 'X' Form" boxes (forms under Mono).
-    Private Shared Function AnswerBoxes() As Timer
+    Private Shared sAnswer As String, iAnswered As Integer
+
+    ' Answers Yes (or sWith) to the TXT and spreadsheet jobs' "Create 'X' Form" boxes (forms under
+    ' Mono), counting the boxes in iAnswered.
+    Private Shared Function AnswerBoxes(Optional sWith As String = "Yes") As Timer
+        sAnswer = sWith
+        iAnswered = 0
         Dim oTimer As New Timer With {.Interval = 50}
-        AddHandler oTimer.Tick, AddressOf PressYes
+        AddHandler oTimer.Tick, AddressOf PressAnswer
         oTimer.Start()
         Return oTimer
     End Function
 
-    Private Shared Sub PressYes(sender As Object, e As EventArgs)
+    Private Shared Sub PressAnswer(sender As Object, e As EventArgs)
         For Each oForm As Form In Application.OpenForms.Cast(Of Form).ToArray()
             For Each oButton As Button In oForm.Controls.OfType(Of Button).ToArray()
-                If oButton.Text.Replace("&", "") = "Yes" Then oButton.PerformClick()
+                If oButton.Text.Replace("&", "") = sAnswer Then
+                    iAnswered += 1
+                    oButton.PerformClick()
+                End If
             Next
         Next
     End Sub
@@ -172,7 +180,8 @@ Public Class CsvFormHtmlTests
         Dim sFolder As String = NewFolder()
         Dim oJob As New JFLtoASCII
         Assert.True(oJob.ConvertCSVtoFormDefinition(MakeFile(sFolder, "a.csv", "_CLASS,Ref,'Cover Type'", "x,1,2"), sFolder & "\a.JSN"))
-        Assert.Equal({Q("{FieldName:'Ref',FieldType:'Text',FieldLength:'32'},"), Q("{FieldName:'Cover Type',FieldType:'Text',FieldLength:'32'},"), "]"}, File.ReadAllLines(sFolder & "\a.JSN"))
+        Assert.Equal({"{FeatureType:'Point',FeatureStyling:'Blue,4',Preview:'_FOID',FeatureShortName:'a'},", "[", "{FieldName:'Ref',FieldType:'Text',FieldLength:'32'},",
+            "{FieldName:'Cover Type',FieldType:'Text',FieldLength:'32'},", "]"}.Select(AddressOf Q).ToArray, File.ReadAllLines(sFolder & "\a.JSN"))
         Assert.False(oJob.ConvertCSVtoFormDefinition(MakeFile(sFolder, "e.csv"), sFolder & "\e.JSN"))
         Assert.False(File.Exists(sFolder & "\e.JSN"))
     End Sub
@@ -214,6 +223,13 @@ Public Class CsvFormHtmlTests
         Assert.Contains(Q("{FieldName:'Live',FieldDesc:'Live',FieldType:'List',ListEntries:'Yes,No'}"), File.ReadAllLines(pelritoUtils.GetFormFilePath("Cable")))
         ' A class without editable fields leaves no form, the last one too.
         Assert.False(File.Exists(pelritoUtils.GetFormFilePath("Duct")))
+        ' A declined class is asked about once, however many rows it has.
+        NewDaldarix()
+        Using oTimer As Timer = AnswerBoxes("No")
+            Assert.True(New JFLtoASCII().ConvertSPREADSHEETtoFormDefinition(sTXT, ""))
+        End Using
+        Assert.Equal(3, iAnswered)
+        Assert.False(File.Exists(pelritoUtils.GetFormFilePath("Pole")))
     End Sub
 
     <Fact>
@@ -228,13 +244,19 @@ Public Class CsvFormHtmlTests
         Dim sIn As String = MakeFile(sFolder, "f.jfl", lLines.ToArray)
         Dim oJob As New JFLtoASCII
         Assert.True(oJob.ConvertJFLtoFormDefinition(sIn, sFolder & "\single.JSN", False))
-        Assert.Equal({Q("{FieldName:'Material',FieldType:'List',ListEntries:'Wood,Steel'},"), Q("{FieldName:'Ref',FieldType:'List',ListEntries:'R0,R1,R2,R3,R4,R5,R6,R7,R8,R9,R10'},"), "]"}, File.ReadAllLines(sFolder & "\single.JSN"))
+        Assert.Equal({"{'FeatureShortName':'P','FeatureType':'Point','FeatureStyling':'Blue,1','MapAnno':'0'},", "[", "{FieldName:'Material',FieldType:'List',ListEntries:'Wood,Steel'},",
+            "{FieldName:'Ref',FieldType:'List',ListEntries:'R0,R1,R2,R3,R4,R5,R6,R7,R8,R9,R10'},", "]"}.Select(AddressOf Q).ToArray, File.ReadAllLines(sFolder & "\single.JSN"))
         Assert.True(oJob.ConvertJFLtoFormDefinition(sIn, sFolder & "\MULTIPLE.JSN", True))
         Dim sCable() As String = {Q("{'FeatureShortName':'C','FeatureType':'Linear','FeatureStyling':'Blue,1','MapAnno':'0'},"), "[", Q("{FieldName:'Owner',FieldType:'Text',FieldLength:'32'},"), "]"}
         Assert.Equal(sCable, File.ReadAllLines(sFolder & "\Cable.JSN"))
         Directory.CreateDirectory(sFolder & "\x")
         Assert.True(oJob.ConvertJFLtoFormDefinition(sIn, sFolder & "\x\CABLE.JSN", False, True))
         Assert.Equal(sCable, File.ReadAllLines(sFolder & "\x\CABLE.JSN"))
+        ' LF line ends: the class after the first still gets its form.
+        Directory.CreateDirectory(sFolder & "\lf")
+        File.WriteAllText(sFolder & "\lf\f.jfl", String.Join(vbLf, lLines.Take(3).Select(AddressOf Q)) & vbLf)
+        Assert.True(oJob.ConvertJFLtoFormDefinition(sFolder & "\lf\f.jfl", sFolder & "\lf\MULTIPLE.JSN", True))
+        Assert.Equal(sCable, File.ReadAllLines(sFolder & "\lf\Cable.JSN"))
     End Sub
 
     <Fact>
@@ -269,6 +291,12 @@ Public Class CsvFormHtmlTests
         Assert.Contains("<h1>Station ST1</h1>", sHTML)
         Assert.Contains("<tr><td>P2</td><td>POINT(102 202 0)</td></tr>", sHTML)
         Assert.DoesNotContain("{", sHTML)
+        ' One pole, or none, leaves no placeholder either.
+        For Each iPoles As Integer In {1, 0}
+            File.WriteAllLines(sIn, File.ReadAllLines(sIn).Take(2 + iPoles))
+            Assert.True(oJob.ConvertJFLtoHTML(sIn, sErr))
+            Assert.DoesNotContain("{", File.ReadAllText(sFolder & "\st.HTML"))
+        Next
         Dim sTable As String = sFolder & "\t.html"
         Assert.True(oJob.ConvertJFLtoHTMLTable(MakeFile(sFolder, "j.jfl", sJFL), sTable, 2))
         Dim sLines() As String = File.ReadAllLines(sTable)

@@ -569,9 +569,11 @@ Partial Public Class JFLtoASCII
             End If
 
             Return True
-        Catch
+        Catch eX As Exception
             If iLineConvert = 1 Then
                 AddProgress(sCSV + " is Locked, unable to convert at this time")
+            Else
+                AddProgress(eX.Message)
             End If
 
         End Try

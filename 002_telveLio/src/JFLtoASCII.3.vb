@@ -274,6 +274,7 @@ Partial Public Class JFLtoASCII
 
             Return True
         Catch ex As Exception
+            If swCSV IsNot Nothing Then swCSV.Close()
             If iPRIstep = 1 Then sErrorMsg = "Input " + sJFL + " is Locked, unable to convert at this time"
             If iPRIstep = 2 Then sErrorMsg = "Output " + sCSV + " is Locked, unable to convert at this time"
             sErrorMsg += ex.Message
@@ -335,6 +336,8 @@ Partial Public Class JFLtoASCII
             swCSV.Close()
             Return True
         Catch
+            If srJFL IsNot Nothing Then srJFL.Close()
+            swCSV.Close()
             If iPRIstep = 1 Then sErrorMsg = "Input " + sJFL + " is Locked, unable to convert at this time"
             If iPRIstep = 2 Then sErrorMsg = "Output " + sCSV + " is Locked, unable to convert at this time"
             Return False
@@ -391,6 +394,8 @@ Partial Public Class JFLtoASCII
             swCSV.Close()
             Return True
         Catch
+            If srJFL IsNot Nothing Then srJFL.Close()
+            swCSV.Close()
             If iPRIstep = 1 Then sErrorMsg = "Input " + sJFL + " is Locked, unable to convert at this time"
             If iPRIstep = 2 Then sErrorMsg = "Output " + sCSV + " is Locked, unable to convert at this time"
             Return False
@@ -399,8 +404,9 @@ Partial Public Class JFLtoASCII
 
     ''' <summary>
     ''' Reads only the first line. Each column not starting with "_" becomes a Text field of length
-    ''' 32. The split is on a plain comma, so a quoted header containing a comma is split. An empty
-    ''' file returns False before the output is created.
+    ''' 32, under a Point header named after the form file. The split is on a plain comma, so a
+    ''' quoted header containing a comma is split. An empty file returns False before the output is
+    ''' created.
     ''' </summary>
     Public Function ConvertCSVtoFormDefinition(ByVal sCSVFile As String, ByVal sForm As String) As Boolean
         Dim srCSV As New StreamReader(sCSVFile)
@@ -408,6 +414,8 @@ Partial Public Class JFLtoASCII
         srCSV.Close()
         If sHeader Is Nothing Then Return False
         Dim swJSON As New StreamWriter(sForm)
+        swJSON.WriteLine("{FeatureType:" + Chr(34) + "Point" + Chr(34) + ",FeatureStyling:" + Chr(34) + "Blue,4" + Chr(34) + ",Preview:" + Chr(34) + "_FOID" + Chr(34) + ",FeatureShortName:" + Chr(34) + Path.GetFileNameWithoutExtension(sForm).Substring(0, 1) + Chr(34) + "},")
+        swJSON.WriteLine("[")
         Dim asHeaders As String() = sHeader.Split(",")
         For Each sField In asHeaders
             sField = sField.Replace(Chr(34), "")
@@ -534,7 +542,7 @@ Partial Public Class JFLtoASCII
         Dim dMin As Double = getCSVFieldN(3, sLine, ",")
         Dim dMax As Double = getCSVFieldN(4, sLine, ",")
         Dim sDefault As String = getCSVField(5, sLine, ",").Trim
-        If getCSVField(6, sLine, ",") = "required" Then bMandatory = True
+        If getCSVField(6, sLine, ",").Trim = "required" Then bMandatory = True
         Dim sTidyName As String = getCSVField(7, sLine, ",").Replace(Chr(34), "").Trim
         If sTidyName = sFieldName Then
             sTidyName = ""
@@ -599,7 +607,7 @@ Partial Public Class JFLtoASCII
 
     Public Function ConvertTXTtoFormDefinition(ByVal sTXTFile As String, ByVal sForm As String) As Boolean
         'read extended ascii
-        Dim oLines As List(Of String) = File.ReadAllLines(sTXTFile, UTF7).ToList
+        Dim oLines As List(Of String) = File.ReadAllLines(sTXTFile, GetEncoding("iso-8859-1")).ToList
         Dim swJSON As StreamWriter = Nothing
         Dim bFeatureRecordStarted As Boolean = False
         Do

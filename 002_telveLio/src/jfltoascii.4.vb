@@ -14,7 +14,7 @@ Partial Public Class JFLtoASCII
         'At the moment just driving using the kmlid (very unsophisteciated)
         'Only creates new forms (no updates)
         '*******************************************************************************
-        Dim myListBufferStage1 As List(Of String) = IO.File.ReadAllLines(sTXTFile, System.Text.Encoding.UTF7).ToList
+        Dim myListBufferStage1 As List(Of String) = IO.File.ReadAllLines(sTXTFile, System.Text.Encoding.GetEncoding("iso-8859-1")).ToList
         Dim swForm As System.IO.StreamWriter = Nothing
         Dim sClass As String = ""
         Dim iFields As Integer = 0
@@ -48,7 +48,7 @@ Partial Public Class JFLtoASCII
                     End If
 
                     If sNewClass <> "" Then
-                        ' If the user declines, sClass stays empty and rows of that class are
+                        ' If the user declines, no form is opened and rows of that class are
                         ' ignored until the class changes.
                         If MsgBox("Create '" & sNewClass & "' Form", vbYesNo) = MsgBoxResult.Yes Then
                             Dim sStyle As String = ""
@@ -80,13 +80,13 @@ Partial Public Class JFLtoASCII
                             Dim sHdr As String = "{FeatureType:""" & sFeature & """,FeatureStyling:""" & sStyle & """,Preview:""_FOID"",FeatureShortName:""" & sNewClass.Substring(0, 1) & """},"
                             swForm.WriteLine(sHdr)
                             swForm.WriteLine("[")
-                            sClass = sNewClass
                         End If
+                        sClass = sNewClass
                         iFields = 0
                     End If
                 End If
 
-                If sClass <> "" Then
+                If Not swForm Is Nothing Then
                     Dim sField As String = pelritoUtils.getCSVField(1, sLine, vbTab).Replace("""", "").Trim
                     Dim sDBaseType As String = pelritoUtils.getCSVField(2, sLine, vbTab).Trim
                     Dim sDBaseLen As String = pelritoUtils.getCSVField(3, sLine, vbTab).Trim
@@ -229,7 +229,7 @@ Partial Public Class JFLtoASCII
             End If
 
             'Save where we are in case when get to examine single field values
-            main_pos = main_pos + sJFLLine.Length + 2
+            main_pos = main_pos + 1
 
             'Get the feature class
             Dim sFeatureClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sJFLLine)
@@ -269,19 +269,17 @@ Partial Public Class JFLtoASCII
                     Dim myKMTfields As List(Of String) = pelritoUtils.ExtractJSONFieldNames(sLine)
 
                     'Write out a standard form header
-                    If bMulti Or bExtended Then
-                        Dim sFeature As String = "Point"
-                        ' The geometry type comes from _GEOM of the first feature of the class.
-                        ' Anything other than LINESTRING or POLYGON is a Point.
-                        If sGEOM.StartsWith("LINESTRING") Then sFeature = "Linear"
-                        If sGEOM.StartsWith("POLYGON") Then sFeature = "Area"
-                        Dim sHDR As String = """FeatureShortName"":""" & sFeatureClass.Substring(0, 1) & ""","
-                        sHDR = sHDR & """FeatureType"":""" & sFeature & ""","
-                        sHDR = sHDR & """FeatureStyling"":""Blue,1"","
-                        sHDR = sHDR & """MapAnno"":""0"""
-                        sHDR = "{" & sHDR & "},"
-                        sw.Write(sHDR & Environment.NewLine & "[" & Environment.NewLine)
-                    End If
+                    Dim sFeature As String = "Point"
+                    ' The geometry type comes from _GEOM of the first feature of the class.
+                    ' Anything other than LINESTRING or POLYGON is a Point.
+                    If sGEOM.StartsWith("LINESTRING") Then sFeature = "Linear"
+                    If sGEOM.StartsWith("POLYGON") Then sFeature = "Area"
+                    Dim sHDR As String = """FeatureShortName"":""" & sFeatureClass.Substring(0, 1) & ""","
+                    sHDR = sHDR & """FeatureType"":""" & sFeature & ""","
+                    sHDR = sHDR & """FeatureStyling"":""Blue,1"","
+                    sHDR = sHDR & """MapAnno"":""0"""
+                    sHDR = "{" & sHDR & "},"
+                    sw.Write(sHDR & Environment.NewLine & "[" & Environment.NewLine)
 
                     For Each sField As String In myKMTfields
                         ' Prefix tests are case-sensitive. They drop system fields (leading
@@ -301,10 +299,13 @@ Partial Public Class JFLtoASCII
 
                         IntelligentFieldExamination(srJFL, sFeatureClass, sField, sType, sList)
                         ' IntelligentFieldExamination rewinds this same reader and reads it to the
-                        ' end, so seek back to just after the current line. DiscardBufferedData
-                        ' drops text already buffered from the old position.
-                        srJFL.BaseStream.Seek(main_pos, IO.SeekOrigin.Begin)
+                        ' end, so rewind it and read past the main_pos lines already read.
+                        ' DiscardBufferedData drops text already buffered from the old position.
+                        srJFL.BaseStream.Seek(0, IO.SeekOrigin.Begin)
                         srJFL.DiscardBufferedData()
+                        For iLine As Long = 1 To main_pos
+                            srJFL.ReadLine()
+                        Next
 
                         ' Text fields get a fixed length of 32.
                         If sType = "Text" Then sField_text = "{FieldName:""" & sField & """,FieldType:""Text"",FieldLength:""32""},"
@@ -533,7 +534,7 @@ Partial Public Class JFLtoASCII
             r.Close()
             ' Numbered placeholders of poles that never appeared, up to 9, are blanked using the
             ' columns of the last feature read.
-            If iPoleCounter > 1 And Not myColumns Is Nothing Then
+            If Not myColumns Is Nothing Then
                 Do Until iPoleCounter >= 9
                     iPoleCounter = iPoleCounter + 1
                     For Each sColumn As String In myColumns
@@ -545,6 +546,7 @@ Partial Public Class JFLtoASCII
             IO.File.WriteAllText(sHTMLout, sHTML)
             Return True
         Catch
+            If r IsNot Nothing Then r.Close()
             ' iState is already 1 before anything in the Try can fail, so every read, replace or
             ' write failure gets this message. A failure reading the template above the Try is not
             ' caught here.
@@ -630,8 +632,9 @@ Partial Public Class JFLtoASCII
     ''' sHTML is the output file path. Errors are only written to the console and reported as False.
     ''' </summary>
     Public Function ConvertJFLtoHTMLTable(sJFL As String, ByRef sHTML As String, iLimitRows As Integer) As Boolean
+        Dim sw As System.IO.StreamWriter = Nothing
         Try
-            Dim sw As System.IO.StreamWriter = New IO.StreamWriter(sHTML)
+            sw = New IO.StreamWriter(sHTML)
             Dim bAlternative As Boolean = False
             WriteHTMLPageHeader(sw)
 
@@ -664,6 +667,7 @@ Partial Public Class JFLtoASCII
             sw.WriteLine("</html>")
             sw.Close()
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Console.WriteLine(ex.Message)
             Return False
         End Try
@@ -754,11 +758,11 @@ Partial Public Class JFLtoASCII
         If sGEOM.StartsWith("POLYGON") Then bIsRegion = True
         If sGEOM.StartsWith("LINESTRING") Then bIsPline = True
 
-        ' Points use default number formatting while vertices use three decimals; both follow the
-        ' current culture's decimal separator. Other geometry gives "".
+        ' Points use default number formatting while vertices use three decimals; both use a
+        ' decimal point whatever the culture. Other geometry gives "".
         If sGEOM.StartsWith("POINT") Then
             Dim myPoint As pelritoMaths.dPT3d = pelritoMaths.WKTtoPT(sGEOM)
-            sMIFline = "Point " & myPoint.X & " " & myPoint.Y & Environment.NewLine
+            sMIFline = "Point " & myPoint.X.ToString(CultureInfo.InvariantCulture) & " " & myPoint.Y.ToString(CultureInfo.InvariantCulture) & Environment.NewLine
             sMIFline = sMIFline & "    " & sStyle
         ElseIf bIsRegion Or bIsPline Then
             Dim myPTS As New List(Of pelritoMaths.dPT3d)
@@ -771,7 +775,7 @@ Partial Public Class JFLtoASCII
                 sMIFline = "Pline " & iPts & Environment.NewLine
             End If
             For Each myPT As pelritoMaths.dPT3d In myPTS
-                sMIFline = sMIFline & myPT.X.ToString("0.000") & " " & myPT.Y.ToString("0.000") & Environment.NewLine
+                sMIFline = sMIFline & myPT.X.ToString("0.000", CultureInfo.InvariantCulture) & " " & myPT.Y.ToString("0.000", CultureInfo.InvariantCulture) & Environment.NewLine
             Next
             sMIFline = sMIFline & "    " & sStyle
         End If
