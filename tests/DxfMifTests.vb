@@ -112,6 +112,7 @@ Public Class DxfMifTests
             "0", "TEXT", "8", "Notes", "10", "700001", "20", "700002", "40", "2.5", "1", "Hello", "50", "45",
             "0", "DIMENSION", "8", "Dims", "10", "700010", "20", "700000", "11", "700005", "21", "700001", "13", "700000", "23", "700000", "14", "700010", "24", "700000",
             "0", "POINT", "8", "Sheet", "10", "50", "20", "60",
+            "0", "MTEXT", "8", "Point", "10", "700003", "20", "700004", "1", "Note",
             "0", "ENDSEC", "0", "EOF", ""}))
         Assert.True(New telveLio.JFLtoASCII().ConvertDXFtoJFL(sDXF, sJFL, "me"))
         Dim lFeatures As List(Of String) = Features(sJFL)
@@ -128,6 +129,36 @@ Public Class DxfMifTests
         Assert.Equal("Hello", pelritoUtils.ExtractJSONfield("TEXTSTR", lFeatures(7)))
         Assert.Equal("45.0", pelritoUtils.ExtractJSONfield("TEXTROT", lFeatures(7)))
         Assert.Equal("LINESTRING(700005.000 700001.000 0.000,700000.000 700000.000 0.000)", sGeom(8))
+        ' A file that ends inside an entity fails and leaves both files free.
+        File.WriteAllText(sDXF, String.Join(vbCrLf, {"0", "SECTION", "2", "ENTITIES", "0", "POINT", "8", "Poles", "10"}))
+        Assert.False(New telveLio.JFLtoASCII().ConvertDXFtoJFL(sDXF, sJFL, "me"))
+        File.Open(sDXF, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
+        File.Open(sJFL, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
+    End Sub
+
+    <Fact>
+    Public Sub DxfReaderOnOneCadLayerBendsBulgesAndKeepsTextLayer()
+        NewDaldarix("USESINGLECADLAYER=1")
+        Dim sFolder As String = NewFolder(), sDXF As String = Path.Combine(sFolder, "in.dxf"), sJFL As String = Path.Combine(sFolder, "in.jfl")
+        ' An open line whose second segment is a half circle, and a closed square with one corner
+        ' rounded by a quarter circle; the text keeps its layer as the lines do.
+        File.WriteAllText(sDXF, String.Join(vbCrLf, {"0", "SECTION", "2", "ENTITIES",
+            "0", "LWPOLYLINE", "8", "Kerb", "70", "0", "10", "700000", "20", "700000", "10", "700010", "20", "700000", "42", "1",
+            "10", "700010", "20", "700010", "10", "700000", "20", "700010",
+            "0", "LWPOLYLINE", "8", "Plot", "70", "1", "10", "700000", "20", "700000", "10", "700008", "20", "700000", "42", "0.414213562373095",
+            "10", "700010", "20", "700002", "10", "700010", "20", "700010", "10", "700000", "20", "700010",
+            "0", "TEXT", "8", "Notes", "10", "700001", "20", "700002", "1", "Hello",
+            "0", "ENDSEC", "0", "EOF", ""}))
+        Assert.True(New telveLio.JFLtoASCII().ConvertDXFtoJFL(sDXF, sJFL, "me"))
+        Dim sGeom() As String = Field("_GEOM", Features(sJFL))
+        Assert.Equal({"Kerb_Wideline", "Plot_WidePoly", "Notes"}, Field("CADLayer", Features(sJFL)))
+        Dim lLine As New List(Of pelritoMaths.dPT3d), lPlot As New List(Of pelritoMaths.dPT3d)
+        Assert.Equal(4 + 35, pelritoMaths.WKTtoPTS(sGeom(0), lLine))
+        Assert.Equal({"700000.000 700000.000 0.000", "700010.000 700000.000 0.000", "700015.000 700005.000 0.000", "700010.000 700010.000 0.000", "700000.000 700010.000 0.000"},
+                     {lLine(0).asWKTcoord, lLine(1).asWKTcoord, lLine(19).asWKTcoord, lLine(37).asWKTcoord, lLine(38).asWKTcoord})
+        Assert.Equal(6 + 17, pelritoMaths.WKTtoPTS(sGeom(1), lPlot))
+        Assert.Equal({"700000.000 700000.000 0.000", "700008.000 700000.000 0.000", "700009.414 700000.586 0.000", "700010.000 700002.000 0.000", "700000.000 700000.000 0.000"},
+                     {lPlot(0).asWKTcoord, lPlot(1).asWKTcoord, lPlot(10).asWKTcoord, lPlot(19).asWKTcoord, lPlot(22).asWKTcoord})
     End Sub
 
     <Fact>

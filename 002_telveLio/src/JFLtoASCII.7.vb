@@ -509,6 +509,7 @@ Partial Public Class JFLtoASCII
             Dim sMasterFile = "C:\DaldaRix\masterconsoledata\" & sProjName & " Daldarix\Forms\" & sClass & ".jsn"
             If Not File.Exists(sMasterFile) Then
                 sLastINIClass = sClass
+                sJSON = ""
                 Return "Blue,3"
             End If
             sJSON = ReadCompleteFile(sMasterFile)

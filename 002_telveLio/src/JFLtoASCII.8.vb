@@ -103,6 +103,7 @@ Partial Public Class JFLtoASCII
                 sb.Append(ProcessSingleRecord2(sClass, sGEOM, s, iDBEntitiyNumber))
             End If
         Next
+        srJFL.Close()
         sOutput = sb.ToString
         ' Drops the final two characters of the joined entity text. Output of 2 characters or
         ' fewer is left as is.
@@ -288,6 +289,7 @@ Partial Public Class JFLtoASCII
         Dim bnewPoint As Boolean = False
         Dim bIsClosed As Boolean = False
         Dim dRad As Double = 0
+        Dim lstBulge As New List(Of Double)
         Dim sTmpLayer As String = ""
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String
@@ -317,10 +319,12 @@ Partial Public Class JFLtoASCII
                     bIsClosed = True
                 End If
             End If
-            ' Only the last bulge read is kept, and it applies to the whole polyline.
-            If sNextLine = "42" Then dRad = ToDouble(sValue)
+            ' A bulge follows its vertex and bends the segment from it; dRad sums them, so it is
+            ' not zero when any segment bends.
+            If sNextLine = "42" Then dRad += Abs(ToDouble(sValue)) : lstBulge(lstBulge.Count - 1) = ToDouble(sValue)
             If bnewPoint Then
                 lstPoints.Add(New pelritoMaths.dPT3d(dx, dy, 0))
+                lstBulge.Add(0)
                 bnewPoint = False
             End If
         End While
@@ -350,29 +354,28 @@ Partial Public Class JFLtoASCII
         If dRad <> 0 Then
             Dim dStartang, dEndAng As Double
             Dim x, y As Double
-            dStartang = pelritoMaths.GetBearing(lstPoints.First.X, lstPoints.First.Y, lstPoints.Last.X, lstPoints.Last.Y)
-            dEndAng = pelritoMaths.GetBearing(lstPoints.Last.X, lstPoints.Last.Y, lstPoints.First.X, lstPoints.First.Y)
-            Dim ptCent As New pelritoMaths.dPT3d((lstPoints.First.X + lstPoints.Last.X) / 2,
-                                             (lstPoints.First.Y + lstPoints.Last.Y) / 2,
-                                             (lstPoints.First.Z + lstPoints.Last.Z) / 2)
-
-            Dim dFullRad As Double = pelritoMaths.GetDist(lstPoints.First.X, lstPoints.First.Y, lstPoints.Last.X, lstPoints.Last.Y) / 2
-            If dRad > 0 Then
-                If dEndAng < dStartang Then dEndAng += 2 * PI
-            End If
-            If dRad < 0 Then
-                Dim dSwap As Double = dEndAng
-                dEndAng = dStartang
-                dStartang = dSwap
-                If dEndAng < dStartang Then dEndAng += 2 * PI
-            End If
-            lstPoints.Clear()
-            Dim dAng As Double = dStartang
-            While dAng < dEndAng
-                pelritoMaths.BrgDistCalc2D(ptCent.X, ptCent.Y, dAng, dFullRad, x, y)
-                lstPoints.Add(New pelritoMaths.dPT3d(x, y, ptCent.Z))
-                dAng += pelritoMaths.asRads(5)
-            End While
+            Dim lstCurve As New List(Of pelritoMaths.dPT3d)
+            ' A vertex's bulge bends the segment to the next vertex into an arc, with a point about
+            ' every 5 degrees. The bulge is the tangent of a quarter of the arc's angle, positive
+            ' anticlockwise; the centre lies off the chord, and bearings from it sweep the angle.
+            For i As Integer = 0 To lstPoints.Count - 2
+                lstCurve.Add(lstPoints(i))
+                If lstBulge(i) <> 0 Then
+                    dEndAng = 4 * Atan(lstBulge(i))
+                    Dim dFullRad As Double = pelritoMaths.GetDist(lstPoints(i).X, lstPoints(i).Y, lstPoints(i + 1).X, lstPoints(i + 1).Y) / 2 / Sin(Abs(dEndAng) / 2)
+                    dStartang = pelritoMaths.GetBearing(lstPoints(i).X, lstPoints(i).Y, lstPoints(i + 1).X, lstPoints(i + 1).Y) - Sign(dEndAng) * PI / 2 + dEndAng / 2
+                    Dim ptCent As New pelritoMaths.dPT3d(0, 0, 0)
+                    pelritoMaths.BrgDistCalc2D(lstPoints(i).X, lstPoints(i).Y, dStartang, dFullRad, ptCent.X, ptCent.Y)
+                    dStartang += PI
+                    Dim iSteps As Integer = CInt(Abs(dEndAng) / pelritoMaths.asRads(5))
+                    For k As Integer = 1 To iSteps - 1
+                        pelritoMaths.BrgDistCalc2D(ptCent.X, ptCent.Y, dStartang - dEndAng * k / iSteps, dFullRad, x, y)
+                        lstCurve.Add(New pelritoMaths.dPT3d(x, y, ptCent.Z))
+                    Next
+                End If
+            Next
+            lstCurve.Add(lstPoints.Last)
+            lstPoints = lstCurve
         End If
 
         sWKT = pelritoMaths.PolyLinetoWKT(lstPoints, bIsClosed)

@@ -344,7 +344,7 @@ Partial Public Class JFLtoASCII
             End If
 
             If x13 > 0 And y13 > 0 Then
-                lstTick.Add(New dPT3d(x, y, 0))
+                lstTick.Add(New dPT3d(x13, y13, 0))
             End If
 
         End If
@@ -532,8 +532,8 @@ Partial Public Class JFLtoASCII
         Dim sExtra As String = ""
 
         If _bUseSingleCADLayer Then
-            If _bRemove2DLayerPrefix = True And sLayer.StartsWith("2D_") Then
-                sLayer = sLayer.Substring(3)
+            If _bRemove2DLayerPrefix = True AndAlso sCADLayer IsNot Nothing AndAlso sCADLayer.StartsWith("2D_") Then
+                sCADLayer = sCADLayer.Substring(3)
             End If
             sExtra = "," & mkJSONpair("CADLayer", sCADLayer)
             sLayer = "CADLayer_Text"
@@ -552,6 +552,7 @@ Partial Public Class JFLtoASCII
                     "," & mkJSONpair("TEXTSTR", sText) & _
                     "," & mkJSONpair("TEXTHGT", dTextHeight.ToString("0.0")) & _
                     "," & mkJSONpair("TEXTROT", dRot.ToString("0.0")) & _
+                    sExtra & _
                     "},"
 
         Return sResult
@@ -675,9 +676,11 @@ Partial Public Class JFLtoASCII
             _bUseSingleCADLayer = True
         End If
 
+        Dim sr As StreamReader = Nothing
+        Dim sw As StreamWriter = Nothing
         Try
-            Dim sr As StreamReader = New StreamReader(sDXF)  ' Write to file and close
-            Dim sw As StreamWriter = New StreamWriter(sJFL)
+            sr = New StreamReader(sDXF)  ' Write to file and close
+            sw = New StreamWriter(sJFL)
 
             sw.WriteLine(mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), sUser, ""))
 
@@ -697,8 +700,9 @@ Partial Public Class JFLtoASCII
                     End If
                 Else
                     Dim ret As String = ""
-                    ' Every line is tested as an entity name; each converter returns with the
-                    ' stream positioned on the next entity's name.
+                    ' Each line is tested as an entity name, but a group code other than 0 has its
+                    ' value read with it below. Each converter returns with the stream on the next
+                    ' entity's name, POLYLINE on the pairs of its SEQEND.
                     If sLine.Trim.ToUpper = "POINT" Then
                         ret = ConvertSingleDXFPoint(lFOID, sr)
                     ElseIf sLine.Trim.ToUpper = "INSERT" Then
@@ -723,6 +727,8 @@ Partial Public Class JFLtoASCII
                         ret = ConvertSingleDXFText(lFOID, sr)
                     ElseIf sLine.Trim.ToUpper = "ENDSEC" Then
                         bSEC = False
+                    ElseIf sLine.Trim <> "0" And IsNumeric(sLine) Then
+                        sr.ReadLine()
                     End If
 
                     If ret <> "" Then
@@ -749,6 +755,8 @@ Partial Public Class JFLtoASCII
             ' Any exception ends up here, including running out of lines inside an entity, and is
             ' reported as a locked file; the method then returns False.
             AddProgress(sDXF & " Is Locked, unable To convert at this time")
+            If sr IsNot Nothing Then sr.Close()
+            If sw IsNot Nothing Then sw.Close()
         End Try
 
         Return False
