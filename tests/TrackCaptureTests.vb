@@ -151,6 +151,9 @@ Public Class TrackCaptureTests
         Assert.Equal({"270.000", "1", "2", "12", "run2/Proj_Run", "MX8", "-1"}, {"heading", "pitch", "roll", "PanoNum", "PanoBatch", "pointcloud", "VehConf"}.Select(Function(s) F(s, sRow)).ToArray)
         Assert.Equal("BD_run2\BD_Proj_Run_0012.JPG", F("BD", sRow).Replace("/", "\"))
         Assert.Equal("15", F("PanoNum", Lines(sD & "/out/run2.jfl")(2)))
+        File.WriteAllLines(sD & "/run3.csv", File.ReadAllLines(sD & "/run2.csv").Select(Function(s) """" & s.Replace(",", """,""") & """"))
+        Assert.True(New JFLtoASCII().ConvertMX7toJFL(sD & "/run3.csv", sD & "/out/run3.jfl", "me", False))
+        Assert.Equal({"POINT(715830.100 734697.200 12.500)", "270.000", "12"}, {"_GEOM", "heading", "PanoNum"}.Select(Function(s) F(s, Lines(sD & "/out/run3.jfl")(1))).ToArray)
 
         Dim sF = sD & "/Client/Proj/x/Road/Dir"
         Directory.CreateDirectory(sF)
@@ -237,5 +240,12 @@ Public Class TrackCaptureTests
         Assert.False(oJ.ConvertPegasustoJFL(sD & "/none.csv", sD & "/out/c.jfl", "me", False))
         Assert.False(oJ.ConvertPegasustoJFL2(sD & "/none.csv", sD & "/out/d.jfl", "me", False))
         Assert.Equal(4, lMsgs.Where(Function(s) s = sD & "/none.csv is Locked, unable to convert at this time").Count)
+        ' A run that fails later (seconds in microseconds, or an output that cannot be opened) leaves both files closed.
+        File.WriteAllLines(sD & "/us.csv", {"T3DFrameNo,GpsSeconds,X-Sensor,Y-Sensor", "1,1272000017000000,715830,734697"})
+        Assert.False(oJ.ConvertMX7toJFL(sD & "/us.csv", sD & "/out/us.jfl", "me", False))
+        Assert.Single(Lines(sD & "/out/us.jfl"))
+        Directory.CreateDirectory(sD & "/out/dir.jfl")
+        Assert.False(oJ.ConvertMX7toJFL(sD & "/us.csv", sD & "/out/dir.jfl", "me", False))
+        File.AppendAllText(sD & "/us.csv", "")
     End Sub
 End Class

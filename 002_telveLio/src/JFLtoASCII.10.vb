@@ -11,10 +11,10 @@ Partial Public Class JFLtoASCII
         sClassName = System.IO.Path.GetFileNameWithoutExtension(sLOG)
         Dim iFOID As Int64 = pelritoUtils.GenerateStartingFOID
 
+        Dim sr As System.IO.StreamReader = Nothing
+        Dim sw As System.IO.StreamWriter = Nothing
         Try
-            Dim sr As System.IO.StreamReader
             sr = New System.IO.StreamReader(sLOG)
-            Dim sw As System.IO.StreamWriter
             sw = New System.IO.StreamWriter(sJFL)
             sw.WriteLine(ExportHelper.mkJobHeader(System.IO.Path.GetFileNameWithoutExtension(sJFL), _sDefaultClass, ""))
 
@@ -53,10 +53,13 @@ Partial Public Class JFLtoASCII
             sr.Close()
             sw.Close()
 
-            ' Any exception ends in the default False return, with sErrorMsg left unchanged.
+            ' Any exception closes both files and ends in the default False return, with its
+            ' message in sErrorMsg.
             Return True
-        Catch
-
+        Catch eX As Exception
+            sErrorMsg = eX.Message
+            If sr IsNot Nothing Then sr.Close()
+            If sw IsNot Nothing Then sw.Close()
         End Try
     End Function
     ''' <summary>
@@ -147,10 +150,10 @@ Partial Public Class JFLtoASCII
 
         Dim iFOID As Int64 = pelritoUtils.GenerateStartingFOID
 
+        Dim sr As System.IO.StreamReader = Nothing
+        Dim sw As System.IO.StreamWriter = Nothing
         Try
-            Dim sr As System.IO.StreamReader
             sr = New System.IO.StreamReader(sXML)
-            Dim sw As System.IO.StreamWriter
             sw = New System.IO.StreamWriter(sJFL)
             sw.WriteLine(ExportHelper.mkJobHeader(System.IO.Path.GetFileNameWithoutExtension(sJFL), "FastMap Office", ""))
 
@@ -204,8 +207,10 @@ Partial Public Class JFLtoASCII
             sr.Close()
             sw.Close()
             Return True
-        Catch
-
+        Catch eX As Exception
+            sErrorMsg = eX.Message
+            If sr IsNot Nothing Then sr.Close()
+            If sw IsNot Nothing Then sw.Close()
         End Try
     End Function
     Private Sub ExportLogPoint(sw As System.IO.StreamWriter, ByRef myCoordSys As fenveNia.DesktopCoordSysConverter, slat As String, slon As String, stime As String)

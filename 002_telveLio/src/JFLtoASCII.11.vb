@@ -366,14 +366,16 @@ Partial Public Class JFLtoASCII
 
 
         ' iStep records progress. Only a failure while opening the CSV (step 1) is reported as
-        ' locked. Later failures just return False.
+        ' locked. Later failures close both files and return False.
+        Dim srCSV As StreamReader = Nothing
+        Dim swJFL As StreamWriter = Nothing
         Try
 
             iStep = 1
-            Dim srCSV As StreamReader = New StreamReader(sCSV, System.Text.Encoding.ASCII)
+            srCSV = New StreamReader(sCSV, System.Text.Encoding.ASCII)
             iStep = 2
 
-            Dim swJFL As StreamWriter = New StreamWriter(sJFL)
+            swJFL = New StreamWriter(sJFL)
 
             ' sUser may carry "user,reference", which is split into the two parts.
             If sUser.Contains(",") Then
@@ -400,9 +402,8 @@ Partial Public Class JFLtoASCII
 
                 'Supporting CSV in MX8 Files
                 If srLine.StartsWith(Chr(34)) Then
-                    ' Trim removes quotes only at the ends of the whole line. Inner quoted fields
-                    ' remain.
-                    srLine = srLine.Trim(Chr(34))
+                    ' Every quote is removed, and commas inside quoted fields become ";".
+                    srLine = RemoveQuotes(srLine)
                 End If
 
                 ' The first non-empty line is taken as the header, and every later line is a data
@@ -457,6 +458,8 @@ Partial Public Class JFLtoASCII
             If iStep = 1 Then
                 AddProgress(sCSV & " is Locked, unable to convert at this time")
             End If
+            If srCSV IsNot Nothing Then srCSV.Close()
+            If swJFL IsNot Nothing Then swJFL.Close()
         End Try
 
         Return False
@@ -490,13 +493,15 @@ Partial Public Class JFLtoASCII
         Dim iStep As Integer = 0
         Dim sUserReference As String = ""
 
+        Dim srCSV As StreamReader = Nothing
+        Dim swJFL As StreamWriter = Nothing
         Try
 
             iStep = 1
-            Dim srCSV As StreamReader = New StreamReader(sCSV, System.Text.Encoding.ASCII)
+            srCSV = New StreamReader(sCSV, System.Text.Encoding.ASCII)
             iStep = 2
 
-            Dim swJFL As StreamWriter = New StreamWriter(sJFL)
+            swJFL = New StreamWriter(sJFL)
 
             If sUser.Contains(",") Then
                 sUserReference = pelritoUtils.getCSVField(1, sUser, ",")
@@ -553,6 +558,8 @@ Partial Public Class JFLtoASCII
             If iStep = 1 Then
                 AddProgress(sCSV & " is Locked, unable to convert at this time")
             End If
+            If srCSV IsNot Nothing Then srCSV.Close()
+            If swJFL IsNot Nothing Then swJFL.Close()
         End Try
 
         Return False
@@ -688,8 +695,9 @@ Partial Public Class JFLtoASCII
         Dim sPanoFolder As String = ""
 
         ' lastPt is Static, so it keeps the previous row's point between calls. It is updated at
-        ' the end of each row.
+        ' the end of each row, and goes back to (0,0) at a file's first row (iPanoNum 1).
         Static lastPt As dPT3d = New dPT3d(0, 0, 0)
+        If iPanoNum = 1 Then lastPt = New dPT3d(0, 0, 0)
 
         sCSV = pelritoUtils.ReplaceExtendedChars(sCSV)
         If pelritoUtils.ContainsUnicodeCharacter(sCSV) = True Then pelritoUtils.ShowError("Problem CSV Line:" & sCSV)
@@ -780,8 +788,8 @@ Partial Public Class JFLtoASCII
         Next
 
         ' Any HEADING or Start angle value read above is replaced here by the bearing from the
-        ' previous row's point to this one, converted with asDegs. For the first row converted in
-        ' the process, the bearing is taken from (0,0).
+        ' previous row's point to this one, converted with asDegs. For the first row of each file,
+        ' the bearing is taken from (0,0).
         heading = pelritoMaths.asDegs(pelritoMaths.GetBearing(lastPt.X, lastPt.Y, x, y))
 
         sJSON = sJSON & pelritoUtils.mkJSONpair("Alt", z.ToString("0.000")) & ","

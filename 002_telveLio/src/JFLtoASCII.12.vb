@@ -28,12 +28,14 @@ Partial Public Class JFLtoASCII
         Dim sCloudID As String = ""
 
         ' Only a failure while opening the CSV (stage 1) reports the file as locked. Any other
-        ' exception makes the function return False without a message.
+        ' exception closes both files and makes the function return False without a message.
+        Dim reader As StreamReader = Nothing
+        Dim writer As StreamWriter = Nothing
         Try
             iStage = 1
-            Dim reader As New StreamReader(sCSV, Encoding.ASCII)
+            reader = New StreamReader(sCSV, Encoding.ASCII)
             iStage = 2
-            Dim writer As New StreamWriter(sJFL)
+            writer = New StreamWriter(sJFL)
 
             ' A user value of the form "user,cloud" is split here. Otherwise the cloud ID in the
             ' job header stays empty.
@@ -80,6 +82,8 @@ Partial Public Class JFLtoASCII
             If iStage = 1 Then
                 AddProgress(sCSV + " is Locked, unable to convert at this time")
             End If
+            If reader IsNot Nothing Then reader.Close()
+            If writer IsNot Nothing Then writer.Close()
         End Try
     End Function
 
@@ -133,11 +137,13 @@ Partial Public Class JFLtoASCII
         Dim iStage = 0
         Dim sCloudID2 As String = ""
 
+        Dim reader As StreamReader = Nothing
+        Dim writer As StreamWriter = Nothing
         Try
             iStage = 1
-            Dim reader As New StreamReader(sCSV, Encoding.ASCII)
+            reader = New StreamReader(sCSV, Encoding.ASCII)
             iStage = 2
-            Dim writer As New StreamWriter(sJFL)
+            writer = New StreamWriter(sJFL)
 
             ' Here the user and the header cloud ID are separated by "~", not ",".
             If sUser.Contains("~") Then
@@ -181,6 +187,8 @@ Partial Public Class JFLtoASCII
             If iStage = 1 Then
                 AddProgress(sCSV + " is Locked, unable to convert at this time")
             End If
+            If reader IsNot Nothing Then reader.Close()
+            If writer IsNot Nothing Then writer.Close()
         End Try
 
     End Function
