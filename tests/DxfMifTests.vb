@@ -188,6 +188,24 @@ Public Class DxfMifTests
     End Sub
 
     <Fact>
+    Public Sub MidRowsStayWithTheirObjects()
+        NewDaldarix("IMPORTCSVFEATURE=Duct")
+        Dim sFolder As String = NewFolder(), sMID As String = Path.Combine(sFolder, "in.MID"), sJFL As String = Path.Combine(sFolder, "in.jfl")
+        ' Objects the reader does not take still use up their MID row.
+        File.WriteAllText(Path.ChangeExtension(sMID, ".MIF"), String.Join(vbLf, {"Columns 1", "  Name Char(20)", "Data", "Point 700000 700000",
+            "Text ""label""", "  700001 700001 700002 700002", "Rect 700000 700000 700010 700010", "Point 700005 700005", ""}))
+        File.WriteAllText(sMID, String.Join(vbLf, {"a", "b", "c", "d", ""}))
+        Assert.True(New telveLio.JFLtoASCII().ConvertMIDMIFtoJFL(sMID, sJFL, "me"))
+        Assert.Equal({"a", "d"}, Field("Name", Features(sJFL)))
+        ' A MID that ends inside a quoted value.
+        File.WriteAllText(Path.Combine(sFolder, "open.MIF"), String.Join(vbLf, {"Columns 1", "  Name Char(20)", "Data", "Point 700000 700000", ""}))
+        File.WriteAllText(Path.Combine(sFolder, "open.MID"), """ab" & vbLf)
+        Dim oRun As Task(Of Boolean) = Task.Run(Function() New telveLio.JFLtoASCII().ConvertMIDMIFtoJFL(Path.Combine(sFolder, "open.MID"), sJFL, "me"))
+        Assert.True(oRun.Wait(20000) AndAlso oRun.Result)
+        Assert.Equal({"ab"}, Field("Name", Features(sJFL)))
+    End Sub
+
+    <Fact>
     Public Sub ViewerLinkTakesLatLngThroughItm()
         NewDaldarix("GPSPROJECTION=ITM", "EXPORTCOMPANY=acme", "COMPANYTOKEN=tok")
         Dim sURL As String = New telveLio.JFLtoASCII().BuildEXURL("715830", "734697")
@@ -214,6 +232,19 @@ Public Class DxfMifTests
         Assert.Equal({"12.500", "12", "05", "2021", ""}, {sRow(16), sRow(23), sRow(24), sRow(25), sRow(26)})
         ' Without a date stamp the row stops after the fixed columns.
         Assert.Equal(24, sLines(2).Split(","c).Length)
+        ' An output that cannot be made leaves the JFL free.
+        Assert.False(New telveLio.JFLtoASCII().ConvertJFLtoSurveyCert(MakeJFL(sFolder), Path.Combine(sFolder, "no", "cert.csv"), sErr))
+        File.WriteAllText(Path.Combine(sFolder, "job.jfl"), "")
+    End Sub
+
+    <Fact>
+    Public Sub GreenTeeAnnotationFillsEveryTextValue()
+        File.WriteAllText(Path.Combine(NewDaldarix(), "K-DXFannotationExtra.TXT"), "")
+        Dim sFolder As String = NewFolder(), sJFL As String = Path.Combine(sFolder, "hole.jfl"), sDXF As String = Path.Combine(sFolder, "hole.dxf"), sErr As String = ""
+        File.WriteAllLines(sJFL, {"{""name"":""job""},", "{""_CLASS"":""Hole"",""_FOID"":""H1"",""_GEOM"":""POINT(715830 734697 12.5)"",""GreenQA"":""2y30ft"",""TeeQA"":""5y60ft""},"})
+        Assert.True(New telveLio.JFLtoASCII().ConvertJFLtoDXF(sJFL, sDXF, sErr))
+        Dim lPairs As List(Of String) = DxfPairs(sDXF)
+        Assert.Equal({"1|2", "1|10", "1|5", "1|20"}, lPairs.Where(Function(s) s = "1|2" Or s = "1|10" Or s = "1|5" Or s = "1|20").ToArray)
     End Sub
 
     <Fact>
@@ -230,5 +261,19 @@ Public Class DxfMifTests
         ' A DXF that ends inside an entity.
         File.WriteAllText(Path.Combine(sFolder, "cut.dxf"), String.Join(vbLf, {"0", "SECTION", "2", "ENTITIES", "0", "POINT", "8", "Poles", "10"}))
         Assert.False(New telveLio.JFLtoASCII().ConvertDXFtoJFL(Path.Combine(sFolder, "cut.dxf"), Path.Combine(sFolder, "d.jfl"), "me"))
+    End Sub
+
+    <Fact>
+    Public Sub GpsLogTrackNeedsPositions()
+        NewDaldarix()
+        Dim sFolder As String = NewFolder(), sVideo As String = Path.Combine(sFolder, "v.jfl"), oITM As New fenveNia.DesktopCoordSysConverter("Integrated ITM")
+        ' Grid positions follow the checksum, as the log writer puts them.
+        File.WriteAllLines(Path.ChangeExtension(sVideo, "log"), {"$GPGGA,123456,53.35,N,6.26,W,1,99,5.5,50,M,56.05,M,,*7E,715830.000,734697.000,50.000",
+            "$GPGGA,123457,53.35,N,6.26,W,1,99,5.5,50,M,56.05,M,,*7E,715840.000,734700.000,50.000"})
+        Dim sKML As String = CallPrivate(New telveLio.JFLtoASCII, "GetGPSVideoTrack", sVideo, oITM)
+        Assert.Contains("<LineString>", sKML)
+        Assert.Contains("-6.26", sKML)
+        File.WriteAllLines(Path.ChangeExtension(sVideo, "log"), {"$GPRMC,123456,A"})
+        Assert.Equal("", CallPrivate(New telveLio.JFLtoASCII, "GetGPSVideoTrack", sVideo, oITM))
     End Sub
 End Class

@@ -63,6 +63,7 @@ Partial Public Class JFLtoASCII
 
     Public Function ConvertJFLtoMIDMIF(sJFL As String, ByVal sFolder As String, ByRef sErrorMsg As String) As Boolean
         Dim srJFL As StreamReader = Nothing
+        Dim swMIF As StreamWriter = Nothing, swMID As StreamWriter = Nothing
         Dim bIsMER As Boolean = False
         If GetConfigSetting("COMPANY").ToUpper.Contains("BRILATEC") Then
             bIsMER = True
@@ -85,8 +86,8 @@ Partial Public Class JFLtoASCII
                 ' Each class makes a full pass over the file, so the reader is rewound before
                 ' every class. Each class gets its own MIF and MID files, named after the class.
                 srJFL.BaseStream.Seek(0, SeekOrigin.Begin)
-                Dim swMIF As New StreamWriter(sFolder & "\" & [myClass].sClass & ".MIF")
-                Dim swMID As New StreamWriter(sFolder & "\" & [myClass].sClass & ".MID")
+                swMIF = New StreamWriter(sFolder & "\" & [myClass].sClass & ".MIF")
+                swMID = New StreamWriter(sFolder & "\" & [myClass].sClass & ".MID")
                 Do
                     sLine = srJFL.ReadLine
                     If (sLine Is Nothing) Then Exit Do
@@ -124,7 +125,11 @@ Partial Public Class JFLtoASCII
             srJFL.Close()
             Return True
         Catch ex As Exception
+            If srJFL IsNot Nothing Then srJFL.Close()
+            If swMIF IsNot Nothing Then swMIF.Close()
+            If swMID IsNot Nothing Then swMID.Close()
             Console.WriteLine(ex.Message)
+            sErrorMsg = ex.Message
             Return False
         End Try
 
@@ -293,7 +298,7 @@ Partial Public Class JFLtoASCII
         Do
             sLine = sLine & srMID.ReadLine
             iCharCount = getCharCount(sLine, Chr(34))
-        Loop While isOdd(iCharCount)
+        Loop While isOdd(iCharCount) And Not srMID.EndOfStream
         Return sLine
     End Function
 
@@ -319,11 +324,12 @@ Partial Public Class JFLtoASCII
             Return False
         End If
 
+        Dim srMID As StreamReader = Nothing, srMIF As StreamReader = Nothing, swJFL As StreamWriter = Nothing
         Try
 
-            Dim srMID As New StreamReader(sMID)
-            Dim srMIF As New StreamReader(sMIF)
-            Dim swJFL As New StreamWriter(sJFL)
+            srMID = New StreamReader(sMID)
+            srMIF = New StreamReader(sMIF)
+            swJFL = New StreamWriter(sJFL)
 
             Dim sClass As String = _sDefaultClass
 
@@ -393,6 +399,9 @@ Partial Public Class JFLtoASCII
                             Next
                         End If
 
+                    ElseIf " arc text rect roundrect ellipse multipoint ".Contains(" " & getCSVField(0, sLine.Trim.ToLower, " ") & " ") Then
+                        ' These objects give no geometry but still have a MID row, skipped so later rows stay paired.
+                        ReadNextAttribLine(srMID)
                     End If
                 End If
             Loop
@@ -403,9 +412,12 @@ Partial Public Class JFLtoASCII
 
             Return True
 
-        Catch
-            AddProgress(sMID & " is Locked, unable to convert at this time")
-            Return False 'File is locked
+        Catch ex As Exception
+            If srMIF IsNot Nothing Then srMIF.Close()
+            If srMID IsNot Nothing Then srMID.Close()
+            If swJFL IsNot Nothing Then swJFL.Close()
+            AddProgress(sMID & " unable to convert at this time: " & ex.Message)
+            Return False
         End Try
 
     End Function
@@ -673,9 +685,9 @@ Partial Public Class JFLtoASCII
         Directory.CreateDirectory(sTEMPFolder)
 
         Try
-            Dim myzipfile As New Ionic.Zip.ZipFile(sKMZ)
-            myzipfile.ExtractAll(sTEMPFolder, ExtractExistingFileAction.OverwriteSilently)
-
+            Using myzipfile As New Ionic.Zip.ZipFile(sKMZ)
+                myzipfile.ExtractAll(sTEMPFolder, ExtractExistingFileAction.OverwriteSilently)
+            End Using
 
         Catch
             Return ""
@@ -732,7 +744,7 @@ Partial Public Class JFLtoASCII
     Private Function LoadLOGasJSON(ByVal sLOG As String) As String
         '{"_CLASS":"ABC","_FOID":"BC1230","_GEOM":"","door_height":"1.0"},
 
-        If Not (File.Exists(sLOG)) Then Return False
+        If Not (File.Exists(sLOG)) Then Return ""
         Dim sr As New StreamReader(sLOG)
 
         Dim sLine As String = ""
@@ -771,7 +783,7 @@ Partial Public Class JFLtoASCII
 
         ' "LINESTRING(" is 11 characters and one point adds at least 12, such as "0.000 0.000,".
         ' Under 20 therefore means no point was read.
-        If sGeom.Length < 20 Then Return False
+        If sGeom.Length < 20 Then Return ""
 
         ' The trailing comma after the last point is replaced by the closing bracket.
         sGeom = sGeom.Substring(0, sGeom.Length - 1) & ")"
@@ -789,6 +801,7 @@ Partial Public Class JFLtoASCII
         sKML = sKML & "<Folder>" & Environment.NewLine & "  <name>GPSTracks</name>" & Environment.NewLine & "<open>0</open>" & Environment.NewLine & "  <visibility>1</visibility>" & Environment.NewLine
 
         Dim sJSON As String = LoadLOGasJSON(sFullLOG)
+        If sJSON = "" Then Return ""
 
         ' The track JSON has no _STYLE and no feature style is given, so the track always gets
         ' "#yellowPin".

@@ -125,8 +125,11 @@ Partial Public Class JFLtoASCII
 
 		Try
 
+			iError = 1
 			file = New System.IO.StreamReader(sJFL)
+			iError = 2
 			SURVEYCERTfile = New System.IO.StreamWriter(sCSV)
+			iError = 3
 
 			SURVEYCERTfile.WriteLine(sSurveyCertHDR)
 
@@ -147,9 +150,12 @@ Partial Public Class JFLtoASCII
 
 			file.Close() : SURVEYCERTfile.Close()
 
-		Catch
+		Catch ex As Exception
+			If file IsNot Nothing Then file.Close()
+			If SURVEYCERTfile IsNot Nothing Then SURVEYCERTfile.Close()
 			If iError = 1 Then sErrorMsg = "Input " & sJFL & " is Locked, unable to convert at this time"
 			If iError = 2 Then sErrorMsg = "Output " & sCSV & " is Locked, unable to convert at this time"
+			If iError = 3 Then sErrorMsg = ex.Message
 			' Any failure while opening, reading or writing ends here with False.
 			Return False
 		End Try
@@ -259,7 +265,7 @@ Partial Public Class JFLtoASCII
         If MultData.Contains("GreenQA") Then
 
             'Try to find the MGS W200 H200 and G50 tables
-            If File.Exists(GetMyDaldarixFolder() & "\K-DXFannotationExtra.TXT") Then
+            If IO.File.Exists(GetMyDaldarixFolder() & "\K-DXFannotationExtra.TXT") Then
 
                 Dim sConfieFIle As String = GetMyDaldarixFolder() & "\K-DXFannotationExtra.TXT"
 
@@ -310,6 +316,7 @@ Partial Public Class JFLtoASCII
                         ' Green/Tee text starts one text height to the right of the point.
                         sDxfText = sDxfText.Replace("{X}", (X + dHgt).ToString("0.000"))
                         sDxfText = sDxfText.Replace("{Y}", y.ToString("0.000"))
+                        sDxfText = sDxfText.Replace("{Z}", z.ToString("0.000"))
                         sDxfText = sDxfText.Replace("{HGT}", dThisHgt.ToString("0.000"))
                         sDxfText = sDxfText.Replace("{TEXT}", getCSVField(1, sAttribLine, ":"))
                         sDxfText = sDxfText.Replace("{LAYER}", sLayer)
