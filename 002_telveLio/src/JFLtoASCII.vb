@@ -233,10 +233,8 @@ Partial Public Class JFLtoASCII
 
         Dim sStartDate As String = ""
         Dim bDaySection As Boolean = False
-        Dim i As Integer = 0
         Dim sLabel As String = ""
         Dim sWeldDate As String = ""
-        Dim iweld As Integer = 1
         Dim idayr As Integer = 1
 
         ' Project numbers are kept in the folder that holds the output file.
@@ -382,8 +380,6 @@ Partial Public Class JFLtoASCII
                 End If
             End If
 
-            i += 1
-            iweld += 1
         Next
 
         sw.Close()
