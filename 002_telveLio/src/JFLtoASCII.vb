@@ -420,21 +420,21 @@ Partial Public Class JFLtoASCII
 
         If sGEOM.StartsWith("LINESTRING") Then
 
-            Dim p1 As New List(Of dPT3d)
-            WKTtoPTS(sGEOM, p1)
-            Dim p As New List(Of dPT3d)
+            Dim lLatLngPts As New List(Of dPT3d)
+            WKTtoPTS(sGEOM, lLatLngPts)
+            Dim lENPts As New List(Of dPT3d)
 
-            For Each pp As dPT3d In p1
+            For Each ptLL As dPT3d In lLatLngPts
 
                 Dim x As Double = 0
                 Dim y As Double = 0
 
                 ' Only values within ±360 are taken as lat/lng and converted. Vertices outside
                 ' that range are dropped from the line.
-                If Math.Abs(pp.X) < 360 And Math.Abs(pp.Y) < 360 Then
+                If Math.Abs(ptLL.X) < 360 And Math.Abs(ptLL.Y) < 360 Then
 
-                    Dim ppp As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(CStr(pp.X)), ToDouble(CStr(pp.Y)), pp.Z))
-                    p.Add(ppp)
+                    Dim ptEN As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(CStr(ptLL.X)), ToDouble(CStr(ptLL.Y)), ptLL.Z))
+                    lENPts.Add(ptEN)
 
                 Else
 
@@ -443,20 +443,20 @@ Partial Public Class JFLtoASCII
             Next
 
             ' If no vertex survived, the original geometry text is returned unchanged.
-            If p.Count > 0 Then
-                sGEOM = PolyLinetoWKT(p, False)
+            If lENPts.Count > 0 Then
+                sGEOM = PolyLinetoWKT(lENPts, False)
             End If
 
         ElseIf sGEOM.StartsWith("POINT") Then
 
-            Dim pp As New dPT3d(sGEOM)
+            Dim ptLL As New dPT3d(sGEOM)
 
             ' An out-of-range point is returned unchanged. Geometry that is neither LINESTRING nor
             ' POINT always passes through as is.
-            If Math.Abs(pp.X) < 360 And Math.Abs(pp.Y) < 360 Then
+            If Math.Abs(ptLL.X) < 360 And Math.Abs(ptLL.Y) < 360 Then
 
-                Dim ppp As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(CStr(pp.X)), ToDouble(CStr(pp.Y)), pp.Z))
-                sGEOM = ppp.asWKT()
+                Dim ptEN As dPT3d = quickLatLngtoEN(New dPT3d(ToDouble(CStr(ptLL.X)), ToDouble(CStr(ptLL.Y)), ptLL.Z))
+                sGEOM = ptEN.asWKT()
             Else
                 'bad lat lng !
             End If
