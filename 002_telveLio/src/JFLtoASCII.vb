@@ -426,9 +426,6 @@ Partial Public Class JFLtoASCII
 
             For Each ptLL As dPT3d In lLatLngPts
 
-                Dim x As Double = 0
-                Dim y As Double = 0
-
                 ' Only values within ±360 are taken as lat/lng and converted. Vertices outside
                 ' that range are dropped from the line.
                 If Math.Abs(ptLL.X) < 360 And Math.Abs(ptLL.Y) < 360 Then
