@@ -27,8 +27,6 @@ Partial Public Class JFLtoASCII
     ''' the feature is placed at POINT(0 0).
     ''' </summary>
     Private Function ConvertSingleLineCSVtoJSON(ByVal sHeader() As String, ByVal iNextFOID As Long, ByVal sCSV As String, ByVal sDelimiter As String)
-        Dim bCSVqouted As Boolean = False
-
         Dim sNewFOID As String = iNextFOID.ToString()
         Dim sGeomWKT As String = "POINT(0 0)"
         Dim JSON_CLASS As String = _sDefaultClass
@@ -48,7 +46,6 @@ Partial Public Class JFLtoASCII
 
         If sCSV.Contains("""") Then
             sCSV = RemoveQuotes(sCSV)
-            bCSVqouted = True
         End If
 
         Dim sCells = sCSV.Split(New Char() {CChar(sDelimiter)})
@@ -60,7 +57,6 @@ Partial Public Class JFLtoASCII
         Dim sY1 As String = ""
         Dim sX2 As String = ""
         Dim sY2 As String = ""
-        Dim sCLASS As String
 
         Dim sLAT As String = ""
         Dim sLONG As String = ""
@@ -126,7 +122,6 @@ Partial Public Class JFLtoASCII
                 sGeomWKT = sFv
                 sGeomWKT = sGeomWKT.Replace(";", ",")
 
-                Dim isESRIExport = True
                 If sGeomWKT.StartsWith("MULTILINESTRING ZM ") Then
                     sGeomWKT = sGeomWKT.Replace("MULTILINESTRING ZM ", "LINESTRING")
                 End If
@@ -172,8 +167,6 @@ Partial Public Class JFLtoASCII
                 Dim sImageUUID = sFv.Replace(".JPG", "")
                 sImageUUID = sImageUUID.Replace(".jpg", "")
                 sNewFOID = _sFoidCompanyPrefix + "-" + _sCSVCameraProject + "-" + sImageUUID
-
-                Dim sFolder = GetFolderLevel(1, _sCSVBeingImported)
 
                 'PhotoID
                 'CameraPhoto
@@ -440,7 +433,6 @@ Partial Public Class JFLtoASCII
         _FoidField = GetConfigSetting("IMPORTCSVFOIDFIELD")
         Dim iFOID As Long = GenerateStartingFOID()
         Dim bIsHaddams As Boolean = False
-        Dim bFirstLine As Boolean = True 'load column header
 
         Dim sJFLArray As New List(Of String)
 
