@@ -328,7 +328,6 @@ Partial Public Class JFLtoASCII
         Dim p2 As New kmtMaths.dPT(x2, y2)
 
         Dim dbearing = kmtMaths.GetBearing(p1.X, p1.Y, p2.X, p2.Y)
-        Dim dbearing2 = dbearing
 
         Dim p01 As New dPT3d
         Dim p02 As New dPT3d
@@ -349,8 +348,8 @@ Partial Public Class JFLtoASCII
 
         'next section
         '
-        BrgDistCalc2D(p2.X, p2.Y, dbearing2 + Math.PI / 2, 50.0, p01.X, p01.Y)
-        BrgDistCalc2D(p2.X, p2.Y, dbearing2 + Math.PI / 2, -50.0, p02.X, p02.Y)
+        BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, 50.0, p01.X, p01.Y)
+        BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, -50.0, p02.X, p02.Y)
 
         wkt.Clear()
         wkt.Add(p01)
