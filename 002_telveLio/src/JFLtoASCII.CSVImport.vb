@@ -758,7 +758,7 @@ Partial Public Class JFLtoASCII
 
         Dim p As New dPT3d(0, 0, 0)
 
-        Dim dLAT, dLNG, dALT As Double
+        Dim dE, dN, dZ As Double
         If _DesktopCoordSys Is Nothing Then
             Dim sDeskTopCoordSys As String = GetConfigSetting("GPSCOORDSYS")
             ' For a WGS84 setting the input is returned unchanged and no converter is cached, so
@@ -773,11 +773,11 @@ Partial Public Class JFLtoASCII
             If _DesktopCoordSys Is Nothing Then Return p
         End If
 
-        _DesktopCoordSys.LatLngAlttoENZ(dLL.Y, dLL.X, dLL.Z, dLAT, dLNG, dALT)
+        _DesktopCoordSys.LatLngAlttoENZ(dLL.Y, dLL.X, dLL.Z, dE, dN, dZ)
 
-        p.X = dLAT
-        p.Y = dLNG
-        p.Z = dALT
+        p.X = dE
+        p.Y = dN
+        p.Z = dZ
 
         Return p
 
