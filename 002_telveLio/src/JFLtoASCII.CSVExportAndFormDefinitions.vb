@@ -177,7 +177,6 @@ Partial Public Class JFLtoASCII
                                     ByVal bExcel As Boolean, ByVal bAsXYZ As Boolean, ByVal bIncludeSpecialFields As Boolean,
                                     ByRef sErrorMsg As String) As Boolean
         Dim iPRIstep As Integer = 0
-        Dim srJFL As StreamReader = Nothing
         Dim swCSV As StreamWriter = Nothing
         Dim bSeparateCSV = False
         Dim bIncludeCSVheader = True
@@ -293,7 +292,6 @@ Partial Public Class JFLtoASCII
         Dim iPRIstep As Integer = 0
         Dim srJFL As StreamReader = Nothing
         Dim swCSV As New StreamWriter(sCSV)
-        Dim sOutputFolder As String = Path.GetDirectoryName(sCSV)
 
         Dim iPointNumber As Integer = 1
         Dim iPolygonNumber As Integer = 1
@@ -353,10 +351,7 @@ Partial Public Class JFLtoASCII
         Dim iPRIstep As Integer = 0
         Dim srJFL As StreamReader = Nothing
         Dim swCSV As New StreamWriter(sCSV)
-        Dim sOutputFolder As String = Path.GetDirectoryName(sCSV)
 
-        Dim iPointNumber As Integer = 1
-        Dim iPolygonNumber As Integer = 1
         Dim sTitle As String = "Foid,FeatClass,NodeNumber,X,Y,Z"
         swCSV.WriteLine(sTitle)
 
@@ -439,8 +434,6 @@ Partial Public Class JFLtoASCII
         Dim iLength As Integer = getCSVFieldI(2, sLine, ",")
         If getCSVField(3, sLine, ",").Trim = "required" Then bMandatory = True
         Dim sTidyName As String = getCSVField(4, sLine, ",").Replace(Chr(34), "").Trim
-        Dim sValidation As String = ""
-        Dim sDefault As String = ""
         If sTidyName = sFieldName Then
             sTidyName = ""
         End If
@@ -489,7 +482,6 @@ Partial Public Class JFLtoASCII
         Dim sTidyName As String = getCSVField(3, sLine, ",").Replace(Chr(34), "").Trim
 
         Dim sListEntries As String = ""
-        Dim sValidation As String = ""
         If sTidyName = sFieldName Then
             sTidyName = ""
         End If
