@@ -13,10 +13,10 @@ Partial Public Class JFLtoASCII
     Private Function mkStaticMapUrl(ByVal sGEOM As String) As String
         Dim sURL = ""
         If sGEOM.StartsWith("POINT") Then
-            Dim dPTs As New dPT3d
-            Dim dPT As New dPT3d(sGEOM)
-            dPTs = quickENtoLatLng(dPT)
-            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red%7C" + dPTs.Y.ToString("0.000000") + "," + dPTs.X.ToString("0.000000")
+            Dim ptLL As New dPT3d
+            Dim ptEN As New dPT3d(sGEOM)
+            ptLL = quickENtoLatLng(ptEN)
+            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red%7C" + ptLL.Y.ToString("0.000000") + "," + ptLL.X.ToString("0.000000")
         End If
         If sURL <> "" Then sURL = "=hyperlink(" + Chr(34) + sURL + Chr(34) + "," + Chr(34) + "map" + Chr(34) + ")"
         Return sURL
