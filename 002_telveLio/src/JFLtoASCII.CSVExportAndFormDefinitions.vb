@@ -96,21 +96,21 @@ Partial Public Class JFLtoASCII
                 If _bEportHyperLinks Then sCSVvalue = "=hyperlink(" + Chr(34) + sCSVvalue + Chr(34) + ")"
             ElseIf sCSVField = "_GEOM" Then
             ElseIf sCSVField = "StartLat" Or sCSVField = "StartLng" Then
-                Dim _sptsWIN As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), _sptsWIN)
-                Dim dPTs As New dPT3d
+                Dim lPts As New List(Of pelritoMaths.dPT3d)
+                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), lPts)
+                Dim ptStart As New dPT3d
                 ' First throws on a geometry that yields no points. ConvertJFLtoCSV catches this
                 ' and returns False.
-                dPTs = _sptsWIN.First
-                dPTs = quickENtoLatLng(dPTs)
-                If sCSVField = "StartLat" Then sCSVvalue = dPTs.Y.ToString("0.000000")
-                If sCSVField = "StartLng" Then sCSVvalue = dPTs.X.ToString("0.000000")
+                ptStart = lPts.First
+                ptStart = quickENtoLatLng(ptStart)
+                If sCSVField = "StartLat" Then sCSVvalue = ptStart.Y.ToString("0.000000")
+                If sCSVField = "StartLng" Then sCSVvalue = ptStart.X.ToString("0.000000")
             ElseIf sCSVField = "StartEasting" Or sCSVField = "StartNorthing" Or sCSVField = "EndEasting" Or sCSVField = "EndNorthing" Then
-                Dim _sptsWIN As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), _sptsWIN)
+                Dim lPts As New List(Of pelritoMaths.dPT3d)
+                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), lPts)
                 Dim dPT As New dPT3d
                 ' Start uses the first vertex and End the last. For a point both are the same.
-                If sCSVField.StartsWith("Start") Then dPT = _sptsWIN.First Else dPT = _sptsWIN.Last
+                If sCSVField.StartsWith("Start") Then dPT = lPts.First Else dPT = lPts.Last
                 If sCSVField.Contains("East") Then sCSVvalue = dPT.X.ToString("0.000")
                 If sCSVField.Contains("North") Then sCSVvalue = dPT.Y.ToString("0.000")
             ElseIf sCSVField = "Easting" Or sCSVField = "Northing" Or sCSVField = "Level" Or sCSVField = "X" Or sCSVField = "Y" Or sCSVField = "Z" Then
