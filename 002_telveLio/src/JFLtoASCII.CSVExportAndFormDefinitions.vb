@@ -4,7 +4,6 @@ Imports fenveNia
 Imports fenveNia.pelritoMaths
 
 Partial Public Class JFLtoASCII
-    Dim at As String
     ''' <summary>
     ''' Returns a spreadsheet HYPERLINK formula to a Google Static Maps image centred on the
     ''' feature. Only POINT geometry gets a link; any other geometry returns "" and leaves the cell
