@@ -4,7 +4,6 @@ Imports fenveNia
 Imports fenveNia.pelritoMaths
 
 Partial Public Class JFLtoASCII
-    Dim at As String
     ''' <summary>
     ''' Returns a spreadsheet HYPERLINK formula to a Google Static Maps image centred on the
     ''' feature. Only POINT geometry gets a link; any other geometry returns "" and leaves the cell
@@ -13,10 +12,10 @@ Partial Public Class JFLtoASCII
     Private Function mkStaticMapUrl(ByVal sGEOM As String) As String
         Dim sURL = ""
         If sGEOM.StartsWith("POINT") Then
-            Dim dPTs As New dPT3d
-            Dim dPT As New dPT3d(sGEOM)
-            dPTs = quickENtoLatLng(dPT)
-            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red%7C" + dPTs.Y.ToString("0.000000") + "," + dPTs.X.ToString("0.000000")
+            Dim ptLL As New dPT3d
+            Dim ptEN As New dPT3d(sGEOM)
+            ptLL = quickENtoLatLng(ptEN)
+            sURL = "https://maps.googleapis.com/maps/api/staticmap?zoom=14&size=800x800&markers=color:red%7C" + ptLL.Y.ToString("0.000000") + "," + ptLL.X.ToString("0.000000")
         End If
         If sURL <> "" Then sURL = "=hyperlink(" + Chr(34) + sURL + Chr(34) + "," + Chr(34) + "map" + Chr(34) + ")"
         Return sURL
@@ -96,21 +95,21 @@ Partial Public Class JFLtoASCII
                 If _bEportHyperLinks Then sCSVvalue = "=hyperlink(" + Chr(34) + sCSVvalue + Chr(34) + ")"
             ElseIf sCSVField = "_GEOM" Then
             ElseIf sCSVField = "StartLat" Or sCSVField = "StartLng" Then
-                Dim _sptsWIN As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), _sptsWIN)
-                Dim dPTs As New dPT3d
+                Dim lPts As New List(Of pelritoMaths.dPT3d)
+                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), lPts)
+                Dim ptStart As New dPT3d
                 ' First throws on a geometry that yields no points. ConvertJFLtoCSV catches this
                 ' and returns False.
-                dPTs = _sptsWIN.First
-                dPTs = quickENtoLatLng(dPTs)
-                If sCSVField = "StartLat" Then sCSVvalue = dPTs.Y.ToString("0.000000")
-                If sCSVField = "StartLng" Then sCSVvalue = dPTs.X.ToString("0.000000")
+                ptStart = lPts.First
+                ptStart = quickENtoLatLng(ptStart)
+                If sCSVField = "StartLat" Then sCSVvalue = ptStart.Y.ToString("0.000000")
+                If sCSVField = "StartLng" Then sCSVvalue = ptStart.X.ToString("0.000000")
             ElseIf sCSVField = "StartEasting" Or sCSVField = "StartNorthing" Or sCSVField = "EndEasting" Or sCSVField = "EndNorthing" Then
-                Dim _sptsWIN As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), _sptsWIN)
+                Dim lPts As New List(Of pelritoMaths.dPT3d)
+                WKTtoPTS(ExtractJSONfield("_GEOM", sJSON), lPts)
                 Dim dPT As New dPT3d
                 ' Start uses the first vertex and End the last. For a point both are the same.
-                If sCSVField.StartsWith("Start") Then dPT = _sptsWIN.First Else dPT = _sptsWIN.Last
+                If sCSVField.StartsWith("Start") Then dPT = lPts.First Else dPT = lPts.Last
                 If sCSVField.Contains("East") Then sCSVvalue = dPT.X.ToString("0.000")
                 If sCSVField.Contains("North") Then sCSVvalue = dPT.Y.ToString("0.000")
             ElseIf sCSVField = "Easting" Or sCSVField = "Northing" Or sCSVField = "Level" Or sCSVField = "X" Or sCSVField = "Y" Or sCSVField = "Z" Then
@@ -177,7 +176,6 @@ Partial Public Class JFLtoASCII
                                     ByVal bExcel As Boolean, ByVal bAsXYZ As Boolean, ByVal bIncludeSpecialFields As Boolean,
                                     ByRef sErrorMsg As String) As Boolean
         Dim iPRIstep As Integer = 0
-        Dim srJFL As StreamReader = Nothing
         Dim swCSV As StreamWriter = Nothing
         Dim bSeparateCSV = False
         Dim bIncludeCSVheader = True
@@ -293,7 +291,6 @@ Partial Public Class JFLtoASCII
         Dim iPRIstep As Integer = 0
         Dim srJFL As StreamReader = Nothing
         Dim swCSV As New StreamWriter(sCSV)
-        Dim sOutputFolder As String = Path.GetDirectoryName(sCSV)
 
         Dim iPointNumber As Integer = 1
         Dim iPolygonNumber As Integer = 1
@@ -353,10 +350,7 @@ Partial Public Class JFLtoASCII
         Dim iPRIstep As Integer = 0
         Dim srJFL As StreamReader = Nothing
         Dim swCSV As New StreamWriter(sCSV)
-        Dim sOutputFolder As String = Path.GetDirectoryName(sCSV)
 
-        Dim iPointNumber As Integer = 1
-        Dim iPolygonNumber As Integer = 1
         Dim sTitle As String = "Foid,FeatClass,NodeNumber,X,Y,Z"
         swCSV.WriteLine(sTitle)
 
@@ -439,8 +433,6 @@ Partial Public Class JFLtoASCII
         Dim iLength As Integer = getCSVFieldI(2, sLine, ",")
         If getCSVField(3, sLine, ",").Trim = "required" Then bMandatory = True
         Dim sTidyName As String = getCSVField(4, sLine, ",").Replace(Chr(34), "").Trim
-        Dim sValidation As String = ""
-        Dim sDefault As String = ""
         If sTidyName = sFieldName Then
             sTidyName = ""
         End If
@@ -489,7 +481,6 @@ Partial Public Class JFLtoASCII
         Dim sTidyName As String = getCSVField(3, sLine, ",").Replace(Chr(34), "").Trim
 
         Dim sListEntries As String = ""
-        Dim sValidation As String = ""
         If sTidyName = sFieldName Then
             sTidyName = ""
         End If

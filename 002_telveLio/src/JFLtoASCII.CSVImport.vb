@@ -27,8 +27,6 @@ Partial Public Class JFLtoASCII
     ''' the feature is placed at POINT(0 0).
     ''' </summary>
     Private Function ConvertSingleLineCSVtoJSON(ByVal sHeader() As String, ByVal iNextFOID As Long, ByVal sCSV As String, ByVal sDelimiter As String)
-        Dim bCSVqouted As Boolean = False
-
         Dim sNewFOID As String = iNextFOID.ToString()
         Dim sGeomWKT As String = "POINT(0 0)"
         Dim JSON_CLASS As String = _sDefaultClass
@@ -48,7 +46,6 @@ Partial Public Class JFLtoASCII
 
         If sCSV.Contains("""") Then
             sCSV = RemoveQuotes(sCSV)
-            bCSVqouted = True
         End If
 
         Dim sCells = sCSV.Split(New Char() {CChar(sDelimiter)})
@@ -60,7 +57,6 @@ Partial Public Class JFLtoASCII
         Dim sY1 As String = ""
         Dim sX2 As String = ""
         Dim sY2 As String = ""
-        Dim sCLASS As String
 
         Dim sLAT As String = ""
         Dim sLONG As String = ""
@@ -126,7 +122,6 @@ Partial Public Class JFLtoASCII
                 sGeomWKT = sFv
                 sGeomWKT = sGeomWKT.Replace(";", ",")
 
-                Dim isESRIExport = True
                 If sGeomWKT.StartsWith("MULTILINESTRING ZM ") Then
                     sGeomWKT = sGeomWKT.Replace("MULTILINESTRING ZM ", "LINESTRING")
                 End If
@@ -172,8 +167,6 @@ Partial Public Class JFLtoASCII
                 Dim sImageUUID = sFv.Replace(".JPG", "")
                 sImageUUID = sImageUUID.Replace(".jpg", "")
                 sNewFOID = _sFoidCompanyPrefix + "-" + _sCSVCameraProject + "-" + sImageUUID
-
-                Dim sFolder = GetFolderLevel(1, _sCSVBeingImported)
 
                 'PhotoID
                 'CameraPhoto
@@ -335,7 +328,6 @@ Partial Public Class JFLtoASCII
         Dim p2 As New kmtMaths.dPT(x2, y2)
 
         Dim dbearing = kmtMaths.GetBearing(p1.X, p1.Y, p2.X, p2.Y)
-        Dim dbearing2 = dbearing
 
         Dim p01 As New dPT3d
         Dim p02 As New dPT3d
@@ -356,8 +348,8 @@ Partial Public Class JFLtoASCII
 
         'next section
         '
-        BrgDistCalc2D(p2.X, p2.Y, dbearing2 + Math.PI / 2, 50.0, p01.X, p01.Y)
-        BrgDistCalc2D(p2.X, p2.Y, dbearing2 + Math.PI / 2, -50.0, p02.X, p02.Y)
+        BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, 50.0, p01.X, p01.Y)
+        BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, -50.0, p02.X, p02.Y)
 
         wkt.Clear()
         wkt.Add(p01)
@@ -440,7 +432,6 @@ Partial Public Class JFLtoASCII
         _FoidField = GetConfigSetting("IMPORTCSVFOIDFIELD")
         Dim iFOID As Long = GenerateStartingFOID()
         Dim bIsHaddams As Boolean = False
-        Dim bFirstLine As Boolean = True 'load column header
 
         Dim sJFLArray As New List(Of String)
 
@@ -767,7 +758,7 @@ Partial Public Class JFLtoASCII
 
         Dim p As New dPT3d(0, 0, 0)
 
-        Dim dLAT, dLNG, dALT As Double
+        Dim dE, dN, dZ As Double
         If _DesktopCoordSys Is Nothing Then
             Dim sDeskTopCoordSys As String = GetConfigSetting("GPSCOORDSYS")
             ' For a WGS84 setting the input is returned unchanged and no converter is cached, so
@@ -782,11 +773,11 @@ Partial Public Class JFLtoASCII
             If _DesktopCoordSys Is Nothing Then Return p
         End If
 
-        _DesktopCoordSys.LatLngAlttoENZ(dLL.Y, dLL.X, dLL.Z, dLAT, dLNG, dALT)
+        _DesktopCoordSys.LatLngAlttoENZ(dLL.Y, dLL.X, dLL.Z, dE, dN, dZ)
 
-        p.X = dLAT
-        p.Y = dLNG
-        p.Z = dALT
+        p.X = dE
+        p.Y = dN
+        p.Z = dZ
 
         Return p
 
