@@ -92,7 +92,6 @@ Partial Public Class JFLtoASCII
                     Dim sDBaseLen As String = pelritoUtils.getCSVField(3, sLine, vbTab).Trim
                     Dim sDBaseDecs As String = "3"
                     Dim sEdit As String = pelritoUtils.getCSVField(4, sLine, vbTab).Trim
-                    Dim sDefault As String = pelritoUtils.getCSVField(6, sLine, vbTab).Trim
                     Dim sLabelList As String = pelritoUtils.getCSVField(8, sLine, vbTab).Replace("""", "").Trim
                     Dim sDescription As String = sField
                     Dim KMTdefault As String = ""
@@ -382,7 +381,6 @@ Partial Public Class JFLtoASCII
                 Else
 
                     'Extract things from the ATP line
-                    Dim sDBtype As String = sDBTypes.Substring(0, 1)
                     ' The type code is a letter, a two-digit length, then two-digit decimals, read
                     ' only when the code has at least 6 characters. For example, "C30" gives type
                     ' C, length 30, decimals 0. The code must have at least 3 characters.
@@ -635,7 +633,6 @@ Partial Public Class JFLtoASCII
         Dim sw As System.IO.StreamWriter = Nothing
         Try
             sw = New IO.StreamWriter(sHTML)
-            Dim bAlternative As Boolean = False
             WriteHTMLPageHeader(sw)
 
             Dim myClassList As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
@@ -687,8 +684,6 @@ Partial Public Class JFLtoASCII
     ''' definition list gives "".
     ''' </summary>
     Private Function ConvertSingleLineJSONtoMID(sJSON As String, myATP As List(Of ExportHelper.FieldDefEntry)) As String
-        Dim myFields As List(Of String) = pelritoUtils.ExtractJSONFieldNames(sJSON)
-
         Dim sMIDline As String = ""
 
         For Each myATPentry As ExportHelper.FieldDefEntry In myATP

@@ -148,8 +148,6 @@ Partial Public Class JFLtoASCII
 
         Dim sDelimiter As String = ","
 
-        Dim OKToAdd As Boolean = False
-
         ' Cleared first so a row without a FOID column never carries over the previous row's FOID.
         sFOID = ""
 
