@@ -167,7 +167,6 @@ Partial Public Class JFLtoASCII
     End Function
     Private Sub IntelligentFieldExamination(sr As System.IO.StreamReader, ByVal sClass As String, ByVal sField As String, ByRef sFieldType As String, ByRef sFieldList As String)
         Dim myList As New List(Of String)
-        Dim bAlphaNumeric As Boolean = True
         Dim iCount As Integer
         sr.BaseStream.Seek(0, IO.SeekOrigin.Begin)
         ' Without discarding the buffer, ReadLine would keep returning characters read before the
@@ -186,9 +185,6 @@ Partial Public Class JFLtoASCII
                         If myList.Count < 20 Then
                             myList.Add(sValue)
                         End If
-                    End If
-                    If pelritoUtils.getCharCount(sValue, "/") <> 2 Then
-                        bAlphaNumeric = False
                     End If
                 End If
                 iCount = iCount + 1
