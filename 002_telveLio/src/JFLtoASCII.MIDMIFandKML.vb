@@ -459,25 +459,25 @@ Partial Public Class JFLtoASCII
             Dim thePT As dPT3d = WKTtoPT(sGEOM)
             ' A point with a negative northing gives no coordinates.
             If (thePT.Y < 0) Then Return "" 'Error in geom
-            Dim theErr As Double, theNorth As Double
-            theErr = 0
-            theNorth = 0
+            Dim dLat As Double, dLng As Double
+            dLat = 0
+            dLng = 0
             Dim dAlt As Double
-            myCoordSys.ENZtoLatLngAlt(thePT.X, thePT.Y, thePT.Z, theErr, theNorth, dAlt)
-            sKMLgeom = theNorth.ToString("0.000000") & "," & theErr.ToString("0.000000") & ",0"
+            myCoordSys.ENZtoLatLngAlt(thePT.X, thePT.Y, thePT.Z, dLat, dLng, dAlt)
+            sKMLgeom = dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0"
         ElseIf sGEOM.StartsWith("LINESTRING") Then
             Dim ptList As New List(Of dPT3d)
             WKTtoPTS(sGEOM, ptList)
 
-            Dim theErr As Double, theNorth As Double, dAlt As Double
+            Dim dLat As Double, dLng As Double, dAlt As Double
             sKMLgeom = ""
             For Each pt As dPT3d In ptList
-                theErr = 0
-                theNorth = 0
-                myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, theErr, theNorth, dAlt)
+                dLat = 0
+                dLng = 0
+                myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, dLat, dLng, dAlt)
                 ' One vertex per line with a trailing space, because KML coordinate tuples are
                 ' separated by whitespace.
-                sKMLgeom = sKMLgeom & theNorth.ToString("0.000000") & "," & theErr.ToString("0.000000") & ",0 " & Environment.NewLine
+                sKMLgeom = sKMLgeom & dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0 " & Environment.NewLine
             Next
 
         ElseIf sGEOM.StartsWith("POLYGON") Then
@@ -485,13 +485,13 @@ Partial Public Class JFLtoASCII
             Dim ptList As New List(Of dPT3d)
             WKTtoPTS(sGEOM, ptList)
 
-            Dim theErr As Double, theNorth As Double, dAlt As Double
+            Dim dLat As Double, dLng As Double, dAlt As Double
             sKMLgeom = ""
             For Each pt As dPT3d In ptList
-                theErr = 0
-                theNorth = 0
-                myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, theErr, theNorth, dAlt)
-                sKMLgeom = sKMLgeom & theNorth.ToString("0.000000") & "," & theErr.ToString("0.000000") & ",0 " & Environment.NewLine
+                dLat = 0
+                dLng = 0
+                myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, dLat, dLng, dAlt)
+                sKMLgeom = sKMLgeom & dLng.ToString("0.000000") & "," & dLat.ToString("0.000000") & ",0 " & Environment.NewLine
             Next
         End If
 
@@ -657,15 +657,15 @@ Partial Public Class JFLtoASCII
         Dim sModel As String = sModelDef
 
         Dim ptl As dPT3d = WKTtoPT(sGeom)
-        Dim ptErr As Double = 0
-        Dim ptNorth As Double = 0
-        Dim ptAlt As Double
-        myCoordSys.ENZtoLatLngAlt(ptl.X, ptl.Y, ptl.Z, ptErr, ptNorth, ptAlt)
+        Dim dLat As Double = 0
+        Dim dLng As Double = 0
+        Dim dAlt As Double
+        myCoordSys.ENZtoLatLngAlt(ptl.X, ptl.Y, ptl.Z, dLat, dLng, dAlt)
 
         ' Every <LONG>, <LAT> and <FOID> in the template is replaced, with coordinates to 7
         ' decimals.
-        sModel = sModel.Replace("<LONG>", ptNorth.ToString("0.0000000"))
-        sModel = sModel.Replace("<LAT>", ptErr.ToString("0.0000000"))
+        sModel = sModel.Replace("<LONG>", dLng.ToString("0.0000000"))
+        sModel = sModel.Replace("<LAT>", dLat.ToString("0.0000000"))
         sModel = sModel.Replace("<FOID>", sFoid)
 
         Return sModel
