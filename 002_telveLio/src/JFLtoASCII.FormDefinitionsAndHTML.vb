@@ -487,7 +487,7 @@ Partial Public Class JFLtoASCII
 
     Public Function ConvertJFLtoHTML(sJFL As String, ByRef sErrorMsg As String) As Boolean
         Dim iState As Integer = 0
-        Dim r As System.IO.StreamReader = Nothing
+        Dim srJFL As System.IO.StreamReader = Nothing
 
         ' The template is read from the Resources folder. Output goes next to the input with an
         ' .HTML extension.
@@ -499,9 +499,9 @@ Partial Public Class JFLtoASCII
 
         Try
             iState = 1
-            r = New IO.StreamReader(sJFL)
+            srJFL = New IO.StreamReader(sJFL)
             Do
-                Dim sLine As String = r.ReadLine
+                Dim sLine As String = srJFL.ReadLine
                 If sLine Is Nothing Then Exit Do
                 Dim sFeatureClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
 
@@ -525,7 +525,7 @@ Partial Public Class JFLtoASCII
                     Next
                 End If
             Loop
-            r.Close()
+            srJFL.Close()
             ' Numbered placeholders of poles that never appeared, up to 9, are blanked using the
             ' columns of the last feature read.
             If Not myColumns Is Nothing Then
@@ -540,7 +540,7 @@ Partial Public Class JFLtoASCII
             IO.File.WriteAllText(sHTMLout, sHTML)
             Return True
         Catch
-            If r IsNot Nothing Then r.Close()
+            If srJFL IsNot Nothing Then srJFL.Close()
             ' iState is already 1 before anything in the Try can fail, so every read, replace or
             ' write failure gets this message. A failure reading the template above the Try is not
             ' caught here.
