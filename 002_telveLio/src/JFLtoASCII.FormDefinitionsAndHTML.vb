@@ -331,11 +331,11 @@ Partial Public Class JFLtoASCII
         Dim sItems() = sList.Split("}"c)
         Dim sReturnString As String = ""
         For Each sItem As String In sItems
-            Dim sThing As String = pelritoUtils.getCSVField(0, sItem, ":")
+            Dim sGroupName As String = pelritoUtils.getCSVField(0, sItem, ":")
             Dim sVals As String = pelritoUtils.getCSVField(1, sItem, ":")
-            If sThing <> "" Then
-                sThing = sThing.Replace("{", "").Replace(",", "")
-                sReturnString = sReturnString & sThing & " List:" & Chr(34) & sVals & Chr(34) & ","
+            If sGroupName <> "" Then
+                sGroupName = sGroupName.Replace("{", "").Replace(",", "")
+                sReturnString = sReturnString & sGroupName & " List:" & Chr(34) & sVals & Chr(34) & ","
 
             End If
         Next
