@@ -405,7 +405,7 @@ Partial Public Class JFLtoASCII
                         Dim sFieldLine As String = "{" & ExportHelper.mkJSONpair("FieldName", sField) & ","
                         Dim sDefault As String = ""
                         Dim sNestedField As String = ""
-                        Dim sNestedGarbage As String = ""
+                        Dim sNestedLists As String = ""
                         Select Case sDBTypes.Substring(0, 1)
                             Case "L"
                                 ' For lists, a leading "!" token up to the first comma is the
@@ -427,7 +427,7 @@ Partial Public Class JFLtoASCII
                                 ' ListEntries stays empty.
                                 If sATPDef.StartsWith("{") Then
                                     sNestedField = sLastField
-                                    sNestedGarbage = ProcessNesting(sATPDef)
+                                    sNestedLists = ProcessNesting(sATPDef)
                                     sATPDef = ""
                                 End If
 
@@ -436,7 +436,7 @@ Partial Public Class JFLtoASCII
 
                                 If sNestedField <> "" Then
                                     sFieldLine = sFieldLine & ExportHelper.mkJSONpair("NestedField", sNestedField) & ","
-                                    sFieldLine = sFieldLine & sNestedGarbage & ","
+                                    sFieldLine = sFieldLine & sNestedLists & ","
                                 End If
 
                                 sFieldLine = sFieldLine & ExportHelper.mkJSONpair("ListEntries", sATPDef)
