@@ -605,11 +605,9 @@ Partial Public Class JFLtoASCII
             ' the POINT keyword removed, and only a remainder of exactly "(0 0)" is blanked.
             If sItem = "_GEOM" Then
                 If sVal.StartsWith("LINESTRING") Then
-                    Dim sThing As String = "LINE (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
-                    sVal = sThing
+                    sVal = "LINE (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
                 ElseIf sVal.StartsWith("POLYGON") Then
-                    Dim sThing As String = "AREA (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
-                    sVal = sThing
+                    sVal = "AREA (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
                 ElseIf sVal.StartsWith("POINT") Then
                     Dim sThing As String = sVal.Replace("POINT", "")
                     If sThing = "(0 0)" Then
