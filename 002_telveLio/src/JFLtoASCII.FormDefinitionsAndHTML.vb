@@ -609,11 +609,11 @@ Partial Public Class JFLtoASCII
                 ElseIf sVal.StartsWith("POLYGON") Then
                     sVal = "AREA (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
                 ElseIf sVal.StartsWith("POINT") Then
-                    Dim sThing As String = sVal.Replace("POINT", "")
-                    If sThing = "(0 0)" Then
-                        sThing = ""
+                    Dim sCoords As String = sVal.Replace("POINT", "")
+                    If sCoords = "(0 0)" Then
+                        sCoords = ""
                     End If
-                    sVal = sThing
+                    sVal = sCoords
                 End If
             End If
             sw.WriteLine("<td>" & sVal & "</td>")
