@@ -32,8 +32,8 @@ Partial Public Class JFLtoASCII
         ' the header.
         sHead = sHead & "Columns " & myATP.Count & Environment.NewLine
 
-        For Each aZ As ExportHelper.FieldDefEntry In myATP
-            sHead = sHead & "  " & MIFcolumdDef(aZ) & Environment.NewLine
+        For Each myATPentry As ExportHelper.FieldDefEntry In myATP
+            sHead = sHead & "  " & MIFcolumdDef(myATPentry) & Environment.NewLine
         Next
         sHead = sHead & "Data" & Environment.NewLine
 
