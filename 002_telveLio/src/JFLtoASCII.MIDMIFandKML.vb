@@ -701,14 +701,14 @@ Partial Public Class JFLtoASCII
     ''' and the result is False.
     ''' </summary>
     Private Function mkKMZ(ByVal sKMZ As String) As Boolean
-        Dim sKMZpath As String = IO.Path.GetDirectoryName(sKMZ) & "\Icons"
+        Dim sIconsFolder As String = IO.Path.GetDirectoryName(sKMZ) & "\Icons"
         Dim sKMLFile As String = pelritoUtils.GetTempFolder & "\tmp_google.kml"
         pelritoUtils.CopyFile(sKMZ, sKMLFile)
         Try
             pelritoUtils.DeleteFile(sKMZ)
             Dim myzipfile As New Ionic.Zip.ZipFile(sKMZ)
             myzipfile.AddFile(sKMLFile, "\tmp")
-            myzipfile.AddFiles(System.IO.Directory.GetFiles(sKMZpath), "\Icons")
+            myzipfile.AddFiles(System.IO.Directory.GetFiles(sIconsFolder), "\Icons")
             myzipfile.Save()
 
         Catch ex As Exception
