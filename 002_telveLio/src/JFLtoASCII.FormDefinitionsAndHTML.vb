@@ -785,7 +785,7 @@ Partial Public Class JFLtoASCII
                 If myATPentry.iFieldDecs = 0 Then
                     sField = sField & "Integer"
                 Else
-                    sField = sField & "Decimal(" & Format(myATPentry.iFieldLength) & "," & myATPentry.iFieldDecs & ")"
+                    sField = sField & "Decimal(" & myATPentry.iFieldLength & "," & myATPentry.iFieldDecs & ")"
                 End If
             Case Else
                 sField = sField & "Char(" & myATPentry.iFieldLength & ")"
