@@ -92,7 +92,6 @@ Partial Public Class JFLtoASCII
                     Dim sDBaseLen As String = pelritoUtils.getCSVField(3, sLine, vbTab).Trim
                     Dim sDBaseDecs As String = "3"
                     Dim sEdit As String = pelritoUtils.getCSVField(4, sLine, vbTab).Trim
-                    Dim sDefault As String = pelritoUtils.getCSVField(6, sLine, vbTab).Trim
                     Dim sLabelList As String = pelritoUtils.getCSVField(8, sLine, vbTab).Replace("""", "").Trim
                     Dim sDescription As String = sField
                     Dim KMTdefault As String = ""
@@ -168,7 +167,6 @@ Partial Public Class JFLtoASCII
     End Function
     Private Sub IntelligentFieldExamination(sr As System.IO.StreamReader, ByVal sClass As String, ByVal sField As String, ByRef sFieldType As String, ByRef sFieldList As String)
         Dim myList As New List(Of String)
-        Dim bAlphaNumeric As Boolean = True
         Dim iCount As Integer
         sr.BaseStream.Seek(0, IO.SeekOrigin.Begin)
         ' Without discarding the buffer, ReadLine would keep returning characters read before the
@@ -187,9 +185,6 @@ Partial Public Class JFLtoASCII
                         If myList.Count < 20 Then
                             myList.Add(sValue)
                         End If
-                    End If
-                    If pelritoUtils.getCharCount(sValue, "/") <> 2 Then
-                        bAlphaNumeric = False
                     End If
                 End If
                 iCount = iCount + 1
@@ -336,11 +331,11 @@ Partial Public Class JFLtoASCII
         Dim sItems() = sList.Split("}"c)
         Dim sReturnString As String = ""
         For Each sItem As String In sItems
-            Dim sThing As String = pelritoUtils.getCSVField(0, sItem, ":")
+            Dim sGroupName As String = pelritoUtils.getCSVField(0, sItem, ":")
             Dim sVals As String = pelritoUtils.getCSVField(1, sItem, ":")
-            If sThing <> "" Then
-                sThing = sThing.Replace("{", "").Replace(",", "")
-                sReturnString = sReturnString & sThing & " List:" & Chr(34) & sVals & Chr(34) & ","
+            If sGroupName <> "" Then
+                sGroupName = sGroupName.Replace("{", "").Replace(",", "")
+                sReturnString = sReturnString & sGroupName & " List:" & Chr(34) & sVals & Chr(34) & ","
 
             End If
         Next
@@ -382,7 +377,6 @@ Partial Public Class JFLtoASCII
                 Else
 
                     'Extract things from the ATP line
-                    Dim sDBtype As String = sDBTypes.Substring(0, 1)
                     ' The type code is a letter, a two-digit length, then two-digit decimals, read
                     ' only when the code has at least 6 characters. For example, "C30" gives type
                     ' C, length 30, decimals 0. The code must have at least 3 characters.
@@ -411,7 +405,7 @@ Partial Public Class JFLtoASCII
                         Dim sFieldLine As String = "{" & ExportHelper.mkJSONpair("FieldName", sField) & ","
                         Dim sDefault As String = ""
                         Dim sNestedField As String = ""
-                        Dim sNestedGarbage As String = ""
+                        Dim sNestedLists As String = ""
                         Select Case sDBTypes.Substring(0, 1)
                             Case "L"
                                 ' For lists, a leading "!" token up to the first comma is the
@@ -433,7 +427,7 @@ Partial Public Class JFLtoASCII
                                 ' ListEntries stays empty.
                                 If sATPDef.StartsWith("{") Then
                                     sNestedField = sLastField
-                                    sNestedGarbage = ProcessNesting(sATPDef)
+                                    sNestedLists = ProcessNesting(sATPDef)
                                     sATPDef = ""
                                 End If
 
@@ -442,7 +436,7 @@ Partial Public Class JFLtoASCII
 
                                 If sNestedField <> "" Then
                                     sFieldLine = sFieldLine & ExportHelper.mkJSONpair("NestedField", sNestedField) & ","
-                                    sFieldLine = sFieldLine & sNestedGarbage & ","
+                                    sFieldLine = sFieldLine & sNestedLists & ","
                                 End If
 
                                 sFieldLine = sFieldLine & ExportHelper.mkJSONpair("ListEntries", sATPDef)
@@ -493,7 +487,7 @@ Partial Public Class JFLtoASCII
 
     Public Function ConvertJFLtoHTML(sJFL As String, ByRef sErrorMsg As String) As Boolean
         Dim iState As Integer = 0
-        Dim r As System.IO.StreamReader = Nothing
+        Dim srJFL As System.IO.StreamReader = Nothing
 
         ' The template is read from the Resources folder. Output goes next to the input with an
         ' .HTML extension.
@@ -505,9 +499,9 @@ Partial Public Class JFLtoASCII
 
         Try
             iState = 1
-            r = New IO.StreamReader(sJFL)
+            srJFL = New IO.StreamReader(sJFL)
             Do
-                Dim sLine As String = r.ReadLine
+                Dim sLine As String = srJFL.ReadLine
                 If sLine Is Nothing Then Exit Do
                 Dim sFeatureClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
 
@@ -531,7 +525,7 @@ Partial Public Class JFLtoASCII
                     Next
                 End If
             Loop
-            r.Close()
+            srJFL.Close()
             ' Numbered placeholders of poles that never appeared, up to 9, are blanked using the
             ' columns of the last feature read.
             If Not myColumns Is Nothing Then
@@ -546,7 +540,7 @@ Partial Public Class JFLtoASCII
             IO.File.WriteAllText(sHTMLout, sHTML)
             Return True
         Catch
-            If r IsNot Nothing Then r.Close()
+            If srJFL IsNot Nothing Then srJFL.Close()
             ' iState is already 1 before anything in the Try can fail, so every read, replace or
             ' write failure gets this message. A failure reading the template above the Try is not
             ' caught here.
@@ -611,17 +605,15 @@ Partial Public Class JFLtoASCII
             ' the POINT keyword removed, and only a remainder of exactly "(0 0)" is blanked.
             If sItem = "_GEOM" Then
                 If sVal.StartsWith("LINESTRING") Then
-                    Dim sThing As String = "LINE (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
-                    sVal = sThing
+                    sVal = "LINE (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
                 ElseIf sVal.StartsWith("POLYGON") Then
-                    Dim sThing As String = "AREA (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
-                    sVal = sThing
+                    sVal = "AREA (" & pelritoMaths.CalulateGeometryField("CentralEasting", sVal, "") & "," & pelritoMaths.CalulateGeometryField("CentralNorthing", sVal, "") & ")"
                 ElseIf sVal.StartsWith("POINT") Then
-                    Dim sThing As String = sVal.Replace("POINT", "")
-                    If sThing = "(0 0)" Then
-                        sThing = ""
+                    Dim sCoords As String = sVal.Replace("POINT", "")
+                    If sCoords = "(0 0)" Then
+                        sCoords = ""
                     End If
-                    sVal = sThing
+                    sVal = sCoords
                 End If
             End If
             sw.WriteLine("<td>" & sVal & "</td>")
@@ -635,7 +627,6 @@ Partial Public Class JFLtoASCII
         Dim sw As System.IO.StreamWriter = Nothing
         Try
             sw = New IO.StreamWriter(sHTML)
-            Dim bAlternative As Boolean = False
             WriteHTMLPageHeader(sw)
 
             Dim myClassList As List(Of ExportHelper.ClassSummaryType) = _myExportHelper.ExtractClassList(sJFL)
@@ -687,8 +678,6 @@ Partial Public Class JFLtoASCII
     ''' definition list gives "".
     ''' </summary>
     Private Function ConvertSingleLineJSONtoMID(sJSON As String, myATP As List(Of ExportHelper.FieldDefEntry)) As String
-        Dim myFields As List(Of String) = pelritoUtils.ExtractJSONFieldNames(sJSON)
-
         Dim sMIDline As String = ""
 
         For Each myATPentry As ExportHelper.FieldDefEntry In myATP
@@ -796,7 +785,7 @@ Partial Public Class JFLtoASCII
                 If myATPentry.iFieldDecs = 0 Then
                     sField = sField & "Integer"
                 Else
-                    sField = sField & "Decimal(" & Format(myATPentry.iFieldLength) & "," & myATPentry.iFieldDecs & ")"
+                    sField = sField & "Decimal(" & myATPentry.iFieldLength & "," & myATPentry.iFieldDecs & ")"
                 End If
             Case Else
                 sField = sField & "Char(" & myATPentry.iFieldLength & ")"
