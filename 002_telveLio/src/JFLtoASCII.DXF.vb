@@ -211,7 +211,6 @@ Partial Public Class JFLtoASCII
     ''' returns Nothing and Trim throws.
     ''' </summary>
     Private Function ConvertSingleDXFPoint(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim dZ As Double = 0
@@ -273,12 +272,10 @@ Partial Public Class JFLtoASCII
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) &
             sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     Private Function ConvertSingleDXFLWPolyLine(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim sClass As String = "LINE"
@@ -388,8 +385,7 @@ Partial Public Class JFLtoASCII
         End If
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) & sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     ''' <summary>
@@ -404,7 +400,6 @@ Partial Public Class JFLtoASCII
     End Function
 
     Private Function ConvertSingleDXFCircle(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim dZ As Double = 0
@@ -463,8 +458,7 @@ Partial Public Class JFLtoASCII
         End If
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) & sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     ''' <summary>
