@@ -150,7 +150,6 @@ Partial Public Class JFLtoASCII
         ' Templates are only swapped for overrides when a master settings file is set.
         If _sMasterDXFSettings <> "" Then UpdateDXFTemplates()
         sTemplate = GetMyDaldarixFolder() & "\Resources\" & _sDXFMainTemplate
-        Dim iID As Integer = 0 ' Incrementing number to add to layer and entites.
 
         sMainTemplate = ReadCompleteFile(sTemplate)
 
@@ -406,7 +405,6 @@ Partial Public Class JFLtoASCII
         Dim sClass As String = "CIRCLE"
         Dim sFOID As String = lFOID.ToString
         Dim bEOFFound As Boolean
-        Dim bnewPoint As Boolean = False
         Dim dRadius As Double = 0
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String, sLayer2 As String = ""
@@ -427,7 +425,6 @@ Partial Public Class JFLtoASCII
             If sNextLine = "10" Then dx = ToDouble(sValue)
             If sNextLine = "20" Then
                 dy = ToDouble(sValue)
-                bnewPoint = True
             End If
             If sNextLine = "30" Then dZ = ToDouble(sValue)
             If sNextLine = "40" Then dRadius = ToDouble(sValue)

@@ -33,7 +33,6 @@ Partial Public Class JFLtoASCII
         If sDXFTEXTtemplate = "" Then Return ""
 
 
-        Dim sClassDisabled As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-DISABLED", _sDXFAnnotationSettings)
         Dim sTopField As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-TOP", _sDXFAnnotationSettings)
         If sTopField = "" Then
             sTopField = "<FOID>"
@@ -137,7 +136,6 @@ Partial Public Class JFLtoASCII
 
         Dim sOutput As String = ""
         Dim dTextHeight = _dDXFTextHeight
-        Dim dCautionTextHeight As Double = dTextHeight * 0.8
         Dim gShowField As Boolean = True
 
         Dim sLayerSafeClassname As String = sClass.Replace(" ", "_")
@@ -187,7 +185,6 @@ Partial Public Class JFLtoASCII
             _dDXFRotation += 180
         End If
 
-        Dim sClassDisabled As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-DISABLED", _sDXFAnnotationSettings)
 
         Dim sTopField As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-TOP", _sDXFAnnotationSettings)
         If sTopField = "" Then
@@ -232,7 +229,6 @@ Partial Public Class JFLtoASCII
             sOutput += WriteDXFText(sDXFTEXTtemplate, iDBEntitiyNumber, newX, newY, z, dTextHeight, strBottomResult, mkLayerName("TEXT_BOTTOM", sLayerSafeClassname), iColor)
         End If
 
-        Dim iMax As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
         Dim sTextSrring As String
         ' Rotated single-line text is pulled back by about half its estimated width (0.4 of the
         ' height per character) so it sits centred on the line. Twenty characters at height 1
@@ -373,8 +369,6 @@ Partial Public Class JFLtoASCII
         Dim newDEF = sDXFPolyLineDef
 
         Dim sOutput As String = ""
-        Dim dTextHeight As Double = 2
-        Dim dAnnotationHeight As Double = dTextHeight / 2
 
 
         Dim sLayerSafeClassname As String = SafeLayerName(sClass)

@@ -35,7 +35,6 @@ Partial Public Class JFLtoASCII
 		Dim lat As Double = 0 : Dim lng As Double = 0 : Dim alt As Double
 		myCoordSys.ENZtoLatLngAlt(pts.X, pts.Y, pts.Z, lat, lng, alt)
 
-		Dim pointlatlng As String = lng.ToString("0.000000") & "," & lat.ToString("0.000000") & ",0"
 
 		Dim sDateTimeStamp As String = ExtractJSONfield("CapturedDate", sJSON)
 
@@ -102,7 +101,6 @@ Partial Public Class JFLtoASCII
 		Dim file As StreamReader = Nothing
 		Dim SURVEYCERTfile As StreamWriter = Nothing
 
-		Dim bFreetextSetExists As Boolean = False
 
 		Dim strCoordSys = GetConfigSetting("GPSCOORDSYS")
 
@@ -145,7 +143,6 @@ Partial Public Class JFLtoASCII
 					Dim sSurveyCertLine As String = ConvertSingleLineSurveyCert(CoordSys, sJSON)
 					SURVEYCERTfile.WriteLine(sSurveyCertLine)
 				End If
-				Dim go = True
 			End While
 
 			file.Close() : SURVEYCERTfile.Close()
@@ -345,7 +342,6 @@ Partial Public Class JFLtoASCII
 
         If Not _sMasterDXFSettingsContent = "" Then
 
-            Dim sLayout = ""
 
             Dim sFieldList As String = ExtractJSONfieldEx(sClass & "-Annotation", _sMasterDXFSettingsContent)
             If sFieldList = "" Then sFieldList = "<FEATURE>,<EN>"
