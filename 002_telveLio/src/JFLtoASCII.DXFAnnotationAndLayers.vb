@@ -357,9 +357,8 @@ Partial Public Class JFLtoASCII
 
         Dim strFeatureStyle As String = telveLio.pelritoUtils.getCSVField(0, strStyle, ",")
 
-        Dim iColor = GetACADColor(strFeatureStyle)
 
-        iEntityColor = iColor
+        iEntityColor = GetACADColor(strFeatureStyle)
 
         Return True
     End Function

@@ -476,7 +476,6 @@ Partial Public Class JFLtoASCII
 	Private Function WriteDXFMultipleTextSingleLine(ByRef sDXFTextDef As String, ByRef iDBEntitiyNumber As Integer, X As Double, y As Double, z As Double, ptInsertionPoint As dPT3d, dHgt As Double, sJSON As String, sClass As String, sLayer As String, bExtraAttribs As Boolean, iEntityColor As Integer, bNode As Boolean) As String
 
 
-		Dim sMultiple As String = ""
 
 		'Sorts by dict order (same as B Drive )
 		Dim MultData As List(Of String) = ExtractJSONFieldNames(sJSON)
@@ -508,9 +507,8 @@ Partial Public Class JFLtoASCII
 		sThisDXFtext = sThisDXFtext.Replace("{TEXT}", sMultipleLine)
 		iDBEntitiyNumber += 1
 
-		sMultiple &= sThisDXFtext
 
-		Return sMultiple
+		Return sThisDXFtext
 
 	End Function
 
