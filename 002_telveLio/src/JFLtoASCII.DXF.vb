@@ -22,7 +22,7 @@ Partial Public Class JFLtoASCII
         Static sTextTemplate As String = ""
         Static sDimTemplate As String = ""
         Dim sFOID As String
-        Dim x As pelritoMaths.dPT3d
+        Dim ptPoint As pelritoMaths.dPT3d
         If sPolyTemplate = "" Then
             logtofile("DXF Template Read")
             sPointTemplate = ReadCompleteFile(GetMyDaldarixFolder() & "\Resources\" & _sDXFPointTemplate)
@@ -43,9 +43,9 @@ Partial Public Class JFLtoASCII
 
         sFOID = ExtractJSONfield("_FOID", sJSON)
         If sGEOM.StartsWith("POINT") Then
-            x = pelritoMaths.WKTtoPT(sGEOM)
-            output += WriteDXFPoint(sPointTemplate, iDBEntitiyNumber, x.X, x.Y, x.Z, sFOID, sClass, sJSON)
-            output += WriteDXFAnnotatePoint(sTextTemplate, iDBEntitiyNumber, x.X, x.Y, x.Z, sFOID, sClass, sJSON)
+            ptPoint = pelritoMaths.WKTtoPT(sGEOM)
+            output += WriteDXFPoint(sPointTemplate, iDBEntitiyNumber, ptPoint.X, ptPoint.Y, ptPoint.Z, sFOID, sClass, sJSON)
+            output += WriteDXFAnnotatePoint(sTextTemplate, iDBEntitiyNumber, ptPoint.X, ptPoint.Y, ptPoint.Z, sFOID, sClass, sJSON)
         ElseIf sGEOM.StartsWith("LINESTRING") Or sGEOM.StartsWith("POLYGON") Then
             ' Laser and dimension classes become a dimension only when there are exactly 2 points,
             ' and other counts write nothing. If no dimension template was read, these classes
