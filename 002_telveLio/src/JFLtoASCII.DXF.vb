@@ -286,7 +286,7 @@ Partial Public Class JFLtoASCII
         Dim bIsClosed As Boolean = False
         Dim dRad As Double = 0
         Dim lstBulge As New List(Of Double)
-        Dim sTmpLayer As String = ""
+        Dim sHandle As String = ""
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String
         bEOFFound = False
@@ -301,9 +301,9 @@ Partial Public Class JFLtoASCII
                 Exit While
             End If
             sValue = sr.ReadLine.Trim
-            If sTmpLayer = "1838B" Then sTmpLayer = sTmpLayer
+            If sHandle = "1838B" Then sHandle = sHandle
             If sNextLine = "8" And sValue <> "0" Then sClass = ModifiyDXFClass(sValue, "_Wideline")
-            If sNextLine = "5" And sValue <> "0" Then sTmpLayer = sValue
+            If sNextLine = "5" And sValue <> "0" Then sHandle = sValue
             If sNextLine = "10" Then dx = ToDouble(sValue)
             If sNextLine = "20" Then
                 dy = ToDouble(sValue)
