@@ -284,7 +284,7 @@ Partial Public Class JFLtoASCII
         Dim bEOFFound As Boolean
         Dim bnewPoint As Boolean = False
         Dim bIsClosed As Boolean = False
-        Dim dRad As Double = 0
+        Dim dBulgeSum As Double = 0
         Dim lstBulge As New List(Of Double)
         Dim sHandle As String = ""
         Dim sWKT As String, sJSON As String
@@ -315,9 +315,9 @@ Partial Public Class JFLtoASCII
                     bIsClosed = True
                 End If
             End If
-            ' A bulge follows its vertex and bends the segment from it; dRad sums them, so it is
+            ' A bulge follows its vertex and bends the segment from it; dBulgeSum sums them, so it is
             ' not zero when any segment bends.
-            If sNextLine = "42" Then dRad += Abs(ToDouble(sValue)) : lstBulge(lstBulge.Count - 1) = ToDouble(sValue)
+            If sNextLine = "42" Then dBulgeSum += Abs(ToDouble(sValue)) : lstBulge(lstBulge.Count - 1) = ToDouble(sValue)
             If bnewPoint Then
                 lstPoints.Add(New pelritoMaths.dPT3d(dx, dy, 0))
                 lstBulge.Add(0)
@@ -347,7 +347,7 @@ Partial Public Class JFLtoASCII
             bIsClosed = False
         End If
         'Create Curve if BULGE found
-        If dRad <> 0 Then
+        If dBulgeSum <> 0 Then
             Dim dStartang, dEndAng As Double
             Dim x, y As Double
             Dim lstCurve As New List(Of pelritoMaths.dPT3d)
