@@ -540,9 +540,9 @@ Partial Public Class JFLtoASCII
         Dim sLayersSection As String = ""
 
 
-        Dim lLayerDef As String = pelritoUtils.GetMyDaldarixFolder() & "\Resources\" & _sDXFLayerTemplate
+        Dim sLayerDefFile As String = pelritoUtils.GetMyDaldarixFolder() & "\Resources\" & _sDXFLayerTemplate
 
-        Dim sLayerDefTemplate As String = ReadCompleteFile(lLayerDef)
+        Dim sLayerDefTemplate As String = ReadCompleteFile(sLayerDefFile)
 
         ' The CAD layer is always written first, with colour 7.
         sLayersSection += BuildLayerDef(sLayerDefTemplate, "CAD", 7)
