@@ -563,15 +563,15 @@ Partial Public Class JFLtoASCII
 
         Dim iColor As Integer = 1
 
-        For Each sClass As ExportHelper.ClassSummaryType In lClassList
+        For Each myClassSummary As ExportHelper.ClassSummaryType In lClassList
 
             Dim strStyle As String = ""
 
             If _sMasterDXFSettingsContent <> "" Then
-                strStyle = MasterFindAppropiateStyle(sClass.sClass, Path.GetDirectoryName(_sMasterDXFSettings))
+                strStyle = MasterFindAppropiateStyle(myClassSummary.sClass, Path.GetDirectoryName(_sMasterDXFSettings))
 
             Else
-                strStyle = ExportHelper.FindAppropiateStyle(sClass.sClass, "NA")
+                strStyle = ExportHelper.FindAppropiateStyle(myClassSummary.sClass, "NA")
             End If
 
 
@@ -579,16 +579,16 @@ Partial Public Class JFLtoASCII
                 iColor = GetACADColor(strStyle)
             End If
 
-            sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass), iColor)
+            sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass), iColor)
 
             If _iDXFLayeringMode = 3 Then 'Split layers AND subclass
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_TOP"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_BOTTOM"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_DATA"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_NODE"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_TOP"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_BOTTOM"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_DATA"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_NODE"), iColor)
 
 
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_NODE"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_NODE"), iColor)
             End If
 
             ' The colour counter advances for every class and wraps from 6 back to 1. A class
