@@ -82,8 +82,8 @@ Partial Public Class JFLtoASCII
 
             ' Estimates label width as 0.7 of the text height per character so data text starts
             ' past the longer label. Ten characters at height 2 give 14 units.
-            Dim iMax As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
-            RotatedOffset(X, y, iMax, dTextHeight, newX, newY)
+            Dim dLabelWidth As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
+            RotatedOffset(X, y, dLabelWidth, dTextHeight, newX, newY)
 
             If sJSON <> "" Then
                 sOutput += WriteDXFMultipleText(sDXFTEXTtemplate, iDBEntitiyNumber, newX, newY, z, myCoord, dTextHeight, sJSON, sClass, mkLayerName("TEXT_DATA", sLayerSafeClassname), gShowField, iColor, False)
