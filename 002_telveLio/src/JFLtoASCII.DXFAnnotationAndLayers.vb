@@ -157,7 +157,7 @@ Partial Public Class JFLtoASCII
         ' measured from the X axis, so it can be combined with the drawing rotation in degrees.
         dBrg = 90 - pelritoMaths.asDegs(dBrg)
 
-        Dim iCurrentrotation As Double = _dDXFRotation
+        Dim dSavedRotation As Double = _dDXFRotation
 
         ' This changes the shared drawing rotation for the duration of this call so RotatedOffset
         ' and the text writers below follow the line. It is put back at the end, and no other
@@ -247,7 +247,7 @@ Partial Public Class JFLtoASCII
 
         ' Restores the rotation saved above; later points and lines use the unmodified drawing
         ' rotation.
-        _dDXFRotation = iCurrentrotation
+        _dDXFRotation = dSavedRotation
 
         Return sOutput
 
