@@ -31,9 +31,9 @@ Partial Public Class JFLtoASCII
 		Dim FOID As String = ExtractJSONfield("_FOID", sJSON) 'LE53		
 
 		Dim strWKT As String = ExtractJSONfield("_GEOM", sJSON)
-		Dim pts As dPT3d = WKTtoPT(strWKT) 'WE HAVE ONE COORD
+		Dim pt As dPT3d = WKTtoPT(strWKT) 'WE HAVE ONE COORD
 		Dim lat As Double = 0 : Dim lng As Double = 0 : Dim alt As Double
-		myCoordSys.ENZtoLatLngAlt(pts.X, pts.Y, pts.Z, lat, lng, alt)
+		myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, lat, lng, alt)
 
 
 		Dim sDateTimeStamp As String = ExtractJSONfield("CapturedDate", sJSON)
@@ -79,7 +79,7 @@ Partial Public Class JFLtoASCII
 		' height (the grid Z), GEO ID units, DGPS time, DGPS station ID and Time. Adding or
 		' removing a column here shifts every later column against the header.
 		ConvertSingleLineSurveyCert &= "1,"
-		ConvertSingleLineSurveyCert &= pts.Z.ToString("0.000") & ","
+		ConvertSingleLineSurveyCert &= pt.Z.ToString("0.000") & ","
 		ConvertSingleLineSurveyCert &= "1,"
 		ConvertSingleLineSurveyCert &= "0,"
 		ConvertSingleLineSurveyCert &= "1024,"
