@@ -22,7 +22,7 @@ Partial Public Class JFLtoASCII
         Static sTextTemplate As String = ""
         Static sDimTemplate As String = ""
         Dim sFOID As String
-        Dim x As pelritoMaths.dPT3d
+        Dim ptPoint As pelritoMaths.dPT3d
         If sPolyTemplate = "" Then
             logtofile("DXF Template Read")
             sPointTemplate = ReadCompleteFile(GetMyDaldarixFolder() & "\Resources\" & _sDXFPointTemplate)
@@ -43,9 +43,9 @@ Partial Public Class JFLtoASCII
 
         sFOID = ExtractJSONfield("_FOID", sJSON)
         If sGEOM.StartsWith("POINT") Then
-            x = pelritoMaths.WKTtoPT(sGEOM)
-            output += WriteDXFPoint(sPointTemplate, iDBEntitiyNumber, x.X, x.Y, x.Z, sFOID, sClass, sJSON)
-            output += WriteDXFAnnotatePoint(sTextTemplate, iDBEntitiyNumber, x.X, x.Y, x.Z, sFOID, sClass, sJSON)
+            ptPoint = pelritoMaths.WKTtoPT(sGEOM)
+            output += WriteDXFPoint(sPointTemplate, iDBEntitiyNumber, ptPoint.X, ptPoint.Y, ptPoint.Z, sFOID, sClass, sJSON)
+            output += WriteDXFAnnotatePoint(sTextTemplate, iDBEntitiyNumber, ptPoint.X, ptPoint.Y, ptPoint.Z, sFOID, sClass, sJSON)
         ElseIf sGEOM.StartsWith("LINESTRING") Or sGEOM.StartsWith("POLYGON") Then
             ' Laser and dimension classes become a dimension only when there are exactly 2 points,
             ' and other counts write nothing. If no dimension template was read, these classes
@@ -150,7 +150,6 @@ Partial Public Class JFLtoASCII
         ' Templates are only swapped for overrides when a master settings file is set.
         If _sMasterDXFSettings <> "" Then UpdateDXFTemplates()
         sTemplate = GetMyDaldarixFolder() & "\Resources\" & _sDXFMainTemplate
-        Dim iID As Integer = 0 ' Incrementing number to add to layer and entites.
 
         sMainTemplate = ReadCompleteFile(sTemplate)
 
@@ -211,7 +210,6 @@ Partial Public Class JFLtoASCII
     ''' returns Nothing and Trim throws.
     ''' </summary>
     Private Function ConvertSingleDXFPoint(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim dZ As Double = 0
@@ -273,12 +271,10 @@ Partial Public Class JFLtoASCII
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) &
             sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     Private Function ConvertSingleDXFLWPolyLine(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim sClass As String = "LINE"
@@ -288,9 +284,9 @@ Partial Public Class JFLtoASCII
         Dim bEOFFound As Boolean
         Dim bnewPoint As Boolean = False
         Dim bIsClosed As Boolean = False
-        Dim dRad As Double = 0
+        Dim dBulgeSum As Double = 0
         Dim lstBulge As New List(Of Double)
-        Dim sTmpLayer As String = ""
+        Dim sHandle As String = ""
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String
         bEOFFound = False
@@ -305,9 +301,9 @@ Partial Public Class JFLtoASCII
                 Exit While
             End If
             sValue = sr.ReadLine.Trim
-            If sTmpLayer = "1838B" Then sTmpLayer = sTmpLayer
+            If sHandle = "1838B" Then sHandle = sHandle
             If sNextLine = "8" And sValue <> "0" Then sClass = ModifiyDXFClass(sValue, "_Wideline")
-            If sNextLine = "5" And sValue <> "0" Then sTmpLayer = sValue
+            If sNextLine = "5" And sValue <> "0" Then sHandle = sValue
             If sNextLine = "10" Then dx = ToDouble(sValue)
             If sNextLine = "20" Then
                 dy = ToDouble(sValue)
@@ -319,9 +315,9 @@ Partial Public Class JFLtoASCII
                     bIsClosed = True
                 End If
             End If
-            ' A bulge follows its vertex and bends the segment from it; dRad sums them, so it is
+            ' A bulge follows its vertex and bends the segment from it; dBulgeSum sums them, so it is
             ' not zero when any segment bends.
-            If sNextLine = "42" Then dRad += Abs(ToDouble(sValue)) : lstBulge(lstBulge.Count - 1) = ToDouble(sValue)
+            If sNextLine = "42" Then dBulgeSum += Abs(ToDouble(sValue)) : lstBulge(lstBulge.Count - 1) = ToDouble(sValue)
             If bnewPoint Then
                 lstPoints.Add(New pelritoMaths.dPT3d(dx, dy, 0))
                 lstBulge.Add(0)
@@ -351,7 +347,7 @@ Partial Public Class JFLtoASCII
             bIsClosed = False
         End If
         'Create Curve if BULGE found
-        If dRad <> 0 Then
+        If dBulgeSum <> 0 Then
             Dim dStartang, dEndAng As Double
             Dim x, y As Double
             Dim lstCurve As New List(Of pelritoMaths.dPT3d)
@@ -388,8 +384,7 @@ Partial Public Class JFLtoASCII
         End If
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) & sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     ''' <summary>
@@ -404,14 +399,12 @@ Partial Public Class JFLtoASCII
     End Function
 
     Private Function ConvertSingleDXFCircle(lFOID As Long, sr As StreamReader)
-        Dim sTmpOutput As String = ""
         Dim dx As Double = 0
         Dim dy As Double = 0
         Dim dZ As Double = 0
         Dim sClass As String = "CIRCLE"
         Dim sFOID As String = lFOID.ToString
         Dim bEOFFound As Boolean
-        Dim bnewPoint As Boolean = False
         Dim dRadius As Double = 0
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String, sLayer2 As String = ""
@@ -432,7 +425,6 @@ Partial Public Class JFLtoASCII
             If sNextLine = "10" Then dx = ToDouble(sValue)
             If sNextLine = "20" Then
                 dy = ToDouble(sValue)
-                bnewPoint = True
             End If
             If sNextLine = "30" Then dZ = ToDouble(sValue)
             If sNextLine = "40" Then dRadius = ToDouble(sValue)
@@ -463,8 +455,7 @@ Partial Public Class JFLtoASCII
         End If
         sJSON = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & ExportHelper.mkJSONpair("_FOID", "CAD-" & sFOID) _
             & "," & ExportHelper.mkJSONpair("_GEOM", sWKT) & "," & ExportHelper.mkJSONpair("_STYLE", sTxtStyle) & sLayer2 & "},"
-        sTmpOutput = sJSON
-        Return sTmpOutput
+        Return sJSON
     End Function
 
     ''' <summary>

@@ -33,7 +33,6 @@ Partial Public Class JFLtoASCII
         If sDXFTEXTtemplate = "" Then Return ""
 
 
-        Dim sClassDisabled As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-DISABLED", _sDXFAnnotationSettings)
         Dim sTopField As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-TOP", _sDXFAnnotationSettings)
         If sTopField = "" Then
             sTopField = "<FOID>"
@@ -83,8 +82,8 @@ Partial Public Class JFLtoASCII
 
             ' Estimates label width as 0.7 of the text height per character so data text starts
             ' past the longer label. Ten characters at height 2 give 14 units.
-            Dim iMax As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
-            RotatedOffset(X, y, iMax, dTextHeight, newX, newY)
+            Dim dLabelWidth As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
+            RotatedOffset(X, y, dLabelWidth, dTextHeight, newX, newY)
 
             If sJSON <> "" Then
                 sOutput += WriteDXFMultipleText(sDXFTEXTtemplate, iDBEntitiyNumber, newX, newY, z, myCoord, dTextHeight, sJSON, sClass, mkLayerName("TEXT_DATA", sLayerSafeClassname), gShowField, iColor, False)
@@ -137,7 +136,6 @@ Partial Public Class JFLtoASCII
 
         Dim sOutput As String = ""
         Dim dTextHeight = _dDXFTextHeight
-        Dim dCautionTextHeight As Double = dTextHeight * 0.8
         Dim gShowField As Boolean = True
 
         Dim sLayerSafeClassname As String = sClass.Replace(" ", "_")
@@ -159,7 +157,7 @@ Partial Public Class JFLtoASCII
         ' measured from the X axis, so it can be combined with the drawing rotation in degrees.
         dBrg = 90 - pelritoMaths.asDegs(dBrg)
 
-        Dim iCurrentrotation As Double = _dDXFRotation
+        Dim dSavedRotation As Double = _dDXFRotation
 
         ' This changes the shared drawing rotation for the duration of this call so RotatedOffset
         ' and the text writers below follow the line. It is put back at the end, and no other
@@ -187,7 +185,6 @@ Partial Public Class JFLtoASCII
             _dDXFRotation += 180
         End If
 
-        Dim sClassDisabled As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-DISABLED", _sDXFAnnotationSettings)
 
         Dim sTopField As String = telveLio.pelritoUtils.ExtractJSONfield(sClass & "-TOP", _sDXFAnnotationSettings)
         If sTopField = "" Then
@@ -232,7 +229,6 @@ Partial Public Class JFLtoASCII
             sOutput += WriteDXFText(sDXFTEXTtemplate, iDBEntitiyNumber, newX, newY, z, dTextHeight, strBottomResult, mkLayerName("TEXT_BOTTOM", sLayerSafeClassname), iColor)
         End If
 
-        Dim iMax As Double = Math.Max(strTopResult.Length, strBottomResult.Length) * (dTextHeight * 0.7)
         Dim sTextSrring As String
         ' Rotated single-line text is pulled back by about half its estimated width (0.4 of the
         ' height per character) so it sits centred on the line. Twenty characters at height 1
@@ -251,7 +247,7 @@ Partial Public Class JFLtoASCII
 
         ' Restores the rotation saved above; later points and lines use the unmodified drawing
         ' rotation.
-        _dDXFRotation = iCurrentrotation
+        _dDXFRotation = dSavedRotation
 
         Return sOutput
 
@@ -361,9 +357,8 @@ Partial Public Class JFLtoASCII
 
         Dim strFeatureStyle As String = telveLio.pelritoUtils.getCSVField(0, strStyle, ",")
 
-        Dim iColor = GetACADColor(strFeatureStyle)
 
-        iEntityColor = iColor
+        iEntityColor = GetACADColor(strFeatureStyle)
 
         Return True
     End Function
@@ -373,8 +368,6 @@ Partial Public Class JFLtoASCII
         Dim newDEF = sDXFPolyLineDef
 
         Dim sOutput As String = ""
-        Dim dTextHeight As Double = 2
-        Dim dAnnotationHeight As Double = dTextHeight / 2
 
 
         Dim sLayerSafeClassname As String = SafeLayerName(sClass)
@@ -547,9 +540,9 @@ Partial Public Class JFLtoASCII
         Dim sLayersSection As String = ""
 
 
-        Dim lLayerDef As String = pelritoUtils.GetMyDaldarixFolder() & "\Resources\" & _sDXFLayerTemplate
+        Dim sLayerDefFile As String = pelritoUtils.GetMyDaldarixFolder() & "\Resources\" & _sDXFLayerTemplate
 
-        Dim sLayerDefTemplate As String = ReadCompleteFile(lLayerDef)
+        Dim sLayerDefTemplate As String = ReadCompleteFile(sLayerDefFile)
 
         ' The CAD layer is always written first, with colour 7.
         sLayersSection += BuildLayerDef(sLayerDefTemplate, "CAD", 7)
@@ -570,15 +563,15 @@ Partial Public Class JFLtoASCII
 
         Dim iColor As Integer = 1
 
-        For Each sClass As ExportHelper.ClassSummaryType In lClassList
+        For Each myClassSummary As ExportHelper.ClassSummaryType In lClassList
 
             Dim strStyle As String = ""
 
             If _sMasterDXFSettingsContent <> "" Then
-                strStyle = MasterFindAppropiateStyle(sClass.sClass, Path.GetDirectoryName(_sMasterDXFSettings))
+                strStyle = MasterFindAppropiateStyle(myClassSummary.sClass, Path.GetDirectoryName(_sMasterDXFSettings))
 
             Else
-                strStyle = ExportHelper.FindAppropiateStyle(sClass.sClass, "NA")
+                strStyle = ExportHelper.FindAppropiateStyle(myClassSummary.sClass, "NA")
             End If
 
 
@@ -586,16 +579,16 @@ Partial Public Class JFLtoASCII
                 iColor = GetACADColor(strStyle)
             End If
 
-            sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass), iColor)
+            sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass), iColor)
 
             If _iDXFLayeringMode = 3 Then 'Split layers AND subclass
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_TOP"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_BOTTOM"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_DATA"), iColor)
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_TEXT_NODE"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_TOP"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_BOTTOM"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_DATA"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_TEXT_NODE"), iColor)
 
 
-                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(sClass.sClass & "_NODE"), iColor)
+                sLayersSection += BuildLayerDef(sLayerDefTemplate, SafeLayerName(myClassSummary.sClass & "_NODE"), iColor)
             End If
 
             ' The colour counter advances for every class and wraps from 6 back to 1. A class

@@ -31,11 +31,10 @@ Partial Public Class JFLtoASCII
 		Dim FOID As String = ExtractJSONfield("_FOID", sJSON) 'LE53		
 
 		Dim strWKT As String = ExtractJSONfield("_GEOM", sJSON)
-		Dim pts As dPT3d = WKTtoPT(strWKT) 'WE HAVE ONE COORD
+		Dim pt As dPT3d = WKTtoPT(strWKT) 'WE HAVE ONE COORD
 		Dim lat As Double = 0 : Dim lng As Double = 0 : Dim alt As Double
-		myCoordSys.ENZtoLatLngAlt(pts.X, pts.Y, pts.Z, lat, lng, alt)
+		myCoordSys.ENZtoLatLngAlt(pt.X, pt.Y, pt.Z, lat, lng, alt)
 
-		Dim pointlatlng As String = lng.ToString("0.000000") & "," & lat.ToString("0.000000") & ",0"
 
 		Dim sDateTimeStamp As String = ExtractJSONfield("CapturedDate", sJSON)
 
@@ -80,7 +79,7 @@ Partial Public Class JFLtoASCII
 		' height (the grid Z), GEO ID units, DGPS time, DGPS station ID and Time. Adding or
 		' removing a column here shifts every later column against the header.
 		ConvertSingleLineSurveyCert &= "1,"
-		ConvertSingleLineSurveyCert &= pts.Z.ToString("0.000") & ","
+		ConvertSingleLineSurveyCert &= pt.Z.ToString("0.000") & ","
 		ConvertSingleLineSurveyCert &= "1,"
 		ConvertSingleLineSurveyCert &= "0,"
 		ConvertSingleLineSurveyCert &= "1024,"
@@ -102,7 +101,6 @@ Partial Public Class JFLtoASCII
 		Dim file As StreamReader = Nothing
 		Dim SURVEYCERTfile As StreamWriter = Nothing
 
-		Dim bFreetextSetExists As Boolean = False
 
 		Dim strCoordSys = GetConfigSetting("GPSCOORDSYS")
 
@@ -145,7 +143,6 @@ Partial Public Class JFLtoASCII
 					Dim sSurveyCertLine As String = ConvertSingleLineSurveyCert(CoordSys, sJSON)
 					SURVEYCERTfile.WriteLine(sSurveyCertLine)
 				End If
-				Dim go = True
 			End While
 
 			file.Close() : SURVEYCERTfile.Close()
@@ -345,7 +342,6 @@ Partial Public Class JFLtoASCII
 
         If Not _sMasterDXFSettingsContent = "" Then
 
-            Dim sLayout = ""
 
             Dim sFieldList As String = ExtractJSONfieldEx(sClass & "-Annotation", _sMasterDXFSettingsContent)
             If sFieldList = "" Then sFieldList = "<FEATURE>,<EN>"
@@ -480,7 +476,6 @@ Partial Public Class JFLtoASCII
 	Private Function WriteDXFMultipleTextSingleLine(ByRef sDXFTextDef As String, ByRef iDBEntitiyNumber As Integer, X As Double, y As Double, z As Double, ptInsertionPoint As dPT3d, dHgt As Double, sJSON As String, sClass As String, sLayer As String, bExtraAttribs As Boolean, iEntityColor As Integer, bNode As Boolean) As String
 
 
-		Dim sMultiple As String = ""
 
 		'Sorts by dict order (same as B Drive )
 		Dim MultData As List(Of String) = ExtractJSONFieldNames(sJSON)
@@ -512,9 +507,8 @@ Partial Public Class JFLtoASCII
 		sThisDXFtext = sThisDXFtext.Replace("{TEXT}", sMultipleLine)
 		iDBEntitiyNumber += 1
 
-		sMultiple &= sThisDXFtext
 
-		Return sMultiple
+		Return sThisDXFtext
 
 	End Function
 
