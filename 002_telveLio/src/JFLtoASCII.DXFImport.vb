@@ -306,10 +306,10 @@ Partial Public Class JFLtoASCII
         Dim bClosed As Boolean = False
         Dim sEntityRef5 As String = ""
 
-        Dim x12 As Double = 0
-        Dim y12 As Double = 0
         Dim x13 As Double = 0
         Dim y13 As Double = 0
+        Dim x14 As Double = 0
+        Dim y14 As Double = 0
 
         While True
             Dim sCode As String = sr.ReadLine.Trim
@@ -324,27 +324,27 @@ Partial Public Class JFLtoASCII
             If sCode = "31" Then z2 = ToDouble(sData)
 
             'Since 11/21/31 is always at table text and 14/24/34 is always at dimension line
-            If sCode = "13" Then x12 = ToDouble(sData)
-            If sCode = "23" Then y12 = ToDouble(sData)
-            If sCode = "14" Then x13 = ToDouble(sData)
-            If sCode = "24" Then y13 = ToDouble(sData)
+            If sCode = "13" Then x13 = ToDouble(sData)
+            If sCode = "23" Then y13 = ToDouble(sData)
+            If sCode = "14" Then x14 = ToDouble(sData)
+            If sCode = "24" Then y14 = ToDouble(sData)
             If sCode = "5" And sEntityRef5 = "" Then sEntityRef5 = sData
         End While
 
         ' Group 21 sets bHas20 here, so a dimension without a text point yields nothing.
         If bHas20 = True Then
-            ' The main line runs from the text point (11/21) to the point read from 13/23; x12/y12
-            ' hold group 13/23 and x13/y13 hold group 14/24.
+            ' The main line runs from the text point (11/21) to the point read from 13/23; x13/y13
+            ' hold group 13/23 and x14/y14 hold group 14/24.
             lstDim.Add(New dPT3d(x2, y2, z))
-            lstDim.Add(New dPT3d(x12, y12, z2))
+            lstDim.Add(New dPT3d(x13, y13, z2))
 
             'Dimension will occasionally not have a dimension line
-            If x12 > 0 And y12 > 0 Then
-                lstTick.Add(New dPT3d(x12, y12, 0))
-            End If
-
             If x13 > 0 And y13 > 0 Then
                 lstTick.Add(New dPT3d(x13, y13, 0))
+            End If
+
+            If x14 > 0 And y14 > 0 Then
+                lstTick.Add(New dPT3d(x14, y14, 0))
             End If
 
         End If
