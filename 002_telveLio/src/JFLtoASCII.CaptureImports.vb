@@ -199,7 +199,6 @@ Partial Public Class JFLtoASCII
         Dim srDateTime As DateTime = New DateTime(1980, 1, 6, 0, 0, 0)
         Dim sPanoFolder As String = ""
 
-        Dim sPanoNum As String
 
         Dim vals() As String = sCSV.Split(sDelimiter)
 
@@ -577,9 +576,6 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
-        Dim lat As Double
-        Dim lon As Double
-        Dim alt As Double
         Dim sJSON As String = ""
         Dim srDateTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim sPanoFolder As String = ""
@@ -687,9 +683,6 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
-        Dim lat As Double
-        Dim lon As Double
-        Dim alt As Double
         Dim sJSON As String = ""
         Dim srDateTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim sPanoFolder As String = ""
