@@ -46,9 +46,6 @@ Partial Public Class JFLtoASCII
 
         Dim vals() As String = sCSV.Split(sDelimiter)
 
-        Dim x As Double = 0
-        Dim y As Double = 0
-        Dim z As Double = 0
 
         For i As Integer = 0 To sHeader.Count - 1
             Dim headerName As String = sHeader(i)
@@ -83,7 +80,6 @@ Partial Public Class JFLtoASCII
             ElseIf headerName = "altitude" Then
                 alt = pelritoUtils.ToDouble(sval)
             ElseIf headerName = "frame_index" Then
-                Dim spPanoNum As String = sval
                 sPanoFolder = sPanoBatch & "/pano"
                 ' frame_index replaces the running number passed in by the caller.
                 iPanoNum = pelritoUtils.ToInt(sval)
@@ -187,7 +183,6 @@ Partial Public Class JFLtoASCII
                                                 sSourceCSVFile As String)
 
 
-        Dim bDoubleQuotes As Boolean = False
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
@@ -684,7 +679,6 @@ Partial Public Class JFLtoASCII
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
         Dim sJSON As String = ""
-        Dim srDateTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim sPanoFolder As String = ""
 
         ' lastPt is Static, so it keeps the previous row's point between calls. It is updated at

@@ -109,7 +109,6 @@ Partial Public Class JFLtoASCII
         Dim sLayer As String = "LINE"
         Dim sFOID As String = lFOID.ToString
         Dim lstPolyline As New List(Of dPT3d)
-        Dim bHas20 As Boolean = False
         Dim bClosed As Boolean = False
         Dim bForceClose As Boolean = False
 
@@ -226,7 +225,6 @@ Partial Public Class JFLtoASCII
         Dim sLayer As String = "LINE"
         Dim sFOID As String = lFOID.ToString
         Dim lstSpline As New List(Of dPT3d)
-        Dim bHas20 As Boolean = False
         Dim bClosed As Boolean = False
 
         Dim sEntityRef5 As String = ""

@@ -146,7 +146,6 @@ Partial Public Class JFLtoASCII
         Return True
     End Function
     Public Function ConvertXMLtoJFL(sXML As String, sJFL As String, ByRef sErrorMsg As String) As Boolean
-        Dim sClassName As String = ""
 
         Dim iFOID As Int64 = pelritoUtils.GenerateStartingFOID
 
