@@ -103,17 +103,17 @@ Partial Public Class JFLtoASCII
             If sLOGline.StartsWith("$GPGGA") Then
 
                 ' In logs written by ExportLogPoint, fields 15, 16 and 17 hold the projected X, Y
-                ' and Z appended after the checksum, so dLat and dLng carry projected values here,
+                ' and Z appended after the checksum, so dX and dY carry projected values here,
                 ' not degrees.
-                Dim dLat As Double = pelritoUtils.getCSVFieldN(15, sLOGline, ",")
-                Dim dLng As Double = pelritoUtils.getCSVFieldN(16, sLOGline, ",")
-                Dim dAlt As Double = pelritoUtils.getCSVFieldN(17, sLOGline, ",")
+                Dim dX As Double = pelritoUtils.getCSVFieldN(15, sLOGline, ",")
+                Dim dY As Double = pelritoUtils.getCSVFieldN(16, sLOGline, ",")
+                Dim dZ As Double = pelritoUtils.getCSVFieldN(17, sLOGline, ",")
                 Dim dStatusPoint As New pelritoMaths.dPT3d(sStatusPoint)
                 ' The matched point closes this segment and also starts the next one, so
                 ' neighbouring segments share an end point.
-                If pelritoMaths.GetDist(dLat, dLng, dStatusPoint.X, dStatusPoint.Y) < 1 Then 'Found a transition point within 1m
+                If pelritoMaths.GetDist(dX, dY, dStatusPoint.X, dStatusPoint.Y) < 1 Then 'Found a transition point within 1m
                     'End current polyline segment and write the newly complete segment with the current status
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                     Dim sWKT As String = pelritoMaths.PolyLinetoWKT(dPTs, False)
                     Dim s1 = "{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},"
                     sw.WriteLine(s1)
@@ -126,9 +126,9 @@ Partial Public Class JFLtoASCII
                     If sStatusPoint <> "" Then sStatus = pelritoUtils.ExtractJSONfield("_CLASS", sStatusLine)
                     iFOID += 1
                     dPTs.Clear()
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                 Else 'Not a transition point, so accumulate positions till you find one
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                 End If
             End If
         Loop
