@@ -479,7 +479,7 @@ Partial Public Class JFLtoASCII
         Dim dLat As Double, dLng As Double, dAlt As Double
         Dim sExtraJSON As String = ""
         ' The GPS epoch, to which gps_seconds is added.
-        Dim tSeconds As New System.DateTime(1980, 1, 6, 0, 0, 0)
+        Dim dtGPSEpoch As New System.DateTime(1980, 1, 6, 0, 0, 0)
         Dim sPanoFileName As String = ""
         Dim sLocalIDPrefix As String = ""
 
@@ -514,7 +514,7 @@ Partial Public Class JFLtoASCII
                 If sLocalIDPrefix <> "" Then sFileID = sLocalIDPrefix & "-" & sFileID
                 Dim sTime = ""
                 Try
-                    Dim dtNew As System.DateTime = tSeconds.AddSeconds(pelritoUtils.ToDouble(sValue) - 17) 'convert GPS time into UTC
+                    Dim dtNew As System.DateTime = dtGPSEpoch.AddSeconds(pelritoUtils.ToDouble(sValue) - 17) 'convert GPS time into UTC
                     sTime = pelritoUtils.StandardDate(dtNew, True) 'make sure it is standard format
                 Catch
                 End Try
