@@ -107,9 +107,8 @@ Partial Public Class JFLtoASCII
         End If
         ' A row without lat/lon keeps the placeholder, counted below.
         If lat = 0 And lon = 0 Then sWKT = "POINT(0 0)"
-        Dim z1 As Double = xyz.Z
 
-        sJSON = sJSON & pelritoUtils.mkJSONpair("Z", z1.ToString("0.000")) & ","
+        sJSON = sJSON & pelritoUtils.mkJSONpair("Z", xyz.Z.ToString("0.000")) & ","
 
         ' Strips the trailing comma left by the last pair.
         If sJSON.Length > 0 Then sJSON = sJSON.Substring(0, sJSON.Length - 1)

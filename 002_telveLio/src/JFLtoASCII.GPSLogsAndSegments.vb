@@ -36,8 +36,7 @@ Partial Public Class JFLtoASCII
                     myCoordSys.LatLngAlttoENZ(dLat, dLng, 50, dX, dY, dZ)
                     sWKT = sWKT & dX.ToString("0.000") & " " & dY.ToString("0.000") & ", "
                     Dim sGEOM = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & ")"
-                    Dim s1 = "{_CLASS:""" & "NODE" & """,_FOID:""" & iFOID & """,_GEOM:""" & sGEOM & """,TIMESTAMP:""" & sTimeStamp & """},"
-                    sw.WriteLine(s1)
+                    sw.WriteLine("{_CLASS:""" & "NODE" & """,_FOID:""" & iFOID & """,_GEOM:""" & sGEOM & """,TIMESTAMP:""" & sTimeStamp & """},")
                     iFOID += 1
                 End If
             Loop
@@ -115,8 +114,7 @@ Partial Public Class JFLtoASCII
                     'End current polyline segment and write the newly complete segment with the current status
                     dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                     Dim sWKT As String = pelritoMaths.PolyLinetoWKT(dPTs, False)
-                    Dim s1 = "{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},"
-                    sw.WriteLine(s1)
+                    sw.WriteLine("{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},")
                     sStatusLine = GetNextTransition(ExistingPolyLinesStatii)
                     sStatusPoint = pelritoUtils.ExtractJSONfield("_GEOM", sStatusLine)
                     ' The segment just written took the previous status, so each segment is
@@ -138,8 +136,7 @@ Partial Public Class JFLtoASCII
         ' it has at least two points.
         If dPTs.Count > 1 Then
             Dim sWKT As String = pelritoMaths.PolyLinetoWKT(dPTs, False)
-            Dim s1 = "{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """},"
-            sw.WriteLine(s1)
+            sw.WriteLine("{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """},")
         End If
         sw.Close()
 
@@ -173,8 +170,7 @@ Partial Public Class JFLtoASCII
                     sjson = sjson.Trim(",")
                     Dim sWKT = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & ")"
                     Dim sStyle = ExportHelper.FindAppropiateStyle(sClass, "NA")
-                    Dim s2 = "{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sjson = "", "", "," & sjson) & "},"
-                    sw.WriteLine(s2)
+                    sw.WriteLine("{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sjson = "", "", "," & sjson) & "},")
                     iFOID += 1
                 ElseIf sLine.StartsWith(" <") Then
                     bFOID = True
