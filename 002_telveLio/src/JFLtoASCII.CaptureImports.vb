@@ -46,9 +46,6 @@ Partial Public Class JFLtoASCII
 
         Dim vals() As String = sCSV.Split(sDelimiter)
 
-        Dim x As Double = 0
-        Dim y As Double = 0
-        Dim z As Double = 0
 
         For i As Integer = 0 To sHeader.Count - 1
             Dim headerName As String = sHeader(i)
@@ -83,7 +80,6 @@ Partial Public Class JFLtoASCII
             ElseIf headerName = "altitude" Then
                 alt = pelritoUtils.ToDouble(sval)
             ElseIf headerName = "frame_index" Then
-                Dim spPanoNum As String = sval
                 sPanoFolder = sPanoBatch & "/pano"
                 ' frame_index replaces the running number passed in by the caller.
                 iPanoNum = pelritoUtils.ToInt(sval)
@@ -111,9 +107,8 @@ Partial Public Class JFLtoASCII
         End If
         ' A row without lat/lon keeps the placeholder, counted below.
         If lat = 0 And lon = 0 Then sWKT = "POINT(0 0)"
-        Dim z1 As Double = xyz.Z
 
-        sJSON = sJSON & pelritoUtils.mkJSONpair("Z", z1.ToString("0.000")) & ","
+        sJSON = sJSON & pelritoUtils.mkJSONpair("Z", xyz.Z.ToString("0.000")) & ","
 
         ' Strips the trailing comma left by the last pair.
         If sJSON.Length > 0 Then sJSON = sJSON.Substring(0, sJSON.Length - 1)
@@ -187,7 +182,6 @@ Partial Public Class JFLtoASCII
                                                 sSourceCSVFile As String)
 
 
-        Dim bDoubleQuotes As Boolean = False
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
@@ -199,7 +193,6 @@ Partial Public Class JFLtoASCII
         Dim srDateTime As DateTime = New DateTime(1980, 1, 6, 0, 0, 0)
         Dim sPanoFolder As String = ""
 
-        Dim sPanoNum As String
 
         Dim vals() As String = sCSV.Split(sDelimiter)
 
@@ -577,9 +570,6 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
-        Dim lat As Double
-        Dim lon As Double
-        Dim alt As Double
         Dim sJSON As String = ""
         Dim srDateTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim sPanoFolder As String = ""
@@ -687,11 +677,7 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = ""
         Dim sWKT As String = "POINT(0 0)"
         Dim sClass As String = _sDefaultClass
-        Dim lat As Double
-        Dim lon As Double
-        Dim alt As Double
         Dim sJSON As String = ""
-        Dim srDateTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim sPanoFolder As String = ""
 
         ' lastPt is Static, so it keeps the previous row's point between calls. It is updated at

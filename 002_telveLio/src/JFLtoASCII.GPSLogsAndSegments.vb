@@ -36,8 +36,7 @@ Partial Public Class JFLtoASCII
                     myCoordSys.LatLngAlttoENZ(dLat, dLng, 50, dX, dY, dZ)
                     sWKT = sWKT & dX.ToString("0.000") & " " & dY.ToString("0.000") & ", "
                     Dim sGEOM = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & ")"
-                    Dim s1 = "{_CLASS:""" & "NODE" & """,_FOID:""" & iFOID & """,_GEOM:""" & sGEOM & """,TIMESTAMP:""" & sTimeStamp & """},"
-                    sw.WriteLine(s1)
+                    sw.WriteLine("{_CLASS:""" & "NODE" & """,_FOID:""" & iFOID & """,_GEOM:""" & sGEOM & """,TIMESTAMP:""" & sTimeStamp & """},")
                     iFOID += 1
                 End If
             Loop
@@ -103,20 +102,19 @@ Partial Public Class JFLtoASCII
             If sLOGline.StartsWith("$GPGGA") Then
 
                 ' In logs written by ExportLogPoint, fields 15, 16 and 17 hold the projected X, Y
-                ' and Z appended after the checksum, so dLat and dLng carry projected values here,
+                ' and Z appended after the checksum, so dX and dY carry projected values here,
                 ' not degrees.
-                Dim dLat As Double = pelritoUtils.getCSVFieldN(15, sLOGline, ",")
-                Dim dLng As Double = pelritoUtils.getCSVFieldN(16, sLOGline, ",")
-                Dim dAlt As Double = pelritoUtils.getCSVFieldN(17, sLOGline, ",")
+                Dim dX As Double = pelritoUtils.getCSVFieldN(15, sLOGline, ",")
+                Dim dY As Double = pelritoUtils.getCSVFieldN(16, sLOGline, ",")
+                Dim dZ As Double = pelritoUtils.getCSVFieldN(17, sLOGline, ",")
                 Dim dStatusPoint As New pelritoMaths.dPT3d(sStatusPoint)
                 ' The matched point closes this segment and also starts the next one, so
                 ' neighbouring segments share an end point.
-                If pelritoMaths.GetDist(dLat, dLng, dStatusPoint.X, dStatusPoint.Y) < 1 Then 'Found a transition point within 1m
+                If pelritoMaths.GetDist(dX, dY, dStatusPoint.X, dStatusPoint.Y) < 1 Then 'Found a transition point within 1m
                     'End current polyline segment and write the newly complete segment with the current status
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                     Dim sWKT As String = pelritoMaths.PolyLinetoWKT(dPTs, False)
-                    Dim s1 = "{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},"
-                    sw.WriteLine(s1)
+                    sw.WriteLine("{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """,VALUE:""" & sStatus & """},")
                     sStatusLine = GetNextTransition(ExistingPolyLinesStatii)
                     sStatusPoint = pelritoUtils.ExtractJSONfield("_GEOM", sStatusLine)
                     ' The segment just written took the previous status, so each segment is
@@ -126,9 +124,9 @@ Partial Public Class JFLtoASCII
                     If sStatusPoint <> "" Then sStatus = pelritoUtils.ExtractJSONfield("_CLASS", sStatusLine)
                     iFOID += 1
                     dPTs.Clear()
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                 Else 'Not a transition point, so accumulate positions till you find one
-                    dPTs.Add(New pelritoMaths.dPT3d(dLat, dLng, dAlt))
+                    dPTs.Add(New pelritoMaths.dPT3d(dX, dY, dZ))
                 End If
             End If
         Loop
@@ -138,15 +136,13 @@ Partial Public Class JFLtoASCII
         ' it has at least two points.
         If dPTs.Count > 1 Then
             Dim sWKT As String = pelritoMaths.PolyLinetoWKT(dPTs, False)
-            Dim s1 = "{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """},"
-            sw.WriteLine(s1)
+            sw.WriteLine("{_CLASS:""" & sClassName & """,_FOID:""" & iFOID & """,_GEOM:""" & sWKT & """},")
         End If
         sw.Close()
 
         Return True
     End Function
     Public Function ConvertXMLtoJFL(sXML As String, sJFL As String, ByRef sErrorMsg As String) As Boolean
-        Dim sClassName As String = ""
 
         Dim iFOID As Int64 = pelritoUtils.GenerateStartingFOID
 
@@ -174,8 +170,7 @@ Partial Public Class JFLtoASCII
                     sjson = sjson.Trim(",")
                     Dim sWKT = "POINT(" & dX.ToString("0.000") & " " & dY.ToString("0.000") & ")"
                     Dim sStyle = ExportHelper.FindAppropiateStyle(sClass, "NA")
-                    Dim s2 = "{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sjson = "", "", "," & sjson) & "},"
-                    sw.WriteLine(s2)
+                    sw.WriteLine("{_CLASS:""" & sClass & """,_FOID:""" & sFOID & """,_GEOM:""" & sWKT & """," & ExportHelper.mkJSONpair("_STYLE", sStyle) & If(sjson = "", "", "," & sjson) & "},")
                     iFOID += 1
                 ElseIf sLine.StartsWith(" <") Then
                     bFOID = True
@@ -480,7 +475,7 @@ Partial Public Class JFLtoASCII
         Dim dLat As Double, dLng As Double, dAlt As Double
         Dim sExtraJSON As String = ""
         ' The GPS epoch, to which gps_seconds is added.
-        Dim tSeconds As New System.DateTime(1980, 1, 6, 0, 0, 0)
+        Dim dtGPSEpoch As New System.DateTime(1980, 1, 6, 0, 0, 0)
         Dim sPanoFileName As String = ""
         Dim sLocalIDPrefix As String = ""
 
@@ -515,7 +510,7 @@ Partial Public Class JFLtoASCII
                 If sLocalIDPrefix <> "" Then sFileID = sLocalIDPrefix & "-" & sFileID
                 Dim sTime = ""
                 Try
-                    Dim dtNew As System.DateTime = tSeconds.AddSeconds(pelritoUtils.ToDouble(sValue) - 17) 'convert GPS time into UTC
+                    Dim dtNew As System.DateTime = dtGPSEpoch.AddSeconds(pelritoUtils.ToDouble(sValue) - 17) 'convert GPS time into UTC
                     sTime = pelritoUtils.StandardDate(dtNew, True) 'make sure it is standard format
                 Catch
                 End Try
