@@ -41,7 +41,7 @@ Partial Public Class JFLtoASCII
                 End If
             End If
         Next
-        Console.Write("Total:" & CType(lines, System.Collections.Generic.IEnumerable(Of String)).Count)
+        Console.Write("Total:" & lines.Length)
         Console.Write("Good:" & goodCnt)
         Console.Write("Bad:" & badCNT)
         Console.Write("Sections:" & SectionList.Count)
