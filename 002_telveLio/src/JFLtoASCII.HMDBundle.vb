@@ -23,7 +23,6 @@ Partial Public Class JFLtoASCII
         Dim goodCnt As Integer = 0
         Dim badCNT As Integer = 0
         For Each line As String In lines
-            Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", line)
             Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", line)
             ' The section list is built only from lines whose class contains "Inventry". The
             ' second pass still copies any line, of any class, whose section_rf matches.
@@ -68,8 +67,6 @@ Partial Public Class JFLtoASCII
                 NewJFLList.Add(sDVINetGeom)
 
                 For Each line As String In lines
-                    Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", line)
-                    Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", line)
                     Dim sSectionRef As String = pelritoUtils.ExtractJSONfield("section_rf", line)
                     If sSectionRef <> "" Then
                         If sSectionRef = sDVINetRef Then
@@ -518,7 +515,6 @@ Partial Public Class JFLtoASCII
         Dim XMLTemplate As String = System.IO.File.ReadAllText(sXMLDefin)
 
         Dim sOutboundRecType As String = ExtractJSONfield("outbound-rec-type", sCompleteJSON)
-        Dim bNewTag As Boolean = False
         If sOutboundRecType = "" Then
             sOutboundRecType = "TD"
         End If
@@ -535,7 +531,6 @@ Partial Public Class JFLtoASCII
                 sRawTag = ExtractJSONfield("Tag", sCompleteJSON).Replace(" ", "")
             End If
             sRawTag = sRawTag.ToUpper()
-            bNewTag = True
         End If
         Dim sNewTag As String = ""
         ' "Y" in {7} marks a tag that isIrishTag does not accept.

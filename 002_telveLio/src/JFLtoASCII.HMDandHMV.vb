@@ -107,8 +107,6 @@ Partial Public Class JFLtoASCII
                         If sCode <> pelritoUtils.getCSVField(0, sddef, ",") Or sSECTM <> sTargSect Then
                             Continue For
                         End If
-                        Dim sObsID As String = pelritoUtils.ExtractJSONfield("_FOID", sObs)
-                        Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sObs)
                         Dim sChainage As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sObs)
                         Dim sEChainage As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sObs)
                         Dim sWidth As String = pelritoUtils.ExtractJSONfield("WIDTH", sObs)
@@ -385,7 +383,6 @@ Partial Public Class JFLtoASCII
                         Continue For
 
                     End If
-                    Dim sObsID As String = pelritoUtils.ExtractJSONfield("_FOID", sSectOBS)
                     Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sSectOBS)
                     Dim sChainage As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sSectOBS)
                     Dim sEChainage As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sSectOBS)
