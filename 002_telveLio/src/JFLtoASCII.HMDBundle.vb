@@ -56,8 +56,8 @@ Partial Public Class JFLtoASCII
                 pelritoMaths.WKTtoPTS(pelritoUtils.ExtractJSONfield("_GEOM", sDVINetGeom), NetPts)
                 ' The length field is used when it reads as non-zero. Otherwise the length is
                 ' measured from the network polyline.
-                Dim stotalLen As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("length", sDVINetGeom))
-                If stotalLen = 0 Then stotalLen = pelritoMaths.CalcTotalLength(NetPts, False)
+                Dim dTotalLen As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("length", sDVINetGeom))
+                If dTotalLen = 0 Then dTotalLen = pelritoMaths.CalcTotalLength(NetPts, False)
                 ' "/" is not allowed in Windows file names, so "N12/3" is written as "N12!!3.JFL".
                 Dim sFName As String = sDVINetRef.Replace("/", "!!")
                 Dim sNewJFL As String = sExportFolder & "\" & sFName & ".JFL"
@@ -76,31 +76,31 @@ Partial Public Class JFLtoASCII
                             ' These are sentinels. If no feature point gets a chainage, start
                             ' stays 99999 and end stays -1. The clamps below then turn the start
                             ' into the section length and leave the end at -1.
-                            Dim sMinChain As Double = 99999
-                            Dim sMaxChain As Double = -1
+                            Dim dMinChain As Double = 99999
+                            Dim dMaxChain As Double = -1
                             For Each featPt As pelritoMaths.dPT3d In FeatPts
-                                Dim sC1 As Double = 0
-                                Dim sC2 As Double = 0
-                                If CalcChainageDownLine(NetPts, featPt, sC1, sC2) Then
+                                Dim dChainage As Double = 0
+                                Dim dOffset As Double = 0
+                                If CalcChainageDownLine(NetPts, featPt, dChainage, dOffset) Then
                                     ' Start and end are the smallest and largest first chainage
                                     ' over all feature points. This makes the result independent
                                     ' of the direction the feature was digitised.
-                                    If sC1 < sMinChain Then sMinChain = sC1
-                                    If sC1 > sMaxChain Then sMaxChain = sC1
+                                    If dChainage < dMinChain Then dMinChain = dChainage
+                                    If dChainage > dMaxChain Then dMaxChain = dChainage
                                 End If
                             Next
                             ' Projected chainages are clamped to the section length, e.g. length
                             ' 500 and projection 503.2 give 500.0. Negative values are not
                             ' clamped.
-                            If sMaxChain > stotalLen Then sMaxChain = stotalLen
-                            If sMinChain > stotalLen Then sMinChain = stotalLen
-                            line = pelritoUtils.UpdateJSONField("StartChain", sMinChain.ToString("0.0"), line)
-                            line = pelritoUtils.UpdateJSONField("EndChain", sMaxChain.ToString("0.0"), line)
+                            If dMaxChain > dTotalLen Then dMaxChain = dTotalLen
+                            If dMinChain > dTotalLen Then dMinChain = dTotalLen
+                            line = pelritoUtils.UpdateJSONField("StartChain", dMinChain.ToString("0.0"), line)
+                            line = pelritoUtils.UpdateJSONField("EndChain", dMaxChain.ToString("0.0"), line)
                             Dim sWKTFeatline As String = pelritoMaths.PolyLinetoWKT(FeatPts, False)
                             ' The feature's _GEOM is replaced with WKT rebuilt from the same
                             ' points that the chainage was measured from.
                             line = pelritoUtils.ReplaceJSONfield("_GEOM", sWKTFeatline, line)
-                            Console.Write("Feat Chain:" & sMinChain & " " & sMaxChain)
+                            Console.Write("Feat Chain:" & dMinChain & " " & dMaxChain)
                             NewJFLList.Add(line)
                         End If
                     Else
