@@ -446,8 +446,8 @@ Partial Public Class JFLtoASCII
             ' since AddMonths may already have moved it: 31 March less a month is 28 or 29 February.
             If pelritoUtils.ToInt(sAgeY) > 0 Then Result = Result.AddYears(-1 * pelritoUtils.ToInt(sAgeY))
             If pelritoUtils.ToInt(sAgeM) > 0 Then Result = Result.AddMonths(-1 * pelritoUtils.ToInt(sAgeM))
-            Dim lDays As String = (Result.Day - 1).ToString
-            If pelritoUtils.ToInt(lDays) > 0 Then Result = Result.AddDays(-1 * pelritoUtils.ToInt(lDays))
+            Dim iDays As Integer = Result.Day - 1
+            If iDays > 0 Then Result = Result.AddDays(-1 * iDays)
         Else
 
             ' With a birth year given, the day is always fixed to 01.
