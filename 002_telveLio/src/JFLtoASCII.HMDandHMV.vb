@@ -302,12 +302,12 @@ Partial Public Class JFLtoASCII
     End Function
     Private Function HMVSectionHeader(sSectionID As String, dSectionLength As Double, sJobCard As String) As String
         ' The section length is written in whole metres, rounded half to even.
-        Dim nSecverse As Integer = Convert.ToInt32(dSectionLength)
+        Dim nSectionLength As Integer = Convert.ToInt32(dSectionLength)
         Dim sTXT As String = ""
         Dim sSurveyDate As String = pelritoUtils.GetConfigSetting("HMVDATE")
         ' A fixed date is used when the HMVDATE setting is empty.
         If sSurveyDate = "" Then sSurveyDate = "220318"
-        sTXT &= "SSEC\" & sSurveyDate & ",UKPMS,," & sSectionID & ",F," & nSecverse.ToString & ";"
+        sTXT &= "SSEC\" & sSurveyDate & ",UKPMS,," & sSectionID & ",F," & nSectionLength.ToString & ";"
         Return sTXT
     End Function
     ''' <summary>

@@ -376,7 +376,7 @@ Partial Public Class JFLtoASCII
     ''' </summary>
     Private Function HMDSectionHeader(sSectionID As String, dSectionLength As Double, sjobCard As String) As String
         ' Convert.ToInt32 rounds halves to even, so 12.5 gives 12 and 13.5 gives 14.
-        Dim sSectionLength As Integer = Convert.ToInt32(dSectionLength)
+        Dim nSectionLength As Integer = Convert.ToInt32(dSectionLength)
         Dim sSectionHead As String = ""
         sSectionHead = sSectionHead & "SURVEY\DVI,,101,""DVI Survey "",20M,F,F;" & System.Environment.NewLine
         Dim DateAsString = pelritoUtils.GetConfigSetting("HMVDATE")
@@ -384,7 +384,7 @@ Partial Public Class JFLtoASCII
         If DateAsString = "" Then
             DateAsString = "220318"
         End If
-        sSectionHead = sSectionHead & "SECTION\UKPMS,," & sSectionID & ",F,F,M, " & sSectionLength.ToString & ",," & DateAsString & "," & DateAsString & ",,,""VALTAVIA"";"
+        sSectionHead = sSectionHead & "SECTION\UKPMS,," & sSectionID & ",F,F,M, " & nSectionLength.ToString & ",," & DateAsString & "," & DateAsString & ",,,""VALTAVIA"";"
         Return sSectionHead
     End Function
 
