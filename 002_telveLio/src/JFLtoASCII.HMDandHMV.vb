@@ -184,7 +184,7 @@ Partial Public Class JFLtoASCII
                         pelritoUtils.AppendToFile(sLogFileNAm, "        Total Length of Defect in Segment:" & nLenght)
                         ' Area is clipped length times width. For example, 20 × 0.5 = 10.0.
                         If isAraeaDefectCode(sCode) Then
-                            Dim dThisArea As Double = pelritoUtils.ToDouble(nDefLen) * pelritoUtils.ToDouble(sWidth)
+                            Dim dThisArea As Double = nDefLen * pelritoUtils.ToDouble(sWidth)
                             dArea += dThisArea
                             pelritoUtils.AppendToFile(sLogFileNAm, "        Width of Defect in Segment:" & sWidth)
                             pelritoUtils.AppendToFile(sLogFileNAm, "        Area of Defect in Segment:" & dThisArea)
