@@ -479,16 +479,14 @@ Partial Public Class JFLtoASCII
         Dim lst As New List(Of dPT3d)
         If sLAtLngGeom.StartsWith("POINT") Then
             Dim pt1 As New dPT3d(sLAtLngGeom)
-            Dim pt2 As dPT3d = quickLatLngtoEN(pt1)
-            lst.Add(pt2)
+            lst.Add(quickLatLngtoEN(pt1))
 
         Else
 
             Dim lPT As New List(Of dPT3d)
             WKTtoPTS(sLAtLngGeom, lPT)
             For Each pt In lPT
-                Dim pt2 As dPT3d = quickLatLngtoEN(pt)
-                lst.Add(pt2)
+                lst.Add(quickLatLngtoEN(pt))
             Next
         End If
 

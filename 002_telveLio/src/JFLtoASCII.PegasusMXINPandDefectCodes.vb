@@ -203,9 +203,7 @@ Partial Public Class JFLtoASCII
             Dim enEastingNorings As New List(Of pelritoMaths.dPT3d)
             pelritoMaths.WKTtoPTS(sLLGeom, enLLGeom)
             For Each pt In enLLGeom
-                Dim en As New pelritoMaths.dPT3d
-                en = quickLatLngtoEN(pt)
-                enEastingNorings.Add(en)
+                enEastingNorings.Add(quickLatLngtoEN(pt))
             Next
             Return pelritoMaths.PolyLinetoWKT(enEastingNorings, True)
         End If
