@@ -236,16 +236,16 @@ Partial Public Class JFLtoASCII
     ''' whole file or the numbers repeat.
     ''' </summary>
     Private Function FindStingNum(sMatchCode As String, sCodeList As List(Of String))
-        Dim sFound = 0
+        Dim iFound = 0
 
         For Each sCode In sCodeList
             If sCode = sMatchCode Then
-                sFound += 1
+                iFound += 1
             End If
         Next
 
         sCodeList.Add(sMatchCode)
-        Return sFound + 1
+        Return iFound + 1
     End Function
     ''' <summary>
     ''' Makes a code four characters long by filling it from the zero-padded number. For example,
@@ -285,7 +285,7 @@ Partial Public Class JFLtoASCII
         Dim sJobName = Path.GetFileNameWithoutExtension(sINP)
         Dim SR As New StreamReader(sJFL)
         Dim SW As New StreamWriter(sINP)
-        Dim CodeInts As New List(Of String)
+        Dim lCodes As New List(Of String)
         ' The header lines come first and 999 comes last. Records are written between them in
         ' input order.
         SW.WriteLine("delete," & sJobName)
@@ -331,7 +331,7 @@ Partial Public Class JFLtoASCII
                         SW.WriteLine(sMX)
                     Next
                 Else
-                    Dim iStrNum As Integer = FindStingNum(sCode, CodeInts)
+                    Dim iStrNum As Integer = FindStingNum(sCode, lCodes)
                     sCode = AppendStringNum(sCode, iStrNum)
                     For Each pt In enTrace
                         Dim sMX = "201,"
