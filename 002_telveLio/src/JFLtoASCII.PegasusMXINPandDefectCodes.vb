@@ -135,7 +135,7 @@ Partial Public Class JFLtoASCII
             sCloudID = GetFolderLevel(0, sCSV)
         End If
         Dim iStage = 0
-        Dim sCloudID2 As String = ""
+        Dim sHeaderCloudID As String = ""
 
         Dim reader As StreamReader = Nothing
         Dim writer As StreamWriter = Nothing
@@ -147,11 +147,11 @@ Partial Public Class JFLtoASCII
 
             ' Here the user and the header cloud ID are separated by "~", not ",".
             If sUser.Contains("~") Then
-                sCloudID2 = pelritoUtils.getCSVField(1, sUser, "~")
+                sHeaderCloudID = pelritoUtils.getCSVField(1, sUser, "~")
                 sUser = pelritoUtils.getCSVField(0, sUser, "~")
             End If
 
-            writer.WriteLine(ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sJFL), sUser, sCloudID2))
+            writer.WriteLine(ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sJFL), sUser, sHeaderCloudID))
             Dim line As String
             Dim FieldNames As String() = Nothing
             Dim sCSVDelimiter = ","
