@@ -73,14 +73,14 @@ Partial Public Class JFLtoASCII
                     ' lane is grouped as a separate defect.
                     If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("ATTRIB3", sObs)
                     Dim sSECTM As String = pelritoUtils.ExtractJSONfield("XSP", sObs)
-                    Dim LSTR As String = sCode & "," & sSECTM
-                    pelritoUtils.AppendToFile(sLogFileNAm, "  DefectFound:" & LSTR)
+                    Dim sDefectKey As String = sCode & "," & sSECTM
+                    pelritoUtils.AppendToFile(sLogFileNAm, "  DefectFound:" & sDefectKey)
                     ' An empty code is logged but never becomes a distinct defect.
                     If sCode = "" Then
                         Continue For
                     End If
-                    If Not lDistDef.Contains(LSTR) Then
-                        lDistDef.Add(LSTR)
+                    If Not lDistDef.Contains(sDefectKey) Then
+                        lDistDef.Add(sDefectKey)
                     End If
                 Next
                 'Process the distinct defects
