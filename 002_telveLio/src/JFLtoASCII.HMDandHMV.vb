@@ -313,14 +313,14 @@ Partial Public Class JFLtoASCII
     ''' <summary>
     ''' Both codes are left unchanged for any material other than the two listed.
     ''' </summary>
-    Private Sub GuessHMVAttribs(sMATERIAL As String, ByRef sA1 As String, ByRef sA2 As String)
+    Private Sub GuessHMVAttribs(sMATERIAL As String, ByRef sSurfCode As String, ByRef sConsCode As String)
         Select Case sMATERIAL
             Case "Bituminous"
-                sA1 = "BITM"
-                sA2 = "BT"
+                sSurfCode = "BITM"
+                sConsCode = "BT"
             Case "Block Paved"
-                sA1 = "BLCK"
-                sA2 = "BL"
+                sSurfCode = "BLCK"
+                sConsCode = "BL"
         End Select
 
     End Sub
