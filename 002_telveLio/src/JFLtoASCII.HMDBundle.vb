@@ -23,7 +23,6 @@ Partial Public Class JFLtoASCII
         Dim goodCnt As Integer = 0
         Dim badCNT As Integer = 0
         For Each line As String In lines
-            Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", line)
             Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", line)
             ' The section list is built only from lines whose class contains "Inventry". The
             ' second pass still copies any line, of any class, whose section_rf matches.
@@ -41,7 +40,7 @@ Partial Public Class JFLtoASCII
                 End If
             End If
         Next
-        Console.Write("Total:" & CType(lines, System.Collections.Generic.IEnumerable(Of String)).Count)
+        Console.Write("Total:" & lines.Length)
         Console.Write("Good:" & goodCnt)
         Console.Write("Bad:" & badCNT)
         Console.Write("Sections:" & SectionList.Count)
@@ -57,8 +56,8 @@ Partial Public Class JFLtoASCII
                 pelritoMaths.WKTtoPTS(pelritoUtils.ExtractJSONfield("_GEOM", sDVINetGeom), NetPts)
                 ' The length field is used when it reads as non-zero. Otherwise the length is
                 ' measured from the network polyline.
-                Dim stotalLen As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("length", sDVINetGeom))
-                If stotalLen = 0 Then stotalLen = pelritoMaths.CalcTotalLength(NetPts, False)
+                Dim dTotalLen As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("length", sDVINetGeom))
+                If dTotalLen = 0 Then dTotalLen = pelritoMaths.CalcTotalLength(NetPts, False)
                 ' "/" is not allowed in Windows file names, so "N12/3" is written as "N12!!3.JFL".
                 Dim sFName As String = sDVINetRef.Replace("/", "!!")
                 Dim sNewJFL As String = sExportFolder & "\" & sFName & ".JFL"
@@ -68,8 +67,6 @@ Partial Public Class JFLtoASCII
                 NewJFLList.Add(sDVINetGeom)
 
                 For Each line As String In lines
-                    Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", line)
-                    Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", line)
                     Dim sSectionRef As String = pelritoUtils.ExtractJSONfield("section_rf", line)
                     If sSectionRef <> "" Then
                         If sSectionRef = sDVINetRef Then
@@ -79,31 +76,31 @@ Partial Public Class JFLtoASCII
                             ' These are sentinels. If no feature point gets a chainage, start
                             ' stays 99999 and end stays -1. The clamps below then turn the start
                             ' into the section length and leave the end at -1.
-                            Dim sMinChain As Double = 99999
-                            Dim sMaxChain As Double = -1
+                            Dim dMinChain As Double = 99999
+                            Dim dMaxChain As Double = -1
                             For Each featPt As pelritoMaths.dPT3d In FeatPts
-                                Dim sC1 As Double = 0
-                                Dim sC2 As Double = 0
-                                If CalcChainageDownLine(NetPts, featPt, sC1, sC2) Then
+                                Dim dChainage As Double = 0
+                                Dim dOffset As Double = 0
+                                If CalcChainageDownLine(NetPts, featPt, dChainage, dOffset) Then
                                     ' Start and end are the smallest and largest first chainage
                                     ' over all feature points. This makes the result independent
                                     ' of the direction the feature was digitised.
-                                    If sC1 < sMinChain Then sMinChain = sC1
-                                    If sC1 > sMaxChain Then sMaxChain = sC1
+                                    If dChainage < dMinChain Then dMinChain = dChainage
+                                    If dChainage > dMaxChain Then dMaxChain = dChainage
                                 End If
                             Next
                             ' Projected chainages are clamped to the section length, e.g. length
                             ' 500 and projection 503.2 give 500.0. Negative values are not
                             ' clamped.
-                            If sMaxChain > stotalLen Then sMaxChain = stotalLen
-                            If sMinChain > stotalLen Then sMinChain = stotalLen
-                            line = pelritoUtils.UpdateJSONField("StartChain", sMinChain.ToString("0.0"), line)
-                            line = pelritoUtils.UpdateJSONField("EndChain", sMaxChain.ToString("0.0"), line)
+                            If dMaxChain > dTotalLen Then dMaxChain = dTotalLen
+                            If dMinChain > dTotalLen Then dMinChain = dTotalLen
+                            line = pelritoUtils.UpdateJSONField("StartChain", dMinChain.ToString("0.0"), line)
+                            line = pelritoUtils.UpdateJSONField("EndChain", dMaxChain.ToString("0.0"), line)
                             Dim sWKTFeatline As String = pelritoMaths.PolyLinetoWKT(FeatPts, False)
                             ' The feature's _GEOM is replaced with WKT rebuilt from the same
                             ' points that the chainage was measured from.
                             line = pelritoUtils.ReplaceJSONfield("_GEOM", sWKTFeatline, line)
-                            Console.Write("Feat Chain:" & sMinChain & " " & sMaxChain)
+                            Console.Write("Feat Chain:" & dMinChain & " " & dMaxChain)
                             NewJFLList.Add(line)
                         End If
                     Else
@@ -449,8 +446,8 @@ Partial Public Class JFLtoASCII
             ' since AddMonths may already have moved it: 31 March less a month is 28 or 29 February.
             If pelritoUtils.ToInt(sAgeY) > 0 Then Result = Result.AddYears(-1 * pelritoUtils.ToInt(sAgeY))
             If pelritoUtils.ToInt(sAgeM) > 0 Then Result = Result.AddMonths(-1 * pelritoUtils.ToInt(sAgeM))
-            Dim lDays As String = (Result.Day - 1).ToString
-            If pelritoUtils.ToInt(lDays) > 0 Then Result = Result.AddDays(-1 * pelritoUtils.ToInt(lDays))
+            Dim iDays As Integer = Result.Day - 1
+            If iDays > 0 Then Result = Result.AddDays(-1 * iDays)
         Else
 
             ' With a birth year given, the day is always fixed to 01.
@@ -518,7 +515,6 @@ Partial Public Class JFLtoASCII
         Dim XMLTemplate As String = System.IO.File.ReadAllText(sXMLDefin)
 
         Dim sOutboundRecType As String = ExtractJSONfield("outbound-rec-type", sCompleteJSON)
-        Dim bNewTag As Boolean = False
         If sOutboundRecType = "" Then
             sOutboundRecType = "TD"
         End If
@@ -535,7 +531,6 @@ Partial Public Class JFLtoASCII
                 sRawTag = ExtractJSONfield("Tag", sCompleteJSON).Replace(" ", "")
             End If
             sRawTag = sRawTag.ToUpper()
-            bNewTag = True
         End If
         Dim sNewTag As String = ""
         ' "Y" in {7} marks a tag that isIrishTag does not accept.

@@ -73,14 +73,14 @@ Partial Public Class JFLtoASCII
                     ' lane is grouped as a separate defect.
                     If sCode = "NLFU" Then sCode &= pelritoUtils.ExtractJSONfield("ATTRIB3", sObs)
                     Dim sSECTM As String = pelritoUtils.ExtractJSONfield("XSP", sObs)
-                    Dim LSTR As String = sCode & "," & sSECTM
-                    pelritoUtils.AppendToFile(sLogFileNAm, "  DefectFound:" & LSTR)
+                    Dim sDefectKey As String = sCode & "," & sSECTM
+                    pelritoUtils.AppendToFile(sLogFileNAm, "  DefectFound:" & sDefectKey)
                     ' An empty code is logged but never becomes a distinct defect.
                     If sCode = "" Then
                         Continue For
                     End If
-                    If Not lDistDef.Contains(LSTR) Then
-                        lDistDef.Add(LSTR)
+                    If Not lDistDef.Contains(sDefectKey) Then
+                        lDistDef.Add(sDefectKey)
                     End If
                 Next
                 'Process the distinct defects
@@ -107,8 +107,6 @@ Partial Public Class JFLtoASCII
                         If sCode <> pelritoUtils.getCSVField(0, sddef, ",") Or sSECTM <> sTargSect Then
                             Continue For
                         End If
-                        Dim sObsID As String = pelritoUtils.ExtractJSONfield("_FOID", sObs)
-                        Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sObs)
                         Dim sChainage As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sObs)
                         Dim sEChainage As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sObs)
                         Dim sWidth As String = pelritoUtils.ExtractJSONfield("WIDTH", sObs)
@@ -186,7 +184,7 @@ Partial Public Class JFLtoASCII
                         pelritoUtils.AppendToFile(sLogFileNAm, "        Total Length of Defect in Segment:" & nLenght)
                         ' Area is clipped length times width. For example, 20 × 0.5 = 10.0.
                         If isAraeaDefectCode(sCode) Then
-                            Dim dThisArea As Double = pelritoUtils.ToDouble(nDefLen) * pelritoUtils.ToDouble(sWidth)
+                            Dim dThisArea As Double = nDefLen * pelritoUtils.ToDouble(sWidth)
                             dArea += dThisArea
                             pelritoUtils.AppendToFile(sLogFileNAm, "        Width of Defect in Segment:" & sWidth)
                             pelritoUtils.AppendToFile(sLogFileNAm, "        Area of Defect in Segment:" & dThisArea)
@@ -304,25 +302,25 @@ Partial Public Class JFLtoASCII
     End Function
     Private Function HMVSectionHeader(sSectionID As String, dSectionLength As Double, sJobCard As String) As String
         ' The section length is written in whole metres, rounded half to even.
-        Dim nSecverse As Integer = Convert.ToInt32(dSectionLength)
+        Dim nSectionLength As Integer = Convert.ToInt32(dSectionLength)
         Dim sTXT As String = ""
         Dim sSurveyDate As String = pelritoUtils.GetConfigSetting("HMVDATE")
         ' A fixed date is used when the HMVDATE setting is empty.
         If sSurveyDate = "" Then sSurveyDate = "220318"
-        sTXT &= "SSEC\" & sSurveyDate & ",UKPMS,," & sSectionID & ",F," & nSecverse.ToString & ";"
+        sTXT &= "SSEC\" & sSurveyDate & ",UKPMS,," & sSectionID & ",F," & nSectionLength.ToString & ";"
         Return sTXT
     End Function
     ''' <summary>
     ''' Both codes are left unchanged for any material other than the two listed.
     ''' </summary>
-    Private Sub GuessHMVAttribs(sMATERIAL As String, ByRef sA1 As String, ByRef sA2 As String)
+    Private Sub GuessHMVAttribs(sMATERIAL As String, ByRef sSurfCode As String, ByRef sConsCode As String)
         Select Case sMATERIAL
             Case "Bituminous"
-                sA1 = "BITM"
-                sA2 = "BT"
+                sSurfCode = "BITM"
+                sConsCode = "BT"
             Case "Block Paved"
-                sA1 = "BLCK"
-                sA2 = "BL"
+                sSurfCode = "BLCK"
+                sConsCode = "BL"
         End Select
 
     End Sub
@@ -385,7 +383,6 @@ Partial Public Class JFLtoASCII
                         Continue For
 
                     End If
-                    Dim sObsID As String = pelritoUtils.ExtractJSONfield("_FOID", sSectOBS)
                     Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sSectOBS)
                     Dim sChainage As String = pelritoUtils.ExtractJSONfield("STAR_CHAIN", sSectOBS)
                     Dim sEChainage As String = pelritoUtils.ExtractJSONfield("END_CHAIN", sSectOBS)
@@ -482,16 +479,14 @@ Partial Public Class JFLtoASCII
         Dim lst As New List(Of dPT3d)
         If sLAtLngGeom.StartsWith("POINT") Then
             Dim pt1 As New dPT3d(sLAtLngGeom)
-            Dim pt2 As dPT3d = quickLatLngtoEN(pt1)
-            lst.Add(pt2)
+            lst.Add(quickLatLngtoEN(pt1))
 
         Else
 
             Dim lPT As New List(Of dPT3d)
             WKTtoPTS(sLAtLngGeom, lPT)
             For Each pt In lPT
-                Dim pt2 As dPT3d = quickLatLngtoEN(pt)
-                lst.Add(pt2)
+                lst.Add(quickLatLngtoEN(pt))
             Next
         End If
 

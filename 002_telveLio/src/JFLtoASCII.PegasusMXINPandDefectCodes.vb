@@ -135,7 +135,7 @@ Partial Public Class JFLtoASCII
             sCloudID = GetFolderLevel(0, sCSV)
         End If
         Dim iStage = 0
-        Dim sCloudID2 As String = ""
+        Dim sHeaderCloudID As String = ""
 
         Dim reader As StreamReader = Nothing
         Dim writer As StreamWriter = Nothing
@@ -147,11 +147,11 @@ Partial Public Class JFLtoASCII
 
             ' Here the user and the header cloud ID are separated by "~", not ",".
             If sUser.Contains("~") Then
-                sCloudID2 = pelritoUtils.getCSVField(1, sUser, "~")
+                sHeaderCloudID = pelritoUtils.getCSVField(1, sUser, "~")
                 sUser = pelritoUtils.getCSVField(0, sUser, "~")
             End If
 
-            writer.WriteLine(ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sJFL), sUser, sCloudID2))
+            writer.WriteLine(ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sJFL), sUser, sHeaderCloudID))
             Dim line As String
             Dim FieldNames As String() = Nothing
             Dim sCSVDelimiter = ","
@@ -203,9 +203,7 @@ Partial Public Class JFLtoASCII
             Dim enEastingNorings As New List(Of pelritoMaths.dPT3d)
             pelritoMaths.WKTtoPTS(sLLGeom, enLLGeom)
             For Each pt In enLLGeom
-                Dim en As New pelritoMaths.dPT3d
-                en = quickLatLngtoEN(pt)
-                enEastingNorings.Add(en)
+                enEastingNorings.Add(quickLatLngtoEN(pt))
             Next
             Return pelritoMaths.PolyLinetoWKT(enEastingNorings, True)
         End If
@@ -238,16 +236,16 @@ Partial Public Class JFLtoASCII
     ''' whole file or the numbers repeat.
     ''' </summary>
     Private Function FindStingNum(sMatchCode As String, sCodeList As List(Of String))
-        Dim sFound = 0
+        Dim iFound = 0
 
         For Each sCode In sCodeList
             If sCode = sMatchCode Then
-                sFound += 1
+                iFound += 1
             End If
         Next
 
         sCodeList.Add(sMatchCode)
-        Return sFound + 1
+        Return iFound + 1
     End Function
     ''' <summary>
     ''' Makes a code four characters long by filling it from the zero-padded number. For example,
@@ -287,7 +285,7 @@ Partial Public Class JFLtoASCII
         Dim sJobName = Path.GetFileNameWithoutExtension(sINP)
         Dim SR As New StreamReader(sJFL)
         Dim SW As New StreamWriter(sINP)
-        Dim CodeInts As New List(Of String)
+        Dim lCodes As New List(Of String)
         ' The header lines come first and 999 comes last. Records are written between them in
         ' input order.
         SW.WriteLine("delete," & sJobName)
@@ -333,7 +331,7 @@ Partial Public Class JFLtoASCII
                         SW.WriteLine(sMX)
                     Next
                 Else
-                    Dim iStrNum As Integer = FindStingNum(sCode, CodeInts)
+                    Dim iStrNum As Integer = FindStingNum(sCode, lCodes)
                     sCode = AppendStringNum(sCode, iStrNum)
                     For Each pt In enTrace
                         Dim sMX = "201,"
@@ -376,7 +374,7 @@ Partial Public Class JFLtoASCII
     ''' </summary>
     Private Function HMDSectionHeader(sSectionID As String, dSectionLength As Double, sjobCard As String) As String
         ' Convert.ToInt32 rounds halves to even, so 12.5 gives 12 and 13.5 gives 14.
-        Dim sSectionLength As Integer = Convert.ToInt32(dSectionLength)
+        Dim nSectionLength As Integer = Convert.ToInt32(dSectionLength)
         Dim sSectionHead As String = ""
         sSectionHead = sSectionHead & "SURVEY\DVI,,101,""DVI Survey "",20M,F,F;" & System.Environment.NewLine
         Dim DateAsString = pelritoUtils.GetConfigSetting("HMVDATE")
@@ -384,7 +382,7 @@ Partial Public Class JFLtoASCII
         If DateAsString = "" Then
             DateAsString = "220318"
         End If
-        sSectionHead = sSectionHead & "SECTION\UKPMS,," & sSectionID & ",F,F,M, " & sSectionLength.ToString & ",," & DateAsString & "," & DateAsString & ",,,""VALTAVIA"";"
+        sSectionHead = sSectionHead & "SECTION\UKPMS,," & sSectionID & ",F,F,M, " & nSectionLength.ToString & ",," & DateAsString & "," & DateAsString & ",,,""VALTAVIA"";"
         Return sSectionHead
     End Function
 
