@@ -44,8 +44,7 @@ Partial Public Class JFLtoASCII
 
     Private Function ReadableDate(d As Date) As String
         ' MMM follows the current culture, so month abbreviations can differ between machines.
-        Dim sDate As String = d.ToString("ddMMMyyyy")
-        Return sDate
+        Return d.ToString("ddMMMyyyy")
     End Function
     ''' <summary>
     ''' True only when the company starts with HE- (case-sensitive) and the JFL has at least one
@@ -65,10 +64,7 @@ Partial Public Class JFLtoASCII
         Return BNeedsValidation
     End Function
     Private Function ExtractFullListOfOptions(sJSNLine As String)
-        Dim retval As String = ""
-        Dim sRaw As String = kmtUtils.ExtractJSONfield("ListEntries", sJSNLine)   'at this point we are working with text inmemory
-        retval = sRaw
-        Return retval
+        Return kmtUtils.ExtractJSONfield("ListEntries", sJSNLine)   'at this point we are working with text inmemory
     End Function
 
     ''' <summary>
@@ -543,8 +539,7 @@ Partial Public Class JFLtoASCII
             sjGEOM += " ""type"":""LineString"" ,"
             sjGEOM += """coordinates"": ["
             For Each pt In lPTS
-                Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
-                sjGEOM += sItemtoADD
+                sjGEOM += "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
             Next
             sjGEOM = sjGEOM.Trim(",") & "]"
         End If
@@ -560,8 +555,7 @@ Partial Public Class JFLtoASCII
                     'skip the second copy of a closed poly 
                 Else
 
-                    Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
-                    sjGEOM += sItemtoADD
+                    sjGEOM += "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
                 End If
             Next
             sjGEOM = sjGEOM.Trim(",") & "] ]"
