@@ -217,8 +217,6 @@ Partial Public Class JFLtoASCII
             'Round 10 bring in white label contractors to reduce cost. 
             '   Need to backout contractor name from CSV name
             Dim lData() As String = System.IO.File.ReadAllLines(sCSV)
-            Dim ilinenumber As Integer = 1
-            Dim bFinishedUploadOfPreviousScheme As Boolean = False
 
             'NB/SB
             If (sCSV.Contains("NB") Or sCSV.Contains("Northbound")) Then
@@ -509,7 +507,6 @@ Partial Public Class JFLtoASCII
                         End If
                     Next
                 End If
-                ilinenumber += 1
             Next
 
         Next
