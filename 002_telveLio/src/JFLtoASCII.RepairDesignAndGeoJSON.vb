@@ -188,7 +188,7 @@ Partial Public Class JFLtoASCII
         Dim sDirection As String = ""
 
 
-        Dim BwriteHeader As Boolean = False
+        Dim bPavementTypeLayout As Boolean = False
         For Each sCSV As String In sCSVs
             ' Matched against the full path, with a space on each side of copy.
             If sCSV.Contains(" copy ") Then
@@ -209,7 +209,7 @@ Partial Public Class JFLtoASCII
             Dim i_UnusedIndex As Integer = 10
 
             Dim bTransMode As Boolean = False
-            BwriteHeader = False
+            bPavementTypeLayout = False
             'handle regional variation with NB/SB headers
             '   
             '                   NORTHBOUND JUNCTION REPAIR SCHEDULE - LOT 6
@@ -302,10 +302,10 @@ Partial Public Class JFLtoASCII
                     End If
 
                     ' This layout replaces the shift above completely, since every index is
-                    ' assigned here. BwriteHeader is cleared for every file, so the transverse
+                    ' assigned here. bPavementTypeLayout is cleared for every file, so the transverse
                     ' swap below is off only for files with this layout.
                     If sLine.Contains("Pavement Type") Then
-                        BwriteHeader = True
+                        bPavementTypeLayout = True
                         i_SegmentIndex = 2
                         i_DatumIndex = 4
                         i_PostionIndex = 1
@@ -452,7 +452,7 @@ Partial Public Class JFLtoASCII
                                     Dim dBearing As Double = CalcBearingDownLine(pts, dSegDistFromDatum)
 
                                     'special flip for brick filled to core joint 
-                                    If sGeneric.Contains("(trans)") And Not BwriteHeader Then
+                                    If sGeneric.Contains("(trans)") And Not bPavementTypeLayout Then
                                         'if the survey says transverse then
                                         Dim dTemp = dLength
                                         dLength = dArea
