@@ -333,8 +333,8 @@ Partial Public Class JFLtoASCII
                     Dim sLaneNum As String = kmtUtils.getCSVField(i_DatumIndex, sLine, vbTab).Trim
                     Dim sPosition As String = kmtUtils.getCSVField(i_PostionIndex, sLine, vbTab).Trim
 
-                    Dim sGeneric As String = kmtUtils.getCSVField(i_DefectTypeIndex, sLine, vbTab)
-                    Dim sDefectType As String = kmtUtils.getCSVField(i_ObsDefectIndex, sLine, vbTab)
+                    Dim sDefectType As String = kmtUtils.getCSVField(i_DefectTypeIndex, sLine, vbTab)
+                    Dim sSeverity As String = kmtUtils.getCSVField(i_ObsDefectIndex, sLine, vbTab)
                     Dim sComments As String = kmtUtils.getCSVField(i_CommentsIndex, sLine, vbTab)
                     Dim sRepStrategy As String = kmtUtils.getCSVField(i_LengthIndex, sLine, vbTab)
                     Dim sLength As String = kmtUtils.getCSVField(i_WidthIndex, sLine, vbTab)
@@ -452,7 +452,7 @@ Partial Public Class JFLtoASCII
                                     Dim dBearing As Double = CalcBearingDownLine(pts, dSegDistFromDatum)
 
                                     'special flip for brick filled to core joint 
-                                    If sGeneric.Contains("(trans)") And Not bPavementTypeLayout Then
+                                    If sDefectType.Contains("(trans)") And Not bPavementTypeLayout Then
                                         'if the survey says transverse then
                                         Dim dTemp = dLength
                                         dLength = dArea
@@ -488,10 +488,10 @@ Partial Public Class JFLtoASCII
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("LaneNum", sLaneItem) & ","
 
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Position", sPosition) & ","
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("DefectType", sGeneric) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("DefectType", sDefectType) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Comments", sComments) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("SubcontractorName", sThisContractor) & ","
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Severity", sDefectType) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Severity", sSeverity) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Length", sLength) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Width", sWidth) & ","
                             If bTransMode Then
