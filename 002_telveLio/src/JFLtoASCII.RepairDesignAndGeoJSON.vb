@@ -371,7 +371,7 @@ Partial Public Class JFLtoASCII
                         Dim sLinestring As String = ""
                         Dim pt1d As dPT3d
 
-                        Dim dArea As Double = kmtUtils.ToDouble(sWidth)
+                        Dim dWidth As Double = kmtUtils.ToDouble(sWidth)
                         Dim dLength As Double = kmtUtils.ToDouble(sLength)
                         Dim sClass As String = "RepairDesign"
                         Dim sStyle As String = ""
@@ -455,10 +455,10 @@ Partial Public Class JFLtoASCII
                                     If sDefectType.Contains("(trans)") And Not bPavementTypeLayout Then
                                         'if the survey says transverse then
                                         Dim dTemp = dLength
-                                        dLength = dArea
-                                        dArea = dTemp
+                                        dLength = dWidth
+                                        dWidth = dTemp
                                     End If
-                                    sLinestring = MkRepairPoly(pt1d, dBearing, dLength, dArea, dSegDistFromDatum, pts, dOffset)
+                                    sLinestring = MkRepairPoly(pt1d, dBearing, dLength, dWidth, dSegDistFromDatum, pts, dOffset)
 
                                     'polygon stores progress 
                                     sEndChain = (dSegDistFromDatum + dLength).ToString("0.0")
@@ -482,7 +482,7 @@ Partial Public Class JFLtoASCII
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("end_chain", sEndChain) & ","
                             ' Area is length times width from the schedule, for example 4 x 2.5
                             ' gives 10.00.
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Area", (dLength * dArea).ToString("0.00")) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Area", (dLength * dWidth).ToString("0.00")) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Depth", sDepth) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("RepStrategy", sRepStrategy) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("LaneNum", sLaneItem) & ","
