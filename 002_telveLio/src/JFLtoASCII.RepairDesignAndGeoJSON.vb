@@ -635,12 +635,12 @@ Partial Public Class JFLtoASCII
                     Dim lPropertFields As List(Of String) = kmtUtils.ExtractJSONFieldNames(sJFL_JSON)
                     Dim lPropNamesAdded As New List(Of String)
                     For Each sFieldName As String In lPropertFields
-                        Dim bValidItemtoAdd As Boolean = False
+                        Dim bAlreadyAdded As Boolean = False
 
                         ' A field name that appears twice keeps its first value.
-                        If lPropNamesAdded.Contains(sFieldName) Then bValidItemtoAdd = True
+                        If lPropNamesAdded.Contains(sFieldName) Then bAlreadyAdded = True
 
-                        If Not bValidItemtoAdd Then
+                        If Not bAlreadyAdded Then
                             lPropNamesAdded.Add(sFieldName)
 
                             Dim sFieldValue As String = kmtUtils.ExtractJSONfield(sFieldName, sJFL_JSON)
