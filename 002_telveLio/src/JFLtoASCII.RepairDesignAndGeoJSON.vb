@@ -611,15 +611,15 @@ Partial Public Class JFLtoASCII
             For Each sJFL_JSON As String In sJFLData
 
                 '   if theer's no lat long then
-                Dim bValidONT As Boolean = False
+                Dim bClassMatches As Boolean = False
 
                 Dim llgeom As String = kmtUtils.ExtractJSONfield("llgeom", sJFL_JSON)
                 Dim sClass As String = kmtUtils.ExtractJSONfield("_CLASS", sJFL_JSON)
 
 
-                If cs.sClass = "*" Or cs.sClass = sClass Then bValidONT = True
+                If cs.sClass = "*" Or cs.sClass = sClass Then bClassMatches = True
 
-                If llgeom <> "" And bValidONT Then
+                If llgeom <> "" And bClassMatches Then
 
                     Dim sGeoJsonFeature As String = "{""type"":""Feature"","
                     sGeoJsonFeature += Environment.NewLine & "  ""properties"":{ "
