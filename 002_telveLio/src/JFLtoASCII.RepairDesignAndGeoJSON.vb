@@ -93,12 +93,12 @@ Partial Public Class JFLtoASCII
 
             ' Mandatory must be exactly the text True.
             If sFieldType = "List" And sMandatory = "True" Then
-                Dim lvals As String = ExtractFullListOfOptions(sFieldDef)
+                Dim sListEntries As String = ExtractFullListOfOptions(sFieldDef)
 
                 Dim sFieldVal As String = kmtUtils.ExtractJSONfield(sFieldName, sLine)
                 If sFieldVal <> "" Then
                     ' Membership is tested as a substring of the raw ListEntries text.
-                    If Not lvals.Contains(sFieldVal) Then
+                    If Not sListEntries.Contains(sFieldVal) Then
                         kmtUtils.AppendToFile(sValidationReport, "FOID:" & sFOID & " Field:" & sFieldName & " InvalidVal:" & sFieldVal)
                         BValidFile = False
                     End If
