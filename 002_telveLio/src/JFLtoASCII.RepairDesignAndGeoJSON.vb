@@ -255,8 +255,8 @@ Partial Public Class JFLtoASCII
                         End If
 
                         Dim sJobName As String = sThisSchemeName & "-" & ReadableDate(Now)
-                        Dim sBothWays As String = sThisSchemeName & "-" & sDirection & "-" & ReadableDate(Now)
-                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sBothWays.Replace("/", "-").Replace("\", "-").Replace(":", "-") & ".JFL"
+                        Dim sFileTitle As String = sThisSchemeName & "-" & sDirection & "-" & ReadableDate(Now)
+                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sFileTitle.Replace("/", "-").Replace("\", "-").Replace(":", "-") & ".JFL"
                         iosteam = New IO.StreamWriter(sTargetJFL)
 
                         ' Only the job name in the header is escaped; the file name has its slashes,
