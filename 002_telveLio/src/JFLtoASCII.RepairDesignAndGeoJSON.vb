@@ -44,8 +44,7 @@ Partial Public Class JFLtoASCII
 
     Private Function ReadableDate(d As Date) As String
         ' MMM follows the current culture, so month abbreviations can differ between machines.
-        Dim sDate As String = d.ToString("ddMMMyyyy")
-        Return sDate
+        Return d.ToString("ddMMMyyyy")
     End Function
     ''' <summary>
     ''' True only when the company starts with HE- (case-sensitive) and the JFL has at least one
@@ -65,10 +64,7 @@ Partial Public Class JFLtoASCII
         Return BNeedsValidation
     End Function
     Private Function ExtractFullListOfOptions(sJSNLine As String)
-        Dim retval As String = ""
-        Dim sRaw As String = kmtUtils.ExtractJSONfield("ListEntries", sJSNLine)   'at this point we are working with text inmemory
-        retval = sRaw
-        Return retval
+        Return kmtUtils.ExtractJSONfield("ListEntries", sJSNLine)   'at this point we are working with text inmemory
     End Function
 
     ''' <summary>
@@ -97,12 +93,12 @@ Partial Public Class JFLtoASCII
 
             ' Mandatory must be exactly the text True.
             If sFieldType = "List" And sMandatory = "True" Then
-                Dim lvals As String = ExtractFullListOfOptions(sFieldDef)
+                Dim sListEntries As String = ExtractFullListOfOptions(sFieldDef)
 
                 Dim sFieldVal As String = kmtUtils.ExtractJSONfield(sFieldName, sLine)
                 If sFieldVal <> "" Then
                     ' Membership is tested as a substring of the raw ListEntries text.
-                    If Not lvals.Contains(sFieldVal) Then
+                    If Not sListEntries.Contains(sFieldVal) Then
                         kmtUtils.AppendToFile(sValidationReport, "FOID:" & sFOID & " Field:" & sFieldName & " InvalidVal:" & sFieldVal)
                         BValidFile = False
                     End If
@@ -192,7 +188,7 @@ Partial Public Class JFLtoASCII
         Dim sDirection As String = ""
 
 
-        Dim BwriteHeader As Boolean = False
+        Dim bPavementTypeLayout As Boolean = False
         For Each sCSV As String In sCSVs
             ' Matched against the full path, with a space on each side of copy.
             If sCSV.Contains(" copy ") Then
@@ -213,7 +209,7 @@ Partial Public Class JFLtoASCII
             Dim i_UnusedIndex As Integer = 10
 
             Dim bTransMode As Boolean = False
-            BwriteHeader = False
+            bPavementTypeLayout = False
             'handle regional variation with NB/SB headers
             '   
             '                   NORTHBOUND JUNCTION REPAIR SCHEDULE - LOT 6
@@ -221,8 +217,6 @@ Partial Public Class JFLtoASCII
             'Round 10 bring in white label contractors to reduce cost. 
             '   Need to backout contractor name from CSV name
             Dim lData() As String = System.IO.File.ReadAllLines(sCSV)
-            Dim ilinenumber As Integer = 1
-            Dim bFinishedUploadOfPreviousScheme As Boolean = False
 
             'NB/SB
             If (sCSV.Contains("NB") Or sCSV.Contains("Northbound")) Then
@@ -261,8 +255,8 @@ Partial Public Class JFLtoASCII
                         End If
 
                         Dim sJobName As String = sThisSchemeName & "-" & ReadableDate(Now)
-                        Dim sBothWays As String = sThisSchemeName & "-" & sDirection & "-" & ReadableDate(Now)
-                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sBothWays.Replace("/", "-").Replace("\", "-").Replace(":", "-") & ".JFL"
+                        Dim sFileTitle As String = sThisSchemeName & "-" & sDirection & "-" & ReadableDate(Now)
+                        sTargetJFL = IO.Path.GetDirectoryName(sTargetJFL) & "\" & sFileTitle.Replace("/", "-").Replace("\", "-").Replace(":", "-") & ".JFL"
                         iosteam = New IO.StreamWriter(sTargetJFL)
 
                         ' Only the job name in the header is escaped; the file name has its slashes,
@@ -308,10 +302,10 @@ Partial Public Class JFLtoASCII
                     End If
 
                     ' This layout replaces the shift above completely, since every index is
-                    ' assigned here. BwriteHeader is cleared for every file, so the transverse
+                    ' assigned here. bPavementTypeLayout is cleared for every file, so the transverse
                     ' swap below is off only for files with this layout.
                     If sLine.Contains("Pavement Type") Then
-                        BwriteHeader = True
+                        bPavementTypeLayout = True
                         i_SegmentIndex = 2
                         i_DatumIndex = 4
                         i_PostionIndex = 1
@@ -339,8 +333,8 @@ Partial Public Class JFLtoASCII
                     Dim sLaneNum As String = kmtUtils.getCSVField(i_DatumIndex, sLine, vbTab).Trim
                     Dim sPosition As String = kmtUtils.getCSVField(i_PostionIndex, sLine, vbTab).Trim
 
-                    Dim sGeneric As String = kmtUtils.getCSVField(i_DefectTypeIndex, sLine, vbTab)
-                    Dim sDefectType As String = kmtUtils.getCSVField(i_ObsDefectIndex, sLine, vbTab)
+                    Dim sDefectType As String = kmtUtils.getCSVField(i_DefectTypeIndex, sLine, vbTab)
+                    Dim sSeverity As String = kmtUtils.getCSVField(i_ObsDefectIndex, sLine, vbTab)
                     Dim sComments As String = kmtUtils.getCSVField(i_CommentsIndex, sLine, vbTab)
                     Dim sRepStrategy As String = kmtUtils.getCSVField(i_LengthIndex, sLine, vbTab)
                     Dim sLength As String = kmtUtils.getCSVField(i_WidthIndex, sLine, vbTab)
@@ -377,7 +371,7 @@ Partial Public Class JFLtoASCII
                         Dim sLinestring As String = ""
                         Dim pt1d As dPT3d
 
-                        Dim dArea As Double = kmtUtils.ToDouble(sWidth)
+                        Dim dWidth As Double = kmtUtils.ToDouble(sWidth)
                         Dim dLength As Double = kmtUtils.ToDouble(sLength)
                         Dim sClass As String = "RepairDesign"
                         Dim sStyle As String = ""
@@ -458,13 +452,13 @@ Partial Public Class JFLtoASCII
                                     Dim dBearing As Double = CalcBearingDownLine(pts, dSegDistFromDatum)
 
                                     'special flip for brick filled to core joint 
-                                    If sGeneric.Contains("(trans)") And Not BwriteHeader Then
+                                    If sDefectType.Contains("(trans)") And Not bPavementTypeLayout Then
                                         'if the survey says transverse then
                                         Dim dTemp = dLength
-                                        dLength = dArea
-                                        dArea = dTemp
+                                        dLength = dWidth
+                                        dWidth = dTemp
                                     End If
-                                    sLinestring = MkRepairPoly(pt1d, dBearing, dLength, dArea, dSegDistFromDatum, pts, dOffset)
+                                    sLinestring = MkRepairPoly(pt1d, dBearing, dLength, dWidth, dSegDistFromDatum, pts, dOffset)
 
                                     'polygon stores progress 
                                     sEndChain = (dSegDistFromDatum + dLength).ToString("0.0")
@@ -488,16 +482,16 @@ Partial Public Class JFLtoASCII
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("end_chain", sEndChain) & ","
                             ' Area is length times width from the schedule, for example 4 x 2.5
                             ' gives 10.00.
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Area", (dLength * dArea).ToString("0.00")) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Area", (dLength * dWidth).ToString("0.00")) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Depth", sDepth) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("RepStrategy", sRepStrategy) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("LaneNum", sLaneItem) & ","
 
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Position", sPosition) & ","
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("DefectType", sGeneric) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("DefectType", sDefectType) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Comments", sComments) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("SubcontractorName", sThisContractor) & ","
-                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Severity", sDefectType) & ","
+                            sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Severity", sSeverity) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Length", sLength) & ","
                             sFullJsonFeature = sFullJsonFeature & kmtUtils.mkJSONpair("Width", sWidth) & ","
                             If bTransMode Then
@@ -513,7 +507,6 @@ Partial Public Class JFLtoASCII
                         End If
                     Next
                 End If
-                ilinenumber += 1
             Next
 
         Next
@@ -543,8 +536,7 @@ Partial Public Class JFLtoASCII
             sjGEOM += " ""type"":""LineString"" ,"
             sjGEOM += """coordinates"": ["
             For Each pt In lPTS
-                Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
-                sjGEOM += sItemtoADD
+                sjGEOM += "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
             Next
             sjGEOM = sjGEOM.Trim(",") & "]"
         End If
@@ -560,8 +552,7 @@ Partial Public Class JFLtoASCII
                     'skip the second copy of a closed poly 
                 Else
 
-                    Dim sItemtoADD As String = "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
-                    sjGEOM += sItemtoADD
+                    sjGEOM += "[ " & pt.X.ToString(CultureInfo.InvariantCulture) & "," & pt.Y.ToString(CultureInfo.InvariantCulture) & "],"
                 End If
             Next
             sjGEOM = sjGEOM.Trim(",") & "] ]"
@@ -620,15 +611,15 @@ Partial Public Class JFLtoASCII
             For Each sJFL_JSON As String In sJFLData
 
                 '   if theer's no lat long then
-                Dim bValidONT As Boolean = False
+                Dim bClassMatches As Boolean = False
 
                 Dim llgeom As String = kmtUtils.ExtractJSONfield("llgeom", sJFL_JSON)
                 Dim sClass As String = kmtUtils.ExtractJSONfield("_CLASS", sJFL_JSON)
 
 
-                If cs.sClass = "*" Or cs.sClass = sClass Then bValidONT = True
+                If cs.sClass = "*" Or cs.sClass = sClass Then bClassMatches = True
 
-                If llgeom <> "" And bValidONT Then
+                If llgeom <> "" And bClassMatches Then
 
                     Dim sGeoJsonFeature As String = "{""type"":""Feature"","
                     sGeoJsonFeature += Environment.NewLine & "  ""properties"":{ "
@@ -644,12 +635,12 @@ Partial Public Class JFLtoASCII
                     Dim lPropertFields As List(Of String) = kmtUtils.ExtractJSONFieldNames(sJFL_JSON)
                     Dim lPropNamesAdded As New List(Of String)
                     For Each sFieldName As String In lPropertFields
-                        Dim bValidItemtoAdd As Boolean = False
+                        Dim bAlreadyAdded As Boolean = False
 
                         ' A field name that appears twice keeps its first value.
-                        If lPropNamesAdded.Contains(sFieldName) Then bValidItemtoAdd = True
+                        If lPropNamesAdded.Contains(sFieldName) Then bAlreadyAdded = True
 
-                        If Not bValidItemtoAdd Then
+                        If Not bAlreadyAdded Then
                             lPropNamesAdded.Add(sFieldName)
 
                             Dim sFieldValue As String = kmtUtils.ExtractJSONfield(sFieldName, sJFL_JSON)
