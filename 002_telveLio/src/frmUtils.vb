@@ -835,7 +835,6 @@ Partial Public Class frmUtils
 
 
                     Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
-                    Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", sLine)
 
                     Dim sJobID As String = RequestSingleMiniOrtho(sCompany, sJob, sGeom)
                     If sJobID = "" Then
@@ -910,7 +909,6 @@ Partial Public Class frmUtils
     Private Function TifToTileMiniOrthos(sCompany As String, sJob As String, sRootFolder As String, sSRID As String) As String
 
         Dim sJobRoot As String = sRootFolder & "\" & sJob
-        Dim sub2 As IO.SearchOption = IO.SearchOption.AllDirectories
         Dim sFolders() As String = IO.Directory.GetDirectories(sJobRoot)
         Dim sGoTif As String = sJobRoot & "\GoTif.bat"
         pelritoUtils.DeleteFile(sGoTif)
@@ -929,7 +927,6 @@ Partial Public Class frmUtils
                 ' The script changes into the image folder because the V2 line uses a bare file
                 ' name and a relative tiles folder, so tiles land in <folder>\tiles.
                 pelritoUtils.AppendToFile(sGoTif, "cd """ & IO.Path.GetDirectoryName(sTifFile) & """")
-                Dim sTargetFolder As String = sJobRoot & "\" & IO.Path.GetFileNameWithoutExtension(sTifFile)
 
                 AppendToStandardConversionScriptV2(sGoTif, sTifFile, False, sSRID)
 
