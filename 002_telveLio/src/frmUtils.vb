@@ -252,8 +252,7 @@ Partial Public Class frmUtils
     Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel27.LinkClicked, LinkLabel7.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
-        Dim sRoot As String = sFolder
-        MergeTileSubFolders(sRoot)
+        MergeTileSubFolders(sFolder)
         MessageBox.Show("done")
 
     End Sub
@@ -270,8 +269,7 @@ Partial Public Class frmUtils
     Private Sub LinkLabel28_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel28.LinkClicked
         Dim sFolder As String = InputBox("Enter Root Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
-        Dim sRoot As String = sFolder
-        RemoveAllBlankPNGS(sRoot)
+        RemoveAllBlankPNGS(sFolder)
         MessageBox.Show("done")
 
     End Sub
@@ -516,9 +514,8 @@ Partial Public Class frmUtils
         If p3 < 0 Then Return ""
 
 
-        Dim sVal As String = sContents.Substring(p2, p3 - p2)
+        Return sContents.Substring(p2, p3 - p2)
 
-        Return sVal
 
 
     End Function
@@ -555,10 +552,9 @@ Partial Public Class frmUtils
         Dim dYaw As Double = Math.Atan2(2 * (dw * dZ + dx * dY), (dw * dw + dx * dx - dY * dY - dZ * dZ))
         dRotDegs = 90 + pelritoMaths.asDegs(dYaw)
 
-        Dim sBatch As String = IO.Path.GetFileNameWithoutExtension(sFile)
+        Return IO.Path.GetFileNameWithoutExtension(sFile)
 
 
-        Return sBatch
 
 
     End Function
@@ -745,9 +741,8 @@ Partial Public Class frmUtils
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         Dim sJSONresult As String = sClient.DownloadString(surl)
-        Dim job_id As String = pelritoUtils.ExtractJSONfield("""job_id""", sJSONresult)
+        Return pelritoUtils.ExtractJSONfield("""job_id""", sJSONresult)
 
-        Return job_id
     End Function
     Private Function WaitForDownloadAvailable(sCompany As String, sJobId As String) As Boolean
 
