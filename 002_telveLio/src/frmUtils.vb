@@ -361,7 +361,7 @@ Partial Public Class frmUtils
 
         Dim sHeader As String = ""
         Dim sHeaderFields() As String = Nothing
-        Dim sWGS84 As New JFLtoASCII
+        Dim oJFL As New JFLtoASCII
 
         Dim sfix As String = IO.Path.GetFileNameWithoutExtension(sTXT)
 
@@ -418,7 +418,7 @@ Partial Public Class frmUtils
                     If sLat <> "" And sLong <> "" Then
                         ' The point is built as X = longitude, Y = latitude.
                         Dim dPT As New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sLong), pelritoUtils.ToDouble(sLat), pelritoUtils.ToDouble(sAlt))
-                        Dim dest As pelritoMaths.dPT3d = sWGS84.quickLatLngtoEN(dPT)
+                        Dim dest As pelritoMaths.dPT3d = oJFL.quickLatLngtoEN(dPT)
                         Dim sWKT As String = dest.asWKT
 
                         Dim sSeq As String = isequence.ToString()
@@ -687,7 +687,7 @@ Partial Public Class frmUtils
     Private Function BuildMXProjectJFL(sCompany As String, sJob As String, sRootFolder As String, sSRID As String)
 
 
-        Dim sJFLtoDB As New pelrito.clsJFLtoPostGIS
+        Dim oJFLtoDB As New pelrito.clsJFLtoPostGIS
 
         Dim sJobRoot As String = sRootFolder & "\" & sJob
         IO.Directory.CreateDirectory(sJobRoot)
@@ -710,7 +710,7 @@ Partial Public Class frmUtils
 
         Dim sFinal As String = sJobRoot & "\MXPoints.JFL"
 
-        Dim iCount As Integer = sJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sFinal)
+        Dim iCount As Integer = oJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sFinal)
 
         ' A query that returns no rows is treated as a failure.
         If iCount <= 0 Then
