@@ -380,7 +380,7 @@ Partial Public Class frmUtils
                 Dim sLat As String = ""
                 Dim sLong As String = ""
                 Dim sAlt As String = ""
-                Dim sScanField As String = "1"
+                Dim sFOID As String = "1"
 
 
                 ' The first line is the tab-separated header; its column order decides which value
@@ -424,10 +424,10 @@ Partial Public Class frmUtils
                         Dim sSeq As String = isequence.ToString()
 
                         ' Ids run from 1000 and restart for each file, e.g. GPR-P1_Scan01_Layer_1000.
-                        sScanField = "GPR-" & sProject & "_" & sfix & "_" & sSeq
+                        sFOID = "GPR-" & sProject & "_" & sfix & "_" & sSeq
 
                         Dim sJSON As String = "{"
-                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sScanField) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sFOID) & ","
                         sJSON &= pelritoUtils.mkJSONpair("_CLASS", "GPR") & ","
                         sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
                         sJSON &= pelritoUtils.mkJSONpair("SCAN", sfix) & ","
