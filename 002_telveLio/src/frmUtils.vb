@@ -363,7 +363,7 @@ Partial Public Class frmUtils
         Dim sHeaderFields() As String = Nothing
         Dim oJFL As New JFLtoASCII
 
-        Dim sfix As String = IO.Path.GetFileNameWithoutExtension(sTXT)
+        Dim sScan As String = IO.Path.GetFileNameWithoutExtension(sTXT)
 
         Dim sJOBname As String = sProject
         Dim isequence As Integer = 1000
@@ -424,13 +424,13 @@ Partial Public Class frmUtils
                         Dim sSeq As String = isequence.ToString()
 
                         ' Ids run from 1000 and restart for each file, e.g. GPR-P1_Scan01_Layer_1000.
-                        sFOID = "GPR-" & sProject & "_" & sfix & "_" & sSeq
+                        sFOID = "GPR-" & sProject & "_" & sScan & "_" & sSeq
 
                         Dim sJSON As String = "{"
                         sJSON &= pelritoUtils.mkJSONpair("_FOID", sFOID) & ","
                         sJSON &= pelritoUtils.mkJSONpair("_CLASS", "GPR") & ","
                         sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
-                        sJSON &= pelritoUtils.mkJSONpair("SCAN", sfix) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("SCAN", sScan) & ","
                         ' Trimming drops the trailing comma of the field list; every record line ends
                         ' with "},".
                         sJSON &= sJFLline.Trim(",") & "},"
