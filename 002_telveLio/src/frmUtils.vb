@@ -534,8 +534,8 @@ Partial Public Class frmUtils
         ' The x, y and z lookups start just after this tag, so they take the first matching
         ' elements that follow it; rotation uses the same tags after its own start tag.
         Dim p1 As Integer = sContents.IndexOf("<translation")
-        Dim ss As String = GetNextXMLValue(sContents, p1, "<x type")
-        dPt.X = pelritoUtils.ToDouble(ss)
+        Dim sX As String = GetNextXMLValue(sContents, p1, "<x type")
+        dPt.X = pelritoUtils.ToDouble(sX)
         Dim sy As String = GetNextXMLValue(sContents, p1, "<y type")
         dPt.Y = pelritoUtils.ToDouble(sy)
         Dim sZ As String = GetNextXMLValue(sContents, p1, "<z type")
