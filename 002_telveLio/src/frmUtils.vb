@@ -641,15 +641,15 @@ Partial Public Class frmUtils
         Dim bmm As Bitmap
         ' Read through a stream: Mono's Bitmap does not map backslash paths.
         bmm = New Bitmap(New IO.MemoryStream(IO.File.ReadAllBytes(sImage)))
-        Dim w As Integer = bmm.Width
-        Dim h As Integer = bmm.Height
+        Dim iWidth As Integer = bmm.Width
+        Dim iHeight As Integer = bmm.Height
         bmm.Dispose()
 
         ' Output goes to a parallel Project3new tree; a path without \Project3\ is left unchanged
         ' and the source file is overwritten.
         Dim sFile2 As String = sFile.Replace("\Project3\", "\Project3new\")
 
-        Dim sString As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & w & ",""imageHeight"":" & h
+        Dim sString As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & iWidth & ",""imageHeight"":" & iHeight
 
         ' The new fields go before the last brace, e.g. {"a":1} becomes
         ' {"a":1,"company":"fenmedor-mx","imageWidth":640,"imageHeight":480}.
