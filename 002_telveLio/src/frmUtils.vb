@@ -647,9 +647,9 @@ Partial Public Class frmUtils
 
         ' Output goes to a parallel Project3new tree; a path without \Project3\ is left unchanged
         ' and the source file is overwritten.
-        Dim sFile2 As String = sFile.Replace("\Project3\", "\Project3new\")
+        Dim sOutFile As String = sFile.Replace("\Project3\", "\Project3new\")
 
-        Dim sString As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & iWidth & ",""imageHeight"":" & iHeight
+        Dim sNewFields As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & iWidth & ",""imageHeight"":" & iHeight
 
         ' The new fields go before the last brace, e.g. {"a":1} becomes
         ' {"a":1,"company":"fenmedor-mx","imageWidth":640,"imageHeight":480}.
@@ -659,12 +659,12 @@ Partial Public Class frmUtils
             Exit Sub
         End If
 
-        sContents = sContents.Substring(0, pPos) & sString & "}"
+        sContents = sContents.Substring(0, pPos) & sNewFields & "}"
 
 
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sFile2))
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sOutFile))
 
-        IO.File.WriteAllText(sFile2, sContents)
+        IO.File.WriteAllText(sOutFile, sContents)
 
     End Sub
 
