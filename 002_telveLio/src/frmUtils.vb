@@ -708,9 +708,9 @@ Partial Public Class frmUtils
         Dim sQuery As String = "SELECT foid," & sGeomClause & ",featclass,json from " & sTable & " WHERE Company='" & sCompany.Replace("'", "''") & "' AND featclass in ('MX','MXitm') AND jobname = '" & sJob.Replace("'", "''") & "-MX'"
         sQuery &= " ORDER BY foid"
 
-        Dim sFinal As String = sJobRoot & "\MXPoints.JFL"
+        Dim sMXPoints As String = sJobRoot & "\MXPoints.JFL"
 
-        Dim iCount As Integer = oJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sFinal)
+        Dim iCount As Integer = oJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sMXPoints)
 
         ' A query that returns no rows is treated as a failure.
         If iCount <= 0 Then
