@@ -727,14 +727,14 @@ Partial Public Class frmUtils
         Dim dPt As New pelritoMaths.dPT3d(sGeom)
         ' The request box reaches 20 units each side of the point; e.g. (1000, 2000) gives
         ' 980,1980 to 1020,2020.
-        Dim isize As Double = 20
+        Dim dHalfSize As Double = 20
 
         surl = surl.Replace("<COMPANY>", sCompany.ToLower & "-mx")
         surl = surl.Replace("<PROJECT>", sProject)
-        surl = surl.Replace("<MINX>", (dPt.X - isize).ToString("0.000"))
-        surl = surl.Replace("<MINY>", (dPt.Y - isize).ToString("0.000"))
-        surl = surl.Replace("<MAXX>", (dPt.X + isize).ToString("0.000"))
-        surl = surl.Replace("<MAXY>", (dPt.Y + isize).ToString("0.000"))
+        surl = surl.Replace("<MINX>", (dPt.X - dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MINY>", (dPt.Y - dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MAXX>", (dPt.X + dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MAXY>", (dPt.Y + dHalfSize).ToString("0.000"))
 
         Dim sClient As New Net.WebClient
         ' This sets TLS 1.2 for every connection in the process, not just this client.
