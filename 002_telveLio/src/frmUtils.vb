@@ -762,10 +762,10 @@ Partial Public Class frmUtils
 
 
             Dim sJSONresult As String = sClient.DownloadString(surl)
-            Dim sret As String = pelritoUtils.ExtractJSONfield("""status""", sJSONresult)
-            If sret = "" Then Return False
-            If sret = "-1" Then Return False
-            If sret = "Complete" Then Return True
+            Dim sStatus As String = pelritoUtils.ExtractJSONfield("""status""", sJSONresult)
+            If sStatus = "" Then Return False
+            If sStatus = "-1" Then Return False
+            If sStatus = "Complete" Then Return True
             c += 1
         Loop While c <= 12
         Return False
