@@ -817,16 +817,16 @@ Partial Public Class frmUtils
         ' Within one PanoBatch only every fifth point gets an ortho; a batch of 12 points requests
         ' at points 1, 6 and 11. A new batch resets the counter, and lines without a PanoBatch
         ' neither request nor count.
-        Dim sleep As Integer = 0
+        Dim iSkip As Integer = 0
         For Each sLine As String In sLines
             Dim sPanoBatch As String = pelritoUtils.ExtractJSONfield("PanoBatch", sLine)
             If sPanoBatch <> "" Then
 
                 If sLastPanoBatch <> sPanoBatch Then
-                    sleep = 0
+                    iSkip = 0
                 End If
 
-                If sleep <= 0 Then
+                If iSkip <= 0 Then
 
 
                     Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
@@ -846,11 +846,11 @@ Partial Public Class frmUtils
                         Return False
                     End If
 
-                    sleep = 5
+                    iSkip = 5
                     sLastPanoBatch = sPanoBatch
 
                 End If
-                sleep -= 1
+                iSkip -= 1
             End If
         Next
         Return True
