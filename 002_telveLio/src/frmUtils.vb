@@ -913,17 +913,17 @@ Partial Public Class frmUtils
         For Each sFolder As String In sFolders
 
 
-            Dim stif As String = IO.Path.GetFileName(sFolder)
+            Dim sFolderName As String = IO.Path.GetFileName(sFolder)
             ' Only subfolders holding a PNG named after the folder are tiled, matching the layout
             ' DownloadPNGandWrd writes.
-            Dim sTifFile As String = sFolder & "\" & stif & ".png"
-            If IO.File.Exists(sTifFile) Then
+            Dim sPngFile As String = sFolder & "\" & sFolderName & ".png"
+            If IO.File.Exists(sPngFile) Then
 
                 ' The script changes into the image folder because the V2 line uses a bare file
                 ' name and a relative tiles folder, so tiles land in <folder>\tiles.
-                pelritoUtils.AppendToFile(sGoTif, "cd """ & IO.Path.GetDirectoryName(sTifFile) & """")
+                pelritoUtils.AppendToFile(sGoTif, "cd """ & IO.Path.GetDirectoryName(sPngFile) & """")
 
-                AppendToStandardConversionScriptV2(sGoTif, sTifFile, False, sSRID)
+                AppendToStandardConversionScriptV2(sGoTif, sPngFile, False, sSRID)
 
 
             End If
