@@ -252,8 +252,7 @@ Partial Public Class frmUtils
     Private Sub LinkLabel27_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel27.LinkClicked, LinkLabel7.LinkClicked
         Dim sFolder As String = InputBox("Enter Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
-        Dim sRoot As String = sFolder
-        MergeTileSubFolders(sRoot)
+        MergeTileSubFolders(sFolder)
         MessageBox.Show("done")
 
     End Sub
@@ -270,8 +269,7 @@ Partial Public Class frmUtils
     Private Sub LinkLabel28_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel28.LinkClicked
         Dim sFolder As String = InputBox("Enter Root Folder", "", "D:\Processing\My TMX Export\FenmeDor\GPR_M5-J27-28-Willand-NBSB-MP-229-2354-RS_140\GPR")
         If sFolder = "" Then Exit Sub
-        Dim sRoot As String = sFolder
-        RemoveAllBlankPNGS(sRoot)
+        RemoveAllBlankPNGS(sFolder)
         MessageBox.Show("done")
 
     End Sub
@@ -363,9 +361,9 @@ Partial Public Class frmUtils
 
         Dim sHeader As String = ""
         Dim sHeaderFields() As String = Nothing
-        Dim sWGS84 As New JFLtoASCII
+        Dim oJFL As New JFLtoASCII
 
-        Dim sfix As String = IO.Path.GetFileNameWithoutExtension(sTXT)
+        Dim sScan As String = IO.Path.GetFileNameWithoutExtension(sTXT)
 
         Dim sJOBname As String = sProject
         Dim isequence As Integer = 1000
@@ -382,7 +380,7 @@ Partial Public Class frmUtils
                 Dim sLat As String = ""
                 Dim sLong As String = ""
                 Dim sAlt As String = ""
-                Dim sScanField As String = "1"
+                Dim sFOID As String = "1"
 
 
                 ' The first line is the tab-separated header; its column order decides which value
@@ -420,19 +418,19 @@ Partial Public Class frmUtils
                     If sLat <> "" And sLong <> "" Then
                         ' The point is built as X = longitude, Y = latitude.
                         Dim dPT As New pelritoMaths.dPT3d(pelritoUtils.ToDouble(sLong), pelritoUtils.ToDouble(sLat), pelritoUtils.ToDouble(sAlt))
-                        Dim dest As pelritoMaths.dPT3d = sWGS84.quickLatLngtoEN(dPT)
+                        Dim dest As pelritoMaths.dPT3d = oJFL.quickLatLngtoEN(dPT)
                         Dim sWKT As String = dest.asWKT
 
                         Dim sSeq As String = isequence.ToString()
 
                         ' Ids run from 1000 and restart for each file, e.g. GPR-P1_Scan01_Layer_1000.
-                        sScanField = "GPR-" & sProject & "_" & sfix & "_" & sSeq
+                        sFOID = "GPR-" & sProject & "_" & sScan & "_" & sSeq
 
                         Dim sJSON As String = "{"
-                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sScanField) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sFOID) & ","
                         sJSON &= pelritoUtils.mkJSONpair("_CLASS", "GPR") & ","
                         sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
-                        sJSON &= pelritoUtils.mkJSONpair("SCAN", sfix) & ","
+                        sJSON &= pelritoUtils.mkJSONpair("SCAN", sScan) & ","
                         ' Trimming drops the trailing comma of the field list; every record line ends
                         ' with "},".
                         sJSON &= sJFLline.Trim(",") & "},"
@@ -516,9 +514,8 @@ Partial Public Class frmUtils
         If p3 < 0 Then Return ""
 
 
-        Dim sVal As String = sContents.Substring(p2, p3 - p2)
+        Return sContents.Substring(p2, p3 - p2)
 
-        Return sVal
 
 
     End Function
@@ -537,8 +534,8 @@ Partial Public Class frmUtils
         ' The x, y and z lookups start just after this tag, so they take the first matching
         ' elements that follow it; rotation uses the same tags after its own start tag.
         Dim p1 As Integer = sContents.IndexOf("<translation")
-        Dim ss As String = GetNextXMLValue(sContents, p1, "<x type")
-        dPt.X = pelritoUtils.ToDouble(ss)
+        Dim sX As String = GetNextXMLValue(sContents, p1, "<x type")
+        dPt.X = pelritoUtils.ToDouble(sX)
         Dim sy As String = GetNextXMLValue(sContents, p1, "<y type")
         dPt.Y = pelritoUtils.ToDouble(sy)
         Dim sZ As String = GetNextXMLValue(sContents, p1, "<z type")
@@ -555,10 +552,9 @@ Partial Public Class frmUtils
         Dim dYaw As Double = Math.Atan2(2 * (dw * dZ + dx * dY), (dw * dw + dx * dx - dY * dY - dZ * dZ))
         dRotDegs = 90 + pelritoMaths.asDegs(dYaw)
 
-        Dim sBatch As String = IO.Path.GetFileNameWithoutExtension(sFile)
+        Return IO.Path.GetFileNameWithoutExtension(sFile)
 
 
-        Return sBatch
 
 
     End Function
@@ -645,15 +641,15 @@ Partial Public Class frmUtils
         Dim bmm As Bitmap
         ' Read through a stream: Mono's Bitmap does not map backslash paths.
         bmm = New Bitmap(New IO.MemoryStream(IO.File.ReadAllBytes(sImage)))
-        Dim w As Integer = bmm.Width
-        Dim h As Integer = bmm.Height
+        Dim iWidth As Integer = bmm.Width
+        Dim iHeight As Integer = bmm.Height
         bmm.Dispose()
 
         ' Output goes to a parallel Project3new tree; a path without \Project3\ is left unchanged
         ' and the source file is overwritten.
-        Dim sFile2 As String = sFile.Replace("\Project3\", "\Project3new\")
+        Dim sOutFile As String = sFile.Replace("\Project3\", "\Project3new\")
 
-        Dim sString As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & w & ",""imageHeight"":" & h
+        Dim sNewFields As String = ",""company"":""fenmedor-mx"",""imageWidth"":" & iWidth & ",""imageHeight"":" & iHeight
 
         ' The new fields go before the last brace, e.g. {"a":1} becomes
         ' {"a":1,"company":"fenmedor-mx","imageWidth":640,"imageHeight":480}.
@@ -663,12 +659,12 @@ Partial Public Class frmUtils
             Exit Sub
         End If
 
-        sContents = sContents.Substring(0, pPos) & sString & "}"
+        sContents = sContents.Substring(0, pPos) & sNewFields & "}"
 
 
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sFile2))
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sOutFile))
 
-        IO.File.WriteAllText(sFile2, sContents)
+        IO.File.WriteAllText(sOutFile, sContents)
 
     End Sub
 
@@ -691,7 +687,7 @@ Partial Public Class frmUtils
     Private Function BuildMXProjectJFL(sCompany As String, sJob As String, sRootFolder As String, sSRID As String)
 
 
-        Dim sJFLtoDB As New pelrito.clsJFLtoPostGIS
+        Dim oJFLtoDB As New pelrito.clsJFLtoPostGIS
 
         Dim sJobRoot As String = sRootFolder & "\" & sJob
         IO.Directory.CreateDirectory(sJobRoot)
@@ -712,9 +708,9 @@ Partial Public Class frmUtils
         Dim sQuery As String = "SELECT foid," & sGeomClause & ",featclass,json from " & sTable & " WHERE Company='" & sCompany.Replace("'", "''") & "' AND featclass in ('MX','MXitm') AND jobname = '" & sJob.Replace("'", "''") & "-MX'"
         sQuery &= " ORDER BY foid"
 
-        Dim sFinal As String = sJobRoot & "\MXPoints.JFL"
+        Dim sMXPoints As String = sJobRoot & "\MXPoints.JFL"
 
-        Dim iCount As Integer = sJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sFinal)
+        Dim iCount As Integer = oJFLtoDB.RebuildJFLfromPostGISDBquery(sConnectFile, sTable, "MX", sQuery, sMXPoints)
 
         ' A query that returns no rows is treated as a failure.
         If iCount <= 0 Then
@@ -731,23 +727,22 @@ Partial Public Class frmUtils
         Dim dPt As New pelritoMaths.dPT3d(sGeom)
         ' The request box reaches 20 units each side of the point; e.g. (1000, 2000) gives
         ' 980,1980 to 1020,2020.
-        Dim isize As Double = 20
+        Dim dHalfSize As Double = 20
 
         surl = surl.Replace("<COMPANY>", sCompany.ToLower & "-mx")
         surl = surl.Replace("<PROJECT>", sProject)
-        surl = surl.Replace("<MINX>", (dPt.X - isize).ToString("0.000"))
-        surl = surl.Replace("<MINY>", (dPt.Y - isize).ToString("0.000"))
-        surl = surl.Replace("<MAXX>", (dPt.X + isize).ToString("0.000"))
-        surl = surl.Replace("<MAXY>", (dPt.Y + isize).ToString("0.000"))
+        surl = surl.Replace("<MINX>", (dPt.X - dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MINY>", (dPt.Y - dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MAXX>", (dPt.X + dHalfSize).ToString("0.000"))
+        surl = surl.Replace("<MAXY>", (dPt.Y + dHalfSize).ToString("0.000"))
 
         Dim sClient As New Net.WebClient
         ' This sets TLS 1.2 for every connection in the process, not just this client.
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         Dim sJSONresult As String = sClient.DownloadString(surl)
-        Dim job_id As String = pelritoUtils.ExtractJSONfield("""job_id""", sJSONresult)
+        Return pelritoUtils.ExtractJSONfield("""job_id""", sJSONresult)
 
-        Return job_id
     End Function
     Private Function WaitForDownloadAvailable(sCompany As String, sJobId As String) As Boolean
 
@@ -767,10 +762,10 @@ Partial Public Class frmUtils
 
 
             Dim sJSONresult As String = sClient.DownloadString(surl)
-            Dim sret As String = pelritoUtils.ExtractJSONfield("""status""", sJSONresult)
-            If sret = "" Then Return False
-            If sret = "-1" Then Return False
-            If sret = "Complete" Then Return True
+            Dim sStatus As String = pelritoUtils.ExtractJSONfield("""status""", sJSONresult)
+            If sStatus = "" Then Return False
+            If sStatus = "-1" Then Return False
+            If sStatus = "Complete" Then Return True
             c += 1
         Loop While c <= 12
         Return False
@@ -822,20 +817,19 @@ Partial Public Class frmUtils
         ' Within one PanoBatch only every fifth point gets an ortho; a batch of 12 points requests
         ' at points 1, 6 and 11. A new batch resets the counter, and lines without a PanoBatch
         ' neither request nor count.
-        Dim sleep As Integer = 0
+        Dim iSkip As Integer = 0
         For Each sLine As String In sLines
             Dim sPanoBatch As String = pelritoUtils.ExtractJSONfield("PanoBatch", sLine)
             If sPanoBatch <> "" Then
 
                 If sLastPanoBatch <> sPanoBatch Then
-                    sleep = 0
+                    iSkip = 0
                 End If
 
-                If sleep <= 0 Then
+                If iSkip <= 0 Then
 
 
                     Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
-                    Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", sLine)
 
                     Dim sJobID As String = RequestSingleMiniOrtho(sCompany, sJob, sGeom)
                     If sJobID = "" Then
@@ -852,11 +846,11 @@ Partial Public Class frmUtils
                         Return False
                     End If
 
-                    sleep = 5
+                    iSkip = 5
                     sLastPanoBatch = sPanoBatch
 
                 End If
-                sleep -= 1
+                iSkip -= 1
             End If
         Next
         Return True
@@ -910,7 +904,6 @@ Partial Public Class frmUtils
     Private Function TifToTileMiniOrthos(sCompany As String, sJob As String, sRootFolder As String, sSRID As String) As String
 
         Dim sJobRoot As String = sRootFolder & "\" & sJob
-        Dim sub2 As IO.SearchOption = IO.SearchOption.AllDirectories
         Dim sFolders() As String = IO.Directory.GetDirectories(sJobRoot)
         Dim sGoTif As String = sJobRoot & "\GoTif.bat"
         pelritoUtils.DeleteFile(sGoTif)
@@ -920,18 +913,17 @@ Partial Public Class frmUtils
         For Each sFolder As String In sFolders
 
 
-            Dim stif As String = IO.Path.GetFileName(sFolder)
+            Dim sFolderName As String = IO.Path.GetFileName(sFolder)
             ' Only subfolders holding a PNG named after the folder are tiled, matching the layout
             ' DownloadPNGandWrd writes.
-            Dim sTifFile As String = sFolder & "\" & stif & ".png"
-            If IO.File.Exists(sTifFile) Then
+            Dim sPngFile As String = sFolder & "\" & sFolderName & ".png"
+            If IO.File.Exists(sPngFile) Then
 
                 ' The script changes into the image folder because the V2 line uses a bare file
                 ' name and a relative tiles folder, so tiles land in <folder>\tiles.
-                pelritoUtils.AppendToFile(sGoTif, "cd """ & IO.Path.GetDirectoryName(sTifFile) & """")
-                Dim sTargetFolder As String = sJobRoot & "\" & IO.Path.GetFileNameWithoutExtension(sTifFile)
+                pelritoUtils.AppendToFile(sGoTif, "cd """ & IO.Path.GetDirectoryName(sPngFile) & """")
 
-                AppendToStandardConversionScriptV2(sGoTif, sTifFile, False, sSRID)
+                AppendToStandardConversionScriptV2(sGoTif, sPngFile, False, sSRID)
 
 
             End If
