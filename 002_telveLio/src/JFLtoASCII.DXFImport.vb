@@ -331,8 +331,7 @@ Partial Public Class JFLtoASCII
 
         ' Group 21 sets bHas20 here, so a dimension without a text point yields nothing.
         If bHas20 = True Then
-            ' The main line runs from the text point (11/21) to the point read from 13/23; x13/y13
-            ' hold group 13/23 and x14/y14 hold group 14/24.
+            ' The main line runs from the text point (11/21) to the point read from 13/23.
             lstDim.Add(New dPT3d(x2, y2, z))
             lstDim.Add(New dPT3d(x13, y13, z2))
 

@@ -197,16 +197,16 @@ Partial Public Class JFLtoASCII
 
             ' These defaults are reset for every file, so a header row only remaps the columns of
             ' its own file.
-            Dim i_SegmentIndex As Integer = 1
-            Dim i_DatumIndex As Integer = 2
+            Dim i_ChainageIndex As Integer = 1
+            Dim i_LaneIndex As Integer = 2
             Dim i_PostionIndex As Integer = 3
             Dim i_DefectTypeIndex As Integer = 4
-            Dim i_ObsDefectIndex As Integer = 5
+            Dim i_SeverityIndex As Integer = 5
             Dim i_CommentsIndex As Integer = 6
-            Dim i_LengthIndex As Integer = 7
-            Dim i_WidthIndex As Integer = 8
-            Dim i_DepthIndex As Integer = 9
-            Dim i_UnusedIndex As Integer = 10
+            Dim i_RepStrategyIndex As Integer = 7
+            Dim i_LengthIndex As Integer = 8
+            Dim i_WidthIndex As Integer = 9
+            Dim i_DepthIndex As Integer = 10
 
             Dim bTransMode As Boolean = False
             bPavementTypeLayout = False
@@ -291,13 +291,13 @@ Partial Public Class JFLtoASCII
                     '   and round 7 added a item at the end
                     If Not sLine.Contains("Severity") Then
                         'round 7 dev's putting in lots of noise
-                        i_ObsDefectIndex = 99
+                        i_SeverityIndex = 99
                         'and dropping peanuts out of the first column
                         i_CommentsIndex = i_CommentsIndex - 1
+                        i_RepStrategyIndex = i_RepStrategyIndex - 1
                         i_LengthIndex = i_LengthIndex - 1
                         i_WidthIndex = i_WidthIndex - 1
                         i_DepthIndex = i_DepthIndex - 1
-                        i_UnusedIndex = i_UnusedIndex - 1
 
                     End If
 
@@ -306,16 +306,16 @@ Partial Public Class JFLtoASCII
                     ' swap below is off only for files with this layout.
                     If sLine.Contains("Pavement Type") Then
                         bPavementTypeLayout = True
-                        i_SegmentIndex = 2
-                        i_DatumIndex = 4
+                        i_ChainageIndex = 2
+                        i_LaneIndex = 4
                         i_PostionIndex = 1
                         i_DefectTypeIndex = 5
-                        i_ObsDefectIndex = 6
+                        i_SeverityIndex = 6
                         i_CommentsIndex = 7
-                        i_LengthIndex = 8
-                        i_WidthIndex = 10
-                        i_DepthIndex = 11
-                        i_UnusedIndex = 12
+                        i_RepStrategyIndex = 8
+                        i_LengthIndex = 10
+                        i_WidthIndex = 11
+                        i_DepthIndex = 12
                         bTransMode = True
                     End If
 
@@ -325,21 +325,19 @@ Partial Public Class JFLtoASCII
 
                     '   SEGMENT 
                     Dim sSegment As String = sIDentifier
-                    ' The index names do not match the fields they feed. With the default layout,
-                    ' column 1 is chainage, 2 lane, 3 position, 4 defect type, 5 severity, 6
-                    ' comments, 7 repair strategy, 8 length, 9 width and 10 depth. When changing a
-                    ' layout, go by the column each field is read from, not by the index name.
-                    Dim sDatum As String = kmtUtils.getCSVField(i_SegmentIndex, sLine, vbTab)
-                    Dim sLaneNum As String = kmtUtils.getCSVField(i_DatumIndex, sLine, vbTab).Trim
+                    ' With the default layout, column 1 is chainage, 2 lane, 3 position, 4 defect
+                    ' type, 5 severity, 6 comments, 7 repair strategy, 8 length, 9 width and 10 depth.
+                    Dim sDatum As String = kmtUtils.getCSVField(i_ChainageIndex, sLine, vbTab)
+                    Dim sLaneNum As String = kmtUtils.getCSVField(i_LaneIndex, sLine, vbTab).Trim
                     Dim sPosition As String = kmtUtils.getCSVField(i_PostionIndex, sLine, vbTab).Trim
 
                     Dim sDefectType As String = kmtUtils.getCSVField(i_DefectTypeIndex, sLine, vbTab)
-                    Dim sSeverity As String = kmtUtils.getCSVField(i_ObsDefectIndex, sLine, vbTab)
+                    Dim sSeverity As String = kmtUtils.getCSVField(i_SeverityIndex, sLine, vbTab)
                     Dim sComments As String = kmtUtils.getCSVField(i_CommentsIndex, sLine, vbTab)
-                    Dim sRepStrategy As String = kmtUtils.getCSVField(i_LengthIndex, sLine, vbTab)
-                    Dim sLength As String = kmtUtils.getCSVField(i_WidthIndex, sLine, vbTab)
-                    Dim sWidth As String = kmtUtils.getCSVField(i_DepthIndex, sLine, vbTab)
-                    Dim sDepth As String = kmtUtils.getCSVField(i_UnusedIndex, sLine, vbTab)
+                    Dim sRepStrategy As String = kmtUtils.getCSVField(i_RepStrategyIndex, sLine, vbTab)
+                    Dim sLength As String = kmtUtils.getCSVField(i_LengthIndex, sLine, vbTab)
+                    Dim sWidth As String = kmtUtils.getCSVField(i_WidthIndex, sLine, vbTab)
+                    Dim sDepth As String = kmtUtils.getCSVField(i_DepthIndex, sLine, vbTab)
 
                     ' "\n" here is literal backslash-n text in the cell, not a newline. It is
                     ' treated as a list separator, so a lane cell of 2\n3 gives lanes 2 and 3.
@@ -357,7 +355,7 @@ Partial Public Class JFLtoASCII
                         ' The FOID keeps the full chainage text from the row for every lane, while
                         ' sDatum is cut at the dash below. Example: section A1/23, chainage 120-145
                         ' and lane 2 give HE-1D-A1-23-120-145-2.
-                        Dim sFoid = "HE-1D-" & sSegment & "-" & kmtUtils.getCSVField(i_SegmentIndex, sLine, vbTab) & "-" & sLaneItem
+                        Dim sFoid = "HE-1D-" & sSegment & "-" & kmtUtils.getCSVField(i_ChainageIndex, sLine, vbTab) & "-" & sLaneItem
                         'Massage the FOID so it can be used as a windows path
                         sFoid = sFoid.Replace(" ", "").Replace("/", "-").Replace("&", "-")
 
