@@ -351,23 +351,23 @@ Partial Public Class JFLtoASCII
     ''' accepted field is written as one "{...}," line.
     ''' </summary>
     Public Function ConvertATPtoFormDefinition(sATPFile As String, sForm As String) As Boolean
-        Dim srJFL As New StreamReader(sATPFile)
+        Dim srATP As New StreamReader(sATPFile)
         Dim swForm As System.IO.StreamWriter = New System.IO.StreamWriter(sForm)
         Dim sLastField As String = ""
 
         Do
-            Dim sJFLLine As String = srJFL.ReadLine
-            If sJFLLine Is Nothing Then
+            Dim sATPLine As String = srATP.ReadLine
+            If sATPLine Is Nothing Then
                 Exit Do
             End If
 
             'just , fields
-            If sJFLLine.StartsWith("[") And sJFLLine.Length > 10 Then
+            If sATPLine.StartsWith("[") And sATPLine.Length > 10 Then
                 Dim bSkipField As Boolean = False
 
-                sJFLLine = sJFLLine.Substring(7)
-                Dim sField As String = pelritoUtils.getCSVField(0, sJFLLine, ",").Trim
-                Dim sDBTypes As String = pelritoUtils.getCSVField(1, sJFLLine, ",")
+                sATPLine = sATPLine.Substring(7)
+                Dim sField As String = pelritoUtils.getCSVField(0, sATPLine, ",").Trim
+                Dim sDBTypes As String = pelritoUtils.getCSVField(1, sATPLine, ",")
                 ' No type code marks a line that is not a field. It leaves sLastField unchanged.
                 If sDBTypes = "" Then
 
@@ -386,7 +386,7 @@ Partial Public Class JFLtoASCII
                         iDBDec = pelritoUtils.ToInt(sDBTypes.Substring(3, 2))
                     End If
 
-                    Dim sATPDef As String = pelritoUtils.getCSVField(1, sJFLLine, "=")
+                    Dim sATPDef As String = pelritoUtils.getCSVField(1, sATPLine, "=")
                     ' Key fields are not written, but they still become sLastField for a nested
                     ' list on the next line.
                     If sATPDef = "!K" Then
@@ -481,7 +481,7 @@ Partial Public Class JFLtoASCII
         Loop
 
         swForm.Close()
-        srJFL.Close()
+        srATP.Close()
         Return True
     End Function
 
