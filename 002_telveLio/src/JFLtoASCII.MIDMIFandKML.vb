@@ -433,17 +433,17 @@ Partial Public Class JFLtoASCII
 
         ptLL = quickENtoLatLng(ptE)
 
-        Dim sMyRegion As String
-        sMyRegion = "https://viewer.example/Dev/MXviewer2.html?"
+        Dim sURL As String
+        sURL = "https://viewer.example/Dev/MXviewer2.html?"
 
-        sMyRegion = sMyRegion & "company=" & GetConfigSetting("EXPORTCOMPANY")
-        sMyRegion = sMyRegion & "&token=" & GetConfigSetting("COMPANYTOKEN")
+        sURL = sURL & "company=" & GetConfigSetting("EXPORTCOMPANY")
+        sURL = sURL & "&token=" & GetConfigSetting("COMPANYTOKEN")
         ' Latitude and longitude go out to 6 decimals, and the view distance is fixed at 100.
-        sMyRegion = sMyRegion & "&lat=" & ptLL.Y.ToString("0.000000")
-        sMyRegion = sMyRegion & "&lng=" & ptLL.X.ToString("0.000000")
-        sMyRegion = sMyRegion & "&dist=" & "100"
+        sURL = sURL & "&lat=" & ptLL.Y.ToString("0.000000")
+        sURL = sURL & "&lng=" & ptLL.X.ToString("0.000000")
+        sURL = sURL & "&dist=" & "100"
 
-        Return sMyRegion
+        Return sURL
 
     End Function
 
