@@ -216,17 +216,17 @@ Partial Public Class JFLtoASCII
         Dim sClass As String = "PNT"
         Dim sFOID As String = lFOID.ToString
         Dim sBlock As String = ""
-        Dim bEOFFound As Boolean
+        Dim bEntityEnd As Boolean
         Dim sWKT As String, sJSON As String, sTxtStyle As String
-        bEOFFound = False
+        bEntityEnd = False
 
-        While Not bEOFFound
+        While Not bEntityEnd
             Dim sNextLine As String
             Dim sValue As String
 
             sNextLine = sr.ReadLine.Trim
             If sNextLine.Trim = "0" Then
-                bEOFFound = True
+                bEntityEnd = True
                 Exit While
             End If
             sValue = sr.ReadLine.Trim
@@ -281,7 +281,7 @@ Partial Public Class JFLtoASCII
         Dim sFOID As String = lFOID.ToString
         Dim lstPoints As New List(Of pelritoMaths.dPT3d)
 
-        Dim bEOFFound As Boolean
+        Dim bEntityEnd As Boolean
         Dim bnewPoint As Boolean = False
         Dim bIsClosed As Boolean = False
         Dim dBulgeSum As Double = 0
@@ -289,15 +289,15 @@ Partial Public Class JFLtoASCII
         Dim sHandle As String = ""
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String
-        bEOFFound = False
+        bEntityEnd = False
 
-        While Not bEOFFound
+        While Not bEntityEnd
             Dim sNextLine As String
             Dim sValue As String
 
             sNextLine = sr.ReadLine.Trim
             If sNextLine.Trim = "0" Then
-                bEOFFound = True
+                bEntityEnd = True
                 Exit While
             End If
             sValue = sr.ReadLine.Trim
@@ -404,19 +404,19 @@ Partial Public Class JFLtoASCII
         Dim dZ As Double = 0
         Dim sClass As String = "CIRCLE"
         Dim sFOID As String = lFOID.ToString
-        Dim bEOFFound As Boolean
+        Dim bEntityEnd As Boolean
         Dim dRadius As Double = 0
         Dim sWKT As String, sJSON As String
         Dim sTxtStyle As String, sLayer2 As String = ""
         Dim bMakePoint As Boolean = True
-        bEOFFound = False
-        While Not bEOFFound
+        bEntityEnd = False
+        While Not bEntityEnd
             Dim sNextLine As String
             Dim sValue As String
 
             sNextLine = sr.ReadLine.Trim
             If sNextLine.Trim = "0" Then
-                bEOFFound = True
+                bEntityEnd = True
                 Exit While
             End If
             sValue = sr.ReadLine.Trim
