@@ -281,18 +281,18 @@ Partial Public Class JFLtoASCII
                     sGreen = sGreen.Replace("yy", "y").Replace("y", ",").Replace("ft", "")
                     sTee = sTee.Replace("yy", "y").Replace("y", ",").Replace("ft", "")
 
-                    Dim dGreenD1M As String = ToDouble(getCSVField(0, sGreen, ",")).ToString("0")
+                    Dim sGreenD1M As String = ToDouble(getCSVField(0, sGreen, ",")).ToString("0")
                     'Divide by 3 to change from ft to yds
-                    Dim dGreenV1M As String = (ToDouble(getCSVField(1, sGreen, ",")) / 3).ToString("0")
+                    Dim sGreenV1M As String = (ToDouble(getCSVField(1, sGreen, ",")) / 3).ToString("0")
 
-                    Dim dTEED1M As String = ToDouble(getCSVField(0, sTee, ",")).ToString("0")
-                    Dim dTeeV1M As String = (ToDouble(getCSVField(1, sTee, ",")) / 3).ToString("0")
+                    Dim sTeeD1M As String = ToDouble(getCSVField(0, sTee, ",")).ToString("0")
+                    Dim sTeeV1M As String = (ToDouble(getCSVField(1, sTee, ",")) / 3).ToString("0")
 
-                    sAttribLines.Add("GreenD1:" & dGreenD1M)
-                    sAttribLines.Add("GreenV1:" & dGreenV1M)
+                    sAttribLines.Add("GreenD1:" & sGreenD1M)
+                    sAttribLines.Add("GreenV1:" & sGreenV1M)
 
-                    sAttribLines.Add("TeeD1:" & dTEED1M)
-                    sAttribLines.Add("TeeV1:" & dTeeV1M)
+                    sAttribLines.Add("TeeD1:" & sTeeD1M)
+                    sAttribLines.Add("TeeV1:" & sTeeV1M)
 
                     For Each sAttribLine In sAttribLines
 
