@@ -736,11 +736,11 @@ Partial Public Class frmUtils
         surl = surl.Replace("<MAXX>", (dPt.X + dHalfSize).ToString("0.000"))
         surl = surl.Replace("<MAXY>", (dPt.Y + dHalfSize).ToString("0.000"))
 
-        Dim sClient As New Net.WebClient
+        Dim oClient As New Net.WebClient
         ' This sets TLS 1.2 for every connection in the process, not just this client.
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-        Dim sJSONresult As String = sClient.DownloadString(surl)
+        Dim sJSONresult As String = oClient.DownloadString(surl)
         Return pelritoUtils.ExtractJSONfield("""job_id""", sJSONresult)
 
     End Function
@@ -757,11 +757,11 @@ Partial Public Class frmUtils
             Dim surl As String = "http://ortho-mosaic.example/orthomosaic-snapshot/job-status/?company=<COMPANY>&job_id=<JOBID>"
             surl = surl.Replace("<COMPANY>", sCompany.ToLower & "-mx")
             surl = surl.Replace("<JOBID>", sJobId)
-            Dim sClient As New Net.WebClient
+            Dim oClient As New Net.WebClient
             Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
 
-            Dim sJSONresult As String = sClient.DownloadString(surl)
+            Dim sJSONresult As String = oClient.DownloadString(surl)
             Dim sStatus As String = pelritoUtils.ExtractJSONfield("""status""", sJSONresult)
             If sStatus = "" Then Return False
             If sStatus = "-1" Then Return False
@@ -787,17 +787,17 @@ Partial Public Class frmUtils
         IO.Directory.CreateDirectory(sRootFolder & "\" & sJobName & "\" & sfix)
 
 
-        Dim sClient As New Net.WebClient
+        Dim oClient As New Net.WebClient
         Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         Dim sWorld As String = sRootFolder & "\" & sJobName & "\" & sfix & "\" & sfix & ".wld"
-        sClient.DownloadFile(surl, sWorld)
+        oClient.DownloadFile(surl, sWorld)
 
 
         ' The image comes from the same query with only the path segment swapped.
         surl = surl.Replace("/world-file/", "/download-image/")
         Dim sPng As String = sRootFolder & "\" & sJobName & "\" & sfix & "\" & sfix & ".png"
-        sClient.DownloadFile(surl, sPng)
+        oClient.DownloadFile(surl, sPng)
 
         Return True
 
