@@ -335,12 +335,12 @@ Partial Public Class JFLtoASCII
         BrgDistCalc2D(p1.X, p1.Y, dbearing + Math.PI / 2, 50.0, p01.X, p01.Y)
         BrgDistCalc2D(p1.X, p1.Y, dbearing + Math.PI / 2, -50.0, p02.X, p02.Y)
 
-        Dim wkt As List(Of dPT3d) = New List(Of dPT3d)
-        wkt.Add(p01)
-        wkt.Add(p02)
-        Dim talineString = kmtMaths.PolyLinetoWKT(wkt, False)
+        Dim lPts As List(Of dPT3d) = New List(Of dPT3d)
+        lPts.Add(p01)
+        lPts.Add(p02)
+        Dim sStartWKT = kmtMaths.PolyLinetoWKT(lPts, False)
 
-        Dim JSON1 = "{" + ExportHelper.mkJSONpair("_CLASS", "HAPMS_ROUTE") + "," + ExportHelper.mkJSONpair("_FOID", "CP-ST-" + sSectionName) + "," + ExportHelper.mkJSONpair("_GEOM", talineString) + "," + ExportHelper.mkJSONpair("_STYLE", "Yellow,1") + "},"
+        Dim JSON1 = "{" + ExportHelper.mkJSONpair("_CLASS", "HAPMS_ROUTE") + "," + ExportHelper.mkJSONpair("_FOID", "CP-ST-" + sSectionName) + "," + ExportHelper.mkJSONpair("_GEOM", sStartWKT) + "," + ExportHelper.mkJSONpair("_STYLE", "Yellow,1") + "},"
         ' The WKT string is built before p01 and p02 are overwritten for the end marker. Reusing
         ' those objects relies on that order.
         File.AppendAllText(sJFL, JSON1 + Environment.NewLine)
@@ -351,12 +351,12 @@ Partial Public Class JFLtoASCII
         BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, 50.0, p01.X, p01.Y)
         BrgDistCalc2D(p2.X, p2.Y, dbearing + Math.PI / 2, -50.0, p02.X, p02.Y)
 
-        wkt.Clear()
-        wkt.Add(p01)
-        wkt.Add(p02)
-        Dim talineString2 = kmtMaths.PolyLinetoWKT(wkt, False)
+        lPts.Clear()
+        lPts.Add(p01)
+        lPts.Add(p02)
+        Dim sEndWKT = kmtMaths.PolyLinetoWKT(lPts, False)
 
-        Dim JSON2 = "{" + ExportHelper.mkJSONpair("_CLASS", "HAPMS_ROUTE") + "," + ExportHelper.mkJSONpair("_FOID", "CP-ED-" + sSectionName) + "," + ExportHelper.mkJSONpair("_GEOM", talineString2) + "," + ExportHelper.mkJSONpair("_STYLE", "Red,1") + "},"
+        Dim JSON2 = "{" + ExportHelper.mkJSONpair("_CLASS", "HAPMS_ROUTE") + "," + ExportHelper.mkJSONpair("_FOID", "CP-ED-" + sSectionName) + "," + ExportHelper.mkJSONpair("_GEOM", sEndWKT) + "," + ExportHelper.mkJSONpair("_STYLE", "Red,1") + "},"
         File.AppendAllText(sJFL, JSON2 + Environment.NewLine)
     End Sub
 
