@@ -435,8 +435,6 @@ Partial Public Class JFLtoASCII
 
         Dim sJFLArray As New List(Of String)
 
-        _sCSVBeingImported = sCSV
-
         If GetConfigSetting("REMOVECSVSPACES") = "1" Then
             _bRemoveCSVFeildNameSpaces = True
         End If

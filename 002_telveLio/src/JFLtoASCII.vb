@@ -62,7 +62,6 @@ Partial Public Class JFLtoASCII
     Private _sDXFDimTemplate As String = "dimension.dxf"
     Private _sDXFAnnotationSettingFile As String = ""
     Private _sDXFAnnotationSettings As String = ""
-    Private _sCSVBeingImported As String = ""
     Private _sCSVCameraProject As String = ""
     Private _portalKMZ As Boolean = False
 
